@@ -71,7 +71,7 @@ Partial Public Class CargaBase
 
         ' Generic OAs go in first, with module 0 and type 1, and only when not already present;
         ' they get no status mark and are not counted in the totals. Row 1 is the header.
-        For x = 2 To nume
+        For x As Integer = 2 To nume
 
             ' Every row here needs a code in column A; a blank one throws before the Try below and
             ' stops the import.
@@ -95,7 +95,7 @@ Partial Public Class CargaBase
             nume = exsheetModulosDetal.UsedRange.Rows.Count
 
             ' The detail sheet has two header rows, so data starts at row 3.
-            For x = 3 To nume
+            For x As Integer = 3 To nume
                 barracarga.Refresh()
                 ' Detail sheet layout as read: A module, B specialty OA code, C track OA code, D
                 ' and E learning code and name, F and G criterion name and code.

@@ -220,7 +220,7 @@ Partial Public Class ConexionDB
         ' One row per form and per question, open questions included. For example, formas = 2,
         ' pregc = 60 and 3 open questions give 2 × 63 = 126 rows. matriz(form - 1) must have at
         ' least pregc + prega.Length rows and nalt columns.
-        For x = 1 To formas
+        For x As Integer = 1 To formas
             For y = 1 To pregc + prega.Length
 
                 cmd.Parameters.Clear()
@@ -388,7 +388,7 @@ terminar:
 
             cmd.CommandText = "INSERT INTO PregAbtas" & tipo & "(IdPrueba,Pregunta,Enunciado,Pmax,Salto) VALUES (@id,@preg,@enun,@max,@sal)"
 
-            For x = 0 To prega.Length - 1
+            For x As Integer = 0 To prega.Length - 1
 
 
                 cmd.Parameters.Clear()

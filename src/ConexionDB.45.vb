@@ -69,6 +69,30 @@ Partial Public Class ConexionDB
         Return dt
     End Function
 
+    Public Shared Function getRespuestasMasGrupofiltro(ByVal rutacn As String, ByVal id As Long, ByVal grupos As String, ByVal fecha As Date) As DataTable
+        Dim dt As New DataTable
+        cn.ConnectionString = rutacn
+        cmd.Connection = cn
+        cmd.CommandTimeout = 999999
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@id", id)
+        cmd.Parameters.AddWithValue("@fecha", fecha)
+        Dim lista As String() = grupos.Split(","c)
+        Dim nombres As New List(Of String)
+        For i As Integer = 0 To lista.Length - 1
+            nombres.Add("@g" & i)
+            cmd.Parameters.AddWithValue("@g" & i, lista(i).Trim().Trim("'"c))
+        Next
+        cmd.CommandText = "SELECT R.Respuesta, R.Fecha, R.Grupo FROM ResultadosEncuesta R WHERE R.IdEncuesta = @id and R.Fecha = @fecha and R.Grupo in (" & String.Join(", ", nombres) & ") order by Grupo, Fecha"
+        da.SelectCommand = cmd
+        Try
+            da.Fill(dt)
+        Catch ex As Exception
+            MsgBox("Se produjo un error al cargar las respuestas de los encuestados. Error: " & ErrorToString(), vbCritical, "Error")
+        End Try
+        Return dt
+    End Function
+
     Public Shared Function getRespuestas(ByVal rutacn As String, ByVal id As Long, ByVal filtro As String) As DataTable
         If filtro = "" Then filtro = "99999"
         Dim dt As New DataTable

@@ -2,14 +2,6 @@ Imports MySql.Data.MySqlClient
 
 Partial Public Class ConexionDB
 
-    ''' <summary>
-    ''' Wraps prefix plus type in backticks and doubles any backtick inside, so "Resultados" &amp;
-    ''' "PSU" becomes `ResultadosPSU` as a single identifier.
-    ''' </summary>
-    Private Shared Function NombreTabla(ByVal prefijo As String, ByVal tipo As String) As String
-        Return "`" & (prefijo & tipo).Replace("`", "``") & "`"
-    End Function
-
     'METODOS PARA NIVELES DE RESULTADOS DE COLEGIOS
     Public Shared Function getNivelesResultadoColegioPorcentaje(ByVal nombre As String, ByVal rutacn As String, ByVal ID As String, ByVal cliente As String, ByVal tipo As String, ByVal ClasActivo As Boolean, Optional ByVal niv1 As String = "", Optional ByVal niv2 As String = "", Optional ByVal niv3 As String = "", Optional ByVal cantidad As Integer = 3, Optional ByVal corte1 As Decimal = 0, Optional ByVal corte2 As Decimal = 0, Optional ByVal corte3 As Decimal = 0, Optional ByVal nombre1 As String = "", Optional ByVal nombre2 As String = "", Optional ByVal nombre3 As String = "", Optional ByVal nombre4 As String = "") As DataTable
         Dim esInstitucional As String = ConexionDB.EsInstitucional(CLng(ID), tipo, rutacn)

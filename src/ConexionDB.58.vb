@@ -3,12 +3,6 @@ Partial Public Class ConexionDB
 
     'DECLARO LAS VARIABLES QUE USARAN LAS FUNCIONES PARA LA CONEXION A LA BD
 
-    Private Shared Function Identificador(ByVal nombre As String) As String
-        ' Wrapping in backticks and doubling any backtick inside keeps the whole name one quoted
-        ' identifier, so a TipoPrueba of PSU gives `ResultadosPSU`.
-        Return "`" & nombre.Replace("`", "``") & "`"
-    End Function
-
     Private Shared Function MarcadoresLista(ByVal prefijo As String, ByVal valores As String) As String
         ' Nothing or an empty string still splits into one empty part, which gives "@Lista0" and
         ' an IN list that matches only an empty Id. Example: "3, 7,9" with prefix Lista yields

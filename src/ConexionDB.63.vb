@@ -351,6 +351,23 @@ Partial Public Class ConexionDB
 
     End Sub
 
+    Public Shared Sub InactivarUnidadesDEasignatura(ByVal rutacn As String, ByVal idrel As Long)
+        cn.ConnectionString = rutacn
+        cmd.Connection = cn
+        cmd.CommandTimeout = 999999
+        cmd.CommandText = "UPDATE Unidades SET Activo = 0 WHERE IdRel = @idrel"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@idrel", idrel)
+        Try
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        Catch ex As Exception
+            MsgBox("Se produjo un error al inactivar las unidades de la asignatura. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+        Finally
+            cn.Close()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' This function reconfigures the shared cn and cmd. Calls to it or to the other shared-object
     ''' functions must not overlap.

@@ -52,7 +52,7 @@ Partial Public Class Funciones
         chart.Titles.Add("Distribución de Niveles de Logro por " & datos.Columns(1).HeaderText)
       End If
 
-      chart.Titles(0).Font = New Font("Cambria", 14, FontStyle.Bold)
+      chart.Titles(0).Font = New System.Drawing.Font("Cambria", 14, FontStyle.Bold)
       chart.DataSource = alumeshs
       chart.Series.Clear()
 
@@ -130,7 +130,7 @@ Partial Public Class Funciones
 
     chart.Titles.Clear()
     chart.Titles.Add("Detalle por " & tipo)
-    chart.Titles(0).Font = New Font("Cambria", 14, FontStyle.Bold)
+    chart.Titles(0).Font = New System.Drawing.Font("Cambria", 14, FontStyle.Bold)
     chart.DataSource = porcsal
     chart.Series.Clear()
 
