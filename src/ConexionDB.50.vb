@@ -45,7 +45,7 @@ Partial Public Class ConexionDB
         Dim t As DataTable
         t = InstitucionesDeAlcalde(idmanager)
         For Each s In t.Rows
-            Dim rutacn3 As String = "Server=servidor.example;Database=cliente_db" & s("IdCliente") & ";Uid=cliente_user" & s("IdCliente") & ";Pwd='" & s("Pass") + "'; "
+            Dim rutacn3 As String = ObtenerConexionBDCliente(s("IdCliente"))
             cn.ConnectionString = rutacn3
             cmd.Connection = cn
             cmd.CommandTimeout = 999999

@@ -71,7 +71,7 @@ Partial Public Class ConexionDB
         Dim da1 As New MySqlDataAdapter
         cmd1.Connection = cn1
         cmd1.CommandTimeout = 999999
-        cmd1.CommandText = "SELECT COUNT(C.Cola), CL.MaxUser, MAX(C.Cola), (SELECT COUNT(Cola) FROM Conteo WHERE IdCliente = @clien AND Cola < @cola), (SELECT COUNT(*) FROM Conteo WHERE IdCliente = @clien AND Cola = 0) FROM Conteo C, Clientes CL WHERE C.IdCliente = @clien AND CL.IdCliente = @clien"
+        cmd1.CommandText = "SELECT COUNT(C.Cola), CL.MaxUser, MAX(C.Cola), (SELECT COUNT(Cola) FROM Conteo WHERE IdCliente = @clien AND Cola < @cola), (SELECT COUNT(*) FROM Conteo WHERE IdCliente = @clien AND Cola = 0) FROM Clientes CL LEFT JOIN Conteo C ON C.IdCliente = CL.IdCliente WHERE CL.IdCliente = @clien"
         cmd1.Parameters.Clear()
         cmd1.Parameters.AddWithValue("@clien", idcliente)
         cmd1.Parameters.AddWithValue("@cola", cola)
