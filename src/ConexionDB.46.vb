@@ -58,6 +58,7 @@ Partial Public Class ConexionDB
         cmd.CommandTimeout = 999999
         cmd.CommandText = "SELECT nombre, R.IdCliente, C.Pass FROM RelManSubCliente R, Clientes C where R.IdCliente= C.idCliente and IdManager=" & IdManager
         cmd.Parameters.Clear()
+        da.SelectCommand = cmd
         Try
             da.Fill(tabla)
         Catch ex As Exception
@@ -73,6 +74,7 @@ Partial Public Class ConexionDB
         ' Same query as InstitucionesDeAlcalde, but the id column is named cliente.
         cmd.CommandText = "SELECT nombre, R.IdCliente as 'cliente', C.Pass FROM RelManSubCliente R, Clientes C where R.IdCliente= C.idCliente and IdManager=" & IdManager
         cmd.Parameters.Clear()
+        da.SelectCommand = cmd
         Try
             da.Fill(tabla)
         Catch ex As Exception
