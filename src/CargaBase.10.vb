@@ -434,11 +434,11 @@ Partial Public Class CargaBase
         Try
             cn.ConnectionString = con
             cmd.Connection = cn
-            ' The count filters by axis only and counts only links whose area row exists. An axis
-            ' that already has any area gets no new link, whatever idarea is.
-            cmd.CommandText = "SELECT COUNT(*) FROM RelEjesAreas R,Areas A WHERE R.IdEje=@ideje AND A.IdArea=R.IdArea"
+            ' The count checks the axis and area pair and counts only links whose area row exists.
+            cmd.CommandText = "SELECT COUNT(*) FROM RelEjesAreas R,Areas A WHERE R.IdEje=@ideje AND R.IdArea=@idarea AND A.IdArea=R.IdArea"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ideje", ideje)
+            cmd.Parameters.AddWithValue("@idarea", idarea)
             cn.Open()
             resultado = cmd.ExecuteScalar
             cn.Close()

@@ -327,7 +327,7 @@ Partial Public Class ConexionDB
             End Try
             For j As Int64 = minRel To maxRel
                 Try
-                    cmd.CommandText = "INSERT INTO HabilidadesEnRel(IdHabilidad, IdRel) VALUES ('" & ide.ToString & "', '" & j.ToString & "')"
+                    cmd.CommandText = "INSERT INTO HabsEnRel(IdHabilidad, IdRel) VALUES ('" & ide.ToString & "', '" & j.ToString & "')"
                     cn.Open()
                     cmd.ExecuteNonQuery()
                     cn.Close()

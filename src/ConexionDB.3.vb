@@ -141,7 +141,7 @@ Partial Public Class ConexionDB
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        cmd.CommandText = "SELECT IdUnidad FROM UnidadesPruebasCurr WHERE IdPrueba=@idprueba"
+        cmd.CommandText = "SELECT IdUnidad As Unidad FROM UnidadesPruebasCurr WHERE IdPrueba=@idprueba"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@idprueba", idprueba)
         Try

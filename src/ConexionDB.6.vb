@@ -407,7 +407,7 @@ Partial Public Class ConexionDB
     ''' becomes 15.
     ''' </summary>
     Public Shared Function idrel_unidad(ByVal id As Integer, ByVal rutacn As String) As Integer
-        Dim an As String = ""
+        Dim an As String = "0"
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
@@ -478,7 +478,7 @@ Partial Public Class ConexionDB
     ''' Returns the id of the unit an OAE belongs to, read as text and converted with CInt.
     ''' </summary>
     Public Shared Function unidad_oae(ByVal id As Integer, ByVal rutacn As String) As Integer
-        Dim idunidad As String = ""
+        Dim idunidad As String = "0"
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999

@@ -5,7 +5,7 @@ Partial Public Class ConexionDB'(Base de datos)
     Public Shared Function unidad_asig(ByVal id As Integer, ByVal rutacn As String) As Integer
         ' Returns the IdAsignatura of the unit by following Unidades.IdRel to RelAsigGrad and then
         ' to Asignaturas. ExecuteScalar gives the id as a string, and CInt converts it on return.
-        Dim resultado As String = ""
+        Dim resultado As String = "0"
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         ' 999999 seconds is about 11.6 days (999999 / 86400), so in practice no query here is cut

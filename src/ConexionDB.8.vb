@@ -155,7 +155,6 @@ Partial Public Class ConexionDB
     ''' empty.
     ''' </summary>
     Public Shared Function loadOAEAct(ByVal rutacn As String, ByVal unidad As Integer) As DataTable
-        MsgBox("loadOAEAct  " & unidad & " con :  " & rutacn, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Error")
         Dim dt As New DataTable
         cn.ConnectionString = rutacn
         cmd.Connection = cn
