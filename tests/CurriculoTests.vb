@@ -234,7 +234,7 @@ INSERT INTO HabilidadCognitiva VALUES (1,'Recordar',2);"
         Assert.Equal("4-10,4-11", Col(BaseDatos.Tabla(r, "SELECT CONCAT(H.IdHabilidad,'-',R.IdRel) FROM Habilidades H JOIN HabsEnRel R USING (IdHabilidad) WHERE H.Nombre='Liderar' AND H.PME=1 ORDER BY R.IdRel")))
     End Sub
 
-    <Fact(Skip:="Blocked on issue 14: CargaBase's Shared fields make OleDb objects, which Mono does not implement")>
+    <Fact>
     Public Sub AyudantesDeCargaBaseVinculanHabilidades()
         Dim r = Base()
         Assert.Empty(Dialogos.Cerrar(
