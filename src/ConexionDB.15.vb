@@ -351,7 +351,7 @@ salir:
                 ' CInt(Nothing) is 0. With several courses in the grade, only the first row
                 ' returned is used.
                 dr(2) = CInt(cmd.ExecuteScalar)
-                cmd.CommandText = "SELECT CASE U.Esta WHEN 0 THEN CAST(0 AS BIT) ELSE CAST(1 AS BIT) END FROM (SELECT COUNT(C.IdCurso) AS Esta FROM Grados AS G INNER JOIN Cursos AS C ON G.IdGrado = C.IdGrado INNER JOIN RelAlumCur AS R ON C.IdCurso = R.IdCurso WHERE (R.IdAlumno = @alumno) AND (G.IdGrado = @grado)) U"
+                cmd.CommandText = "SELECT CASE U.Esta WHEN 0 THEN FALSE ELSE TRUE END FROM (SELECT COUNT(C.IdCurso) AS Esta FROM Grados AS G INNER JOIN Cursos AS C ON G.IdGrado = C.IdGrado INNER JOIN RelAlumCur AS R ON C.IdCurso = R.IdCurso WHERE (R.IdAlumno = @alumno) AND (G.IdGrado = @grado)) U"
                 ' A count of 0 maps to False and any positive count to True.
                 dr(3) = CBool(cmd.ExecuteScalar)
                 cn.Close()

@@ -378,7 +378,8 @@ Partial Public Class ConexionDB
         End Try
     End Sub
     ''' <summary>
-    ''' Returns -1 when Funciones.verRut rejects the rut and -2 when the email already belongs to a
+    ''' Returns the new IdAlumno (the existing one when the rut is already stored), 0 when a step
+    ''' fails, -1 when Funciones.verRut rejects the rut and -2 when the email already belongs to a
     ''' different rut in the master database. Each insert below commits on its own, so a failure
     ''' part-way leaves the rows already written.
     ''' </summary>
@@ -468,8 +469,8 @@ Partial Public Class ConexionDB
         cmd.Parameters.AddWithValue("@rut", rut)
         cmd.Parameters.AddWithValue("@nombre", nombre)
         cmd.Parameters.AddWithValue("@mail", email)
-        ' If the local insert fails, the existing student with this rut is looked up and the
-        ' method stops without adding course links or levels.
+        ' If the local insert fails, the existing student with this rut is looked up and returned
+        ' without adding course links or levels.
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
@@ -482,7 +483,7 @@ Partial Public Class ConexionDB
             cn.Open()
             result = cmd.ExecuteScalar
             cn.Close()
-            Exit Function
+            Return result
         End Try
 
         cmd.CommandText = "SELECT MAX(IdAlumno) FROM Alumnos"
@@ -547,7 +548,7 @@ Partial Public Class ConexionDB
                 Exit Function
             End Try
         Next
-        Return result
+        Return idAlumno
     End Function
 
 End Class

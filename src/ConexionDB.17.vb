@@ -20,9 +20,10 @@ Partial Public Class ConexionDB
 
         Try ' Intenta consultar la tabla Profesores del cliente para saber si ya tiene el registro. Si es así, utiliza el id para el resto de operaciones.
             ' cn stays closed between steps, so its connection string can be swapped for the
-            ' school or master base. This lookup runs on whatever string cn already holds; rutacn
-            ' is applied only from the insert onward.
+            ' school or master base.
             cn.Close()
+            cn.ConnectionString = rutacn
+            cmd.Connection = cn
             cmd.CommandText = "SELECT P.IdProfesor FROM Profesores P WHERE P.Rut = @Rut"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@Rut", rut)

@@ -108,10 +108,10 @@ Partial Public Class ConexionDB
         sql += " UNION SELECT DISTINCT RL.Fecha AS f FROM ResultadosLibre RL INNER JOIN PruebasLibre PL ON RL.IdPrueba = PL.IdPrueba " +
                                                 "WHERE RL.IdAlumno = @alumno AND PL.IdRel = @rel AND RL.Fecha >= @fecha"
         sql += " UNION SELECT DISTINCT RP.Fecha AS f FROM ResultadosPSU RP INNER JOIN PruebasPSU PP ON RP.IdPrueba = PP.IdPrueba INNER JOIN DistEnsayosPSU DP ON PP.IdEnsayo = DP.IdEnsayo " +
-                         "WHERE RP.IdAlumno = @alumno AND DP.IdRel = @rel AND 1 IN (SELECT COUNT(U.Conteo) FROM (SELECT DISTINCT A.IdAsignatura AS Conteo FROM DistEnsayosPSU D INNER JOIN RelAsigGrad R ON D.IdRel = R.IdRel INNER JOIN Asignaturas A ON R.IdAsignatura = A.IdAsignatura INNER JOIN PruebasPSU PP ON " +
-                             " D.IdEnsayo = PP.IdEnsayo) U) AND RP.Fecha >= @fecha"
+                         "WHERE RP.IdAlumno = @alumno AND DP.IdRel = @rel AND 1 IN (SELECT COUNT(DISTINCT A.IdAsignatura) FROM DistEnsayosPSU D INNER JOIN RelAsigGrad R ON D.IdRel = R.IdRel INNER JOIN Asignaturas A ON R.IdAsignatura = A.IdAsignatura WHERE " +
+                             " D.IdEnsayo = PP.IdEnsayo) AND RP.Fecha >= @fecha"
         sql += " UNION SELECT DISTINCT RS.Fecha AS f FROM ResultadosSIMCE RS INNER JOIN PruebasSIMCE PS ON RS.IdPrueba = PS.IdPrueba INNER JOIN DistEnsayosSIMCE DS ON PS.IdEnsayo = DS.IdEnsayo " +
-                         "WHERE RS.IdAlumno = @alumno AND DS.IdRel = @rel AND 1 IN (SELECT COUNT(U.Conteo) FROM (SELECT DISTINCT A.IdAsignatura AS Conteo FROM DistEnsayosSIMCE D INNER JOIN RelAsigGrad R ON D.IdRel = R.IdRel INNER JOIN Asignaturas A ON R.IdAsignatura = A.IdAsignatura INNER JOIN PruebasSIMCE PS ON PS.IdEnsayo = D. IdEnsayo) U) AND RS.Fecha >= @fecha)"
+                         "WHERE RS.IdAlumno = @alumno AND DS.IdRel = @rel AND 1 IN (SELECT COUNT(DISTINCT A.IdAsignatura) FROM DistEnsayosSIMCE D INNER JOIN RelAsigGrad R ON D.IdRel = R.IdRel INNER JOIN Asignaturas A ON R.IdAsignatura = A.IdAsignatura WHERE PS.IdEnsayo = D. IdEnsayo) AND RS.Fecha >= @fecha)"
         cmd.CommandText = "Select tabla.f FROM " + sql + " tabla ORDER BY tabla.f"
         da.SelectCommand = cmd
         Try

@@ -463,6 +463,7 @@ Partial Public Class ConexionDB
             Try
                 nombre = cmd.ExecuteScalar.ToString
             Catch ex As Exception
+                If cn.State = ConnectionState.Open Then cn.Close()
                 MessageBox.Show("Error: " & ErrorToString(), "Fallo conexión a la base de datos", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return nombre
             End Try
@@ -535,6 +536,7 @@ Partial Public Class ConexionDB
             Try
                 medicion = cmd.ExecuteScalar.ToString
             Catch ex As Exception
+                If cn.State = ConnectionState.Open Then cn.Close()
                 MessageBox.Show("Error: " & ErrorToString(), "Fallo conexión a la base de datos", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ' This path returns the raw medicion, normally "", not a Roman numeral or "Error".
                 ' A missing test therefore yields "", while an unknown value yields "Error".

@@ -32,6 +32,7 @@ Partial Public Class ConexionDB
                 ' handler and its longer message.
                 id = cmd.ExecuteScalar.ToString
             Catch ex As Exception
+                If cn.State = ConnectionState.Open Then cn.Close()
                 MessageBox.Show("Error: " & ErrorToString(), "Fallo conexión a la base de datos", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return id
             End Try

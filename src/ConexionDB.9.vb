@@ -405,6 +405,7 @@ FINAL:
                 ' An error skips the remaining deletes for this student only; the loop goes on to
                 ' the next student.
                 MsgBox("Se produjo un error al eliminar las correcciones de los alumnos seleccionados. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                cn.Close()
             End Try
         Next
 
