@@ -1,16 +1,15 @@
 ''' <summary>Courses, students (school and master database), their lookup by rut and their levels.</summary>
 Public Class CursosAlumnosTests
     Private Const Master As String = BaseDatos.Sys & "Database=main_db;"
+    Private Const Curso As Integer = 5
     Private Const Rut1 As String = "555000014", Rut2 As String = "555000022"
 
-    ''' <summary>A school database with course 1A (grade 1) holding two subjects; returns it and the ids.</summary>
-    Private Shared Function Escuela(nombre As String, ByRef curso As Integer, ByRef rels As Integer()) As String
+    ''' <summary>A school database with course 1A (IdCurso 5, grade 1) whose grade has subjects IdRel 1 and 2.</summary>
+    Private Shared Function Escuela(nombre As String) As String
         Dim cn = BaseDatos.Nueva(nombre)
         BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (6, 'Lenguaje'), (7, 'Matemática');
             INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 6, 1), (2, 7, 1), (3, 7, 2);
             INSERT INTO Cursos(IdCurso, Nombre, IdGrado) VALUES (5, '1A', 1)")
-        curso = 5
-        rels = {1, 2}
         Return cn
     End Function
 
@@ -62,8 +61,7 @@ Public Class CursosAlumnosTests
     <Fact>
     Public Sub AlumnoSeCreaConCuentaWebSeEditaSeConsultaYSeBorra()
         LimpiarMaster()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_alumnos", curso, rels)
+        Dim cn = Escuela("t_i5_alumnos")
         Dim id, id2 As Long, todos, todosV, delCurso, porGrado As DataTable
         Dim vistos = Dialogos.Cerrar(
             Sub()
@@ -110,8 +108,7 @@ Public Class CursosAlumnosTests
 
     <Fact>
     Public Sub AlumnoConRutInvalidoORepetido()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_rutmalo", curso, rels)
+        Dim cn = Escuela("t_i5_rutmalo")
         Dim malo, primero, repetido As Long
         Assert.Empty(Dialogos.Cerrar(
             Sub()
@@ -127,8 +124,7 @@ Public Class CursosAlumnosTests
 
     <Fact>
     Public Sub HojaLeidaEncuentraAlAlumnoAunSinEl1Inicial()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_hoja", curso, rels)
+        Dim cn = Escuela("t_i5_hoja")
         BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (9, '123456785', 'Eva Lara');
             INSERT INTO RelAlumCur(IdAlumno, IdCurso, IdRel) VALUES (9, 5, 1), (9, 5, 2)")
         Dim curr = New Estructuras.Prueba With {.Tipo = "Curr", .Asig = 2}
@@ -147,8 +143,7 @@ Public Class CursosAlumnosTests
 
     <Fact>
     Public Sub SimulacionDaUnaHojaEnBlancoPorAlumnoConNivelEntre0y1()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_simula", curso, rels)
+        Dim cn = Escuela("t_i5_simula")
         BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (1, '1', 'A'), (2, '2', 'B'), (3, '3', 'C');
             INSERT INTO RelAlumCur(IdAlumno, IdCurso, IdRel) VALUES (1, 5, 1), (2, 5, 1), (3, 5, 1), (3, 5, 2)")
         Dim dt As DataTable
@@ -160,8 +155,7 @@ Public Class CursosAlumnosTests
 
     <Fact>
     Public Sub NivelesDeLogroSeReclasificanYSeLeen()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_niveles", curso, rels)
+        Dim cn = Escuela("t_i5_niveles")
         BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (1, '1', 'A'), (2, '2', 'B'), (3, '3', 'C');
             INSERT INTO RelAlumCur(IdAlumno, IdCurso, IdRel) VALUES (1, 5, 1), (2, 5, 1), (3, 5, 1);
             INSERT INTO NivelAlumno(IdAlumno, IdRel, Niv, Fecha, Prom) VALUES (1, 1, 1, '2024-03-01', 3.5), (2, 1, 1, '2024-03-01', 5),
@@ -191,8 +185,7 @@ Public Class CursosAlumnosTests
 
     <Fact>
     Public Sub NivelSIMCECuentaSoloLasAsignaturasDelEnsayoCorregido()
-        Dim curso As Integer, rels As Integer()
-        Dim cn = Escuela("t_i5_nivsimce", curso, rels)
+        Dim cn = Escuela("t_i5_nivsimce")
         ' ensayo 1 covers one subject of grade 1; ensayo 2 covers both
         BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (1, '1', 'A');
             INSERT INTO RelAlumCur(IdAlumno, IdCurso, IdRel) VALUES (1, 5, 1), (1, 5, 2);
