@@ -166,7 +166,7 @@ Partial Public Class CargaBase
 
                                     mijoin.Range(letra_estado_resumen & i.ToString, letra_estado_resumen & i.ToString).Interior.ColorIndex = 4
                                     mijoin.Range(letra_estado_resumen & i.ToString, letra_estado_resumen & i.ToString).Value = "Resumen creado correctamente"
-                                    errores = ingresado + 1
+                                    ingresado += 1
                                 Else
                                     conocimientonext = False
                                     mijoin.Range(letra_estado_resumen & i.ToString, letra_estado_resumen & i.ToString).Interior.ColorIndex = 3
@@ -360,8 +360,8 @@ Partial Public Class CargaBase
                                                 existe += 1
                                             End If
                                         Else
-                                            mijoin.Range("H" & i.ToString, "H" & i.ToString).Interior.ColorIndex = 6
-                                            mijoin.Range("H" & i.ToString, "H" & i.ToString).Value = "Error comprobando Objetivo de Aprendizaje en relación a Unidad."
+                                            mijoin.Range("G" & i.ToString, "G" & i.ToString).Interior.ColorIndex = 6
+                                            mijoin.Range("G" & i.ToString, "G" & i.ToString).Value = "Error comprobando Objetivo de Aprendizaje en relación a Unidad."
                                             existe += 1
                                         End If
                                     Else

@@ -35,7 +35,7 @@ Partial Public Class CargaBase
         da_ole.SelectCommand = New OleDb.OleDbCommand("SELECT * FROM [Cursos$]", cn_ole)
         cmd.Connection = cn
         'Comando para buscar el inicio del auto_increment
-        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_name = 'Cursos'"
+        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_schema = DATABASE() AND table_name = 'Cursos'"
         ' Se implementa una tabla de "Errores" en Excel con las columnas presentes --------
         cmd_ole.Connection = cn_ole
         ' The shared command may still hold parameters from an earlier call.

@@ -24,6 +24,8 @@ Partial Public Class CargaBase
         data = New DataTable
         data2 = New DataTable
         data3 = New DataTable
+        data4 = New DataTable
+        data5 = New DataTable
         data2_main = New DataTable
         data_main = New DataTable
         data_ole = New DataTable
@@ -98,10 +100,10 @@ Partial Public Class CargaBase
         da3_ole.InsertCommand.Parameters.Add("@Descripcion", OleDbType.Char, 255, "Descripción")
 
         cmd.Connection = cn
-        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_name = 'Alumnos'"
+        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_schema = DATABASE() AND table_name = 'Alumnos'"
 
         cmd_main.Connection = cn_main
-        cmd_main.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_name = 'Alumnos'"
+        cmd_main.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_schema = DATABASE() AND table_name = 'Alumnos'"
 
         cmd_ole.Connection = cn_ole
         cmd_ole.CommandText = "CREATE TABLE [Errores]([Rut] Char(10),[Nombre] Char(200),[Curso] Char(200),[Mail] Char(200),[Descripción] Char(255))"

@@ -83,7 +83,7 @@ Partial Public Class CargaBase
                 End Try
 
                 '--MAIL --
-                Dim mail_str As String = .Range("D" + i.ToString).Value.ToString
+                Dim mail_str As String = .Range("D" + i.ToString).Value & ""
                 If web = True Then
                     If mail_str = "" Then
                         .Range("A" + i.ToString, "Y" + i.ToString).Interior.ColorIndex = 6
@@ -190,7 +190,7 @@ Partial Public Class CargaBase
                         cmd.CommandText = "UPDATE Alumnos SET Correo = @Correo WHERE IdAlumno = @alumno"
                         cmd.Parameters.Clear()
                         cmd.Parameters.AddWithValue("@alumno", existealum)
-                        cmd.Parameters.AddWithValue("@Correo", .Range("D" + i.ToString).Value.ToString())
+                        cmd.Parameters.AddWithValue("@Correo", mail_str)
                         Try
                             cn_main.Open()
                             cmd.ExecuteNonQuery()
@@ -229,7 +229,7 @@ Partial Public Class CargaBase
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@Rut", .Range("A" + i.ToString).Value.ToString())
                 cmd.Parameters.AddWithValue("@Nombre", .Range("B" + i.ToString).Value.ToString())
-                cmd.Parameters.AddWithValue("@Mail", .Range("D" + i.ToString).Value.ToString())
+                cmd.Parameters.AddWithValue("@Mail", mail_str)
 
                 Try
                     cn.Open()
@@ -254,7 +254,7 @@ Partial Public Class CargaBase
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@nombre", .Range("B" + i.ToString).Value.ToString())
                     cmd.Parameters.AddWithValue("@alumno", idAlumno)
-                    cmd.Parameters.AddWithValue("@mail", .Range("D" + i.ToString).Value.ToString())
+                    cmd.Parameters.AddWithValue("@mail", mail_str)
                     Try
                         cn.Open()
                         cmd.ExecuteNonQuery()

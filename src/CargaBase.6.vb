@@ -106,7 +106,7 @@ Partial Public Class CargaBase
         cn_ole.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source='" & rutaexcel & "';Extended Properties='Excel 12.0 Xml;HDR=Yes'"
         da_ole.SelectCommand = New OleDbCommand("SELECT * FROM [Profesores$]", cn_ole)
         cmd.Connection = cn
-        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_name = 'Profesores'"
+        cmd.CommandText = "SELECT `auto_increment` FROM INFORMATION_SCHEMA.TABLES WHERE table_schema = DATABASE() AND table_name = 'Profesores'"
         cmd_ole.Connection = cn_ole
         cmd_ole.CommandText = "CREATE TABLE [Errores]([Nombre] Char(200),[Rut] Char(10),[Correo] Char(100),[Descripción] Char(255))"
         ' The file is opened before anything is written, so an unreadable workbook aborts the

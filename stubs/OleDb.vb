@@ -150,8 +150,9 @@ Public Module OleDb
                 Dim encabezado = If(u Is Nothing, Nothing, ws.Row(u.RangeAddress.FirstAddress.RowNumber))
                 Dim p As Integer = 0
                 For i = 0 To cols.Count - 1
-                    Dim celda = If(encabezado Is Nothing, Nothing, encabezado.CellsUsed().FirstOrDefault(Function(x) String.Equals(x.GetString().Trim(), cols(i), StringComparison.OrdinalIgnoreCase)))
-                    If celda Is Nothing Then Throw Falla("The INSERT INTO statement contains the following unknown field name: '" & cols(i) & "'. Make sure you have typed the name correctly, and try the operation again.")
+                    Dim campo = cols(i)
+                    Dim celda = If(encabezado Is Nothing, Nothing, encabezado.CellsUsed().FirstOrDefault(Function(x) String.Equals(x.GetString().Trim(), campo, StringComparison.OrdinalIgnoreCase)))
+                    If celda Is Nothing Then Throw Falla("The INSERT INTO statement contains the following unknown field name: '" & campo & "'. Make sure you have typed the name correctly, and try the operation again.")
                     Dim t = vals(i).Value
                     Dim v As Object, texto As Boolean = False
                     If t = "?" OrElse t.StartsWith("@") Then
