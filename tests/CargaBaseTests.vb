@@ -299,15 +299,15 @@ Public Class CargaBaseTests
     End Sub
 
     <Fact>
-    Public Sub ImportarConvCargaTablasPSUyPTUPorAnno()
+    Public Sub ImportarConvCargaTablasPSUyPTUPorAnnoTambienDesdeAddEnsayos()
         Dim cn = Colegio("t_i14_conv")
         Dim ruta = Libro("conv", "2020", New Object()() {New Object() {"PC", "PS", "P"}, New Object() {10, 20, 300}, New Object() {11, 21, 310}},
                          "Notas", New Object()() {New Object() {"PC"}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarConv(cn, ruta, 7))
-        vistos.AddRange(Dialogos.Cerrar(Sub() CargaBase.importarConvPTU(cn, ruta, 8)))
-        vistos.AddRange(Dialogos.Cerrar(Sub() CargaBase.importarConvPTU(cn, ruta, 8)))
+        vistos.AddRange(Dialogos.Cerrar(Sub() ConexionDB.addEnsayos(cn, "Ensayo PTU", 0, 0, New ListBox, "PTU", ruta)))
+        vistos.AddRange(Dialogos.Cerrar(Sub() CargaBase.importarConvPTU(cn, ruta, 1)))
         Assert.Equal("7 2020 10 20 300;7 2020 11 21 310", String.Join(";", BaseDatos.Tabla(cn, "SELECT * FROM AnnoPSU ORDER BY PC").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray))))
-        Assert.Equal(2, Cuenta(cn, "SELECT COUNT(*) FROM AnnoPTU WHERE IdEnsayo=8 AND Anno=2020"))
+        Assert.Equal(2, Cuenta(cn, "SELECT COUNT(*) FROM AnnoPTU A JOIN EnsayosPTU E ON E.IdEnsayo=A.IdEnsayo WHERE E.Nombre='Ensayo PTU' AND A.Anno=2020"))
         Assert.Equal("Error de formato: El nombre de la hoja debe ser un número (el año asociado a la tabla). La tabla Notas no será ingresada.", vistos(0))
         Assert.Equal("Tabla ingresada: El año 2020 ya fue ingresado. La tabla 2020 no será ingresada.", vistos(2))
     End Sub
