@@ -334,7 +334,7 @@ Partial Public Class Lectura
             Case 4
                 For j = 0 To 4
                     For i = 1 To 4
-                        If i + 5 * j > CantPreg Then
+                        If i + 5 * j + 1 > CantPreg Then
                             DetectaError = False
                             ErrorInicio = "Ok"
                             Exit For
@@ -366,9 +366,9 @@ Partial Public Class Lectura
         FactorHoja = 1
         ' With fewer questions than the layout holds, tilt is taken from the first and last mark
         ' as atan(dX / dY). For example, X values 100 and 110 with Y values 200 and 1200 give
-        ' atan(-10 / -1000), about 0.01 radians.
+        ' atan(10 / 1000), about 0.01 radians. A single question gives 0.
         If CantPreg < LimPreg Then
-            InclinacionY = System.Math.Atan((MarcaAlternativasX(1) - MarcaAlternativasX(CantPreg)) / (MarcaAlternativasY(1) - MarcaAlternativasY(CantPreg)))
+            InclinacionY = System.Math.Atan2(MarcaAlternativasX(CantPreg) - MarcaAlternativasX(1), MarcaAlternativasY(CantPreg) - MarcaAlternativasY(1))
             Exit Sub
         End If
         Select Case TipoHoja

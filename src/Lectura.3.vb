@@ -373,6 +373,80 @@ Partial Public Class Lectura
         End While
         Return ContestaMult
     End Function
+    ''' <summary>
+    ''' Picks the bubble reader for the layout whose row marks MarcasAlter200 located: 0 EPPS (30
+    ''' rows, a and b), 1 Niño (15 rows), 2 SIMCE (25 rows), 3 Libre (35 rows, a to h) and 4
+    ''' Encuesta200 (35 rows, a to j). Returns one character per question.
+    ''' </summary>
+    Private Shared Function CorrecioneS200(ByVal picture As Bitmap, ByVal CantPreg As Integer, ByVal TipoHoja As Integer) As String
+        Select Case TipoHoja
+            Case 0
+                Return CorreccionAlternativas200EPPS(picture, CantPreg)
+            Case 1
+                Return CorreccionAlternativasNiño200(picture, CantPreg)
+            Case 2
+                Return CorreccionAlternativasSIMCE200(picture, CantPreg)
+            Case 3
+                Return CorreccionAlternativasLibre200(picture, CantPreg)
+            Case 4
+                Return CorreccionAlternativasEncuesta200(picture, CantPreg)
+        End Select
+        Return ""
+    End Function
+    ''' <summary>
+    ''' EPPS inventory: two options per item, read over the 30 row marks of layout 0.
+    ''' </summary>
+    Private Shared Function CorrecioneS200EPPS(ByVal picture As Bitmap, ByVal CantPreg As Integer, ByVal TipoHoja As Integer) As String
+        Return CorreccionAlternativas200EPPS(picture, CantPreg)
+    End Function
+    ''' <summary>
+    ''' TP sheet: 41 rows, each with two questions of five bubbles (a to e). Question r (1 to 41)
+    ''' sits right of left mark r, a to e at 1.25 + 0.5i units as in the other readers. Question
+    ''' 41 + r mirrors it left of right mark r: e at 1.25 units, a at 3.25. Offsets are taken from
+    ''' each mark's right edge and follow the tilt. Same rule as the EPPS reader: blank below 40;
+    ''' when the top two counts are within 10, tones within 50 give "m", else the darkest tone.
+    ''' </summary>
+    Private Shared Function CorreccionAlternativas200TP(ByVal picture As Bitmap) As String
+        Dim Resp As String
+        Dim Fila As Integer
+        Dim Desp As Double
+        Dim PosX(4), PosY(4) As Integer
+        ContestaMult = ""
+        For Col = 1 To 82
+            For i = 0 To 4
+                If Col <= 41 Then
+                    Fila = Col
+                    Desp = (1.25 + 0.5 * i) * Kx * FactorHoja
+                    PosX(i) = CInt(MarcaAlternativasX(Fila) + Desp * Math.Abs(Math.Cos(InclinacionY)))
+                    PosY(i) = CInt(Math.Round(MarcaAlternativasY(Fila) - Desp * Math.Sin(InclinacionY)))
+                Else
+                    Fila = Col - 41
+                    Desp = (3.25 - 0.5 * i) * Kx * FactorHoja
+                    PosX(i) = CInt(MarcaAlternativas2X(Fila) - Desp * Math.Abs(Math.Cos(InclinacionY)))
+                    PosY(i) = CInt(Math.Round(MarcaAlternativas2Y(Fila) + Desp * Math.Sin(InclinacionY)))
+                End If
+                ColorMarca(Col, i + 1) = CalculaColorChico(picture, PosX(i), PosY(i))
+                TonoMarca(Col, i + 1) = CalculaTonoChico(picture, PosX(i), PosY(i))
+            Next
+            Dim ColorMas1 As Integer = CInt(ValorMasAlto(ColorMarca(Col, 1), ColorMarca(Col, 2), ColorMarca(Col, 3), ColorMarca(Col, 4), ColorMarca(Col, 5)))
+            Dim ColorMas2 As Integer = SegundoMasAlto(ColorMarca(Col, 1), ColorMarca(Col, 2), ColorMarca(Col, 3), ColorMarca(Col, 4), ColorMarca(Col, 5))
+            If ColorMas1 < 40 Then
+                Resp = "o"
+            ElseIf ColorMas1 - ColorMas2 >= 10 Then
+                Resp = LetraMasAlta(ColorMarca(Col, 1), ColorMarca(Col, 2), ColorMarca(Col, 3), ColorMarca(Col, 4), ColorMarca(Col, 5))
+            ElseIf SegundoMasBajo(TonoMarca(Col, 1), TonoMarca(Col, 2), TonoMarca(Col, 3), TonoMarca(Col, 4), TonoMarca(Col, 5)) - CInt(ValorMasBajo(TonoMarca(Col, 1), TonoMarca(Col, 2), TonoMarca(Col, 3), TonoMarca(Col, 4), TonoMarca(Col, 5))) < 50 Then
+                Resp = "m"
+            Else
+                Resp = LetraMasBaja(TonoMarca(Col, 1), TonoMarca(Col, 2), TonoMarca(Col, 3), TonoMarca(Col, 4), TonoMarca(Col, 5))
+            End If
+            ' As in the other readers, the chosen bubble (every bubble for "m") is painted red.
+            For i = 0 To 4
+                If Resp = "m" Or Resp = "abcde".Substring(i, 1) Then PintarColorChico(picture, PosX(i), PosY(i))
+            Next
+            ContestaMult += Resp
+        Next
+        Return ContestaMult
+    End Function
 #End Region
 
 End Class

@@ -727,6 +727,47 @@ Partial Public Class Lectura
     End Function
 
     ''' <summary>
+    ''' The ten-option form of LetraMasBaja, returning "a" to "j". A tie for lowest yields the
+    ''' last tied letter, and any NaN argument yields an empty string.
+    ''' </summary>
+    Private Shared Function LetraMasBajaDeDiez(ByVal a As Single, ByVal b As Single, ByVal c As Single, ByVal d As Single, ByVal e As Single, ByVal f As Single, ByVal g As Single, ByVal h As Single, ByVal i As Single, ByVal j As Single) As String
+        Dim letra As String = ""
+
+        If (a <= b And a <= c And a <= d And a <= e And a <= f And a <= g And a <= h And a <= i And a <= j) Then
+            letra = "a"
+        End If
+        If (b <= a And b <= c And b <= d And b <= e And b <= f And b <= g And b <= h And b <= i And b <= j) Then
+            letra = "b"
+        End If
+        If (c <= a And c <= b And c <= d And c <= e And c <= f And c <= g And c <= h And c <= i And c <= j) Then
+            letra = "c"
+        End If
+        If (d <= a And d <= b And d <= c And d <= e And d <= f And d <= g And d <= h And d <= i And d <= j) Then
+            letra = "d"
+        End If
+        If (e <= a And e <= b And e <= c And e <= d And e <= f And e <= g And e <= h And e <= i And e <= j) Then
+            letra = "e"
+        End If
+        If (f <= a And f <= b And f <= c And f <= d And f <= e And f <= g And f <= h And f <= i And f <= j) Then
+            letra = "f"
+        End If
+        If (g <= a And g <= b And g <= c And g <= d And g <= e And g <= f And g <= h And g <= i And g <= j) Then
+            letra = "g"
+        End If
+        If (h <= a And h <= b And h <= c And h <= d And h <= e And h <= f And h <= g And h <= i And h <= j) Then
+            letra = "h"
+        End If
+        If (i <= a And i <= b And i <= c And i <= d And i <= e And i <= f And i <= g And i <= h And i <= j) Then
+            letra = "i"
+        End If
+        If (j <= a And j <= b And j <= c And j <= d And j <= e And j <= f And j <= g And j <= h And j <= i) Then
+            letra = "j"
+        End If
+
+        Return letra
+    End Function
+
+    ''' <summary>
     ''' Returns the letter of the option with the highest reading. The strict &gt; means a tie for
     ''' highest yields an empty string, not a letter: for a = b = 9 and the rest lower, the result
     ''' is "". This differs from LetraMasBaja, where ties pick the last tied letter.

@@ -263,6 +263,7 @@ error1:
         KAjuste = (Derecha2 - Derecha1) * 2.54 / 1700
         Kx = 200 / 2.54
         Kx = Kx * KAjuste
+        FactorHoja = 1
         OrigenY = Superior1
         PintarColorChico(picture, Derecha1, Superior1)
         PintarColorChico(picture, Derecha2, Superior1)
@@ -342,7 +343,7 @@ error1:
         Dim Hubicar As Integer
 
         totMarcasAlter = 41
-        MarcaAlternativasY(1) = EncontrarSuperior200(picture, MarcaRutX(11) - 4, OrigenY + Math.Round((MarcaRutY(11) + InicioRut) * KAjuste), 20) + 8
+        MarcaAlternativasY(1) = EncontrarSuperior200(picture, MarcaRutX(11) - 4, MarcaRutY(11) + Math.Round(InicioRut * KAjuste), 20) + 8
         MarcaAlternativasX(1) = EncontrarDerecha200(picture, MarcaRutX(11) + 4, MarcaAlternativasY(1) - 3 - 8, 15)
             For i = 2 To totMarcasAlter
                 If Not MarcaAlternativasX(i - 1) = -1 And Not MarcaAlternativasY(i - 1) = -1 Then
