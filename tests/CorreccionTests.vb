@@ -1,0 +1,63 @@
+Public Class CorreccionTests
+
+    ''' <summary>
+    ''' A Curr test made by addPruebas: questions 1-3 closed (1: a; 2: b, c half; 3: d), question 4
+    ''' open (PMax 2), all tagged OAE/indicator/skill 1, and two students with a course.
+    ''' </summary>
+    Public Shared Function Preparar(base As String, ByRef pr As Estructuras.Prueba) As String
+        Dim rutacn = BaseDatos.Nueva(base)
+        BaseDatos.Ejecutar(rutacn, "INSERT INTO Grados(Nombre) VALUES ('1A'); INSERT INTO Asignaturas(Nombre) VALUES ('Lenguaje');" &
+            "INSERT INTO RelAsigGrad(IdAsignatura, IdGrado) VALUES (1, 1); INSERT INTO Cursos(Nombre, IdGrado) VALUES ('1A', 1);" &
+            "INSERT INTO Alumnos(Rut, Nombre) VALUES ('111111111', 'Ana'), ('222222222', 'Beto'); INSERT INTO RelAlumCur(IdAlumno, IdCurso, IdRel) VALUES (1, 1, 1), (2, 1, 1);" &
+            "INSERT INTO OAE(Nombre) VALUES ('OA1'); INSERT INTO IndicadoresEvaluacion(Nombre) VALUES ('I1'); INSERT INTO Habilidades(Nombre) VALUES ('H1');" &
+            "INSERT INTO OAH(Nombre) VALUES ('OAH1'); INSERT INTO IndicadorOAH(Nombre) VALUES ('IO1')")
+        Dim pauta As New DataTable
+        For Each l In {"A", "B", "C", "D", "E"}
+            pauta.Columns.Add(l, GetType(Integer))
+        Next
+        pauta.Rows.Add(1, 0, 0, 0, 0)
+        pauta.Rows.Add(0, 2, 1, 0, 0)
+        pauta.Rows.Add(0, 0, 0, 1, 0)
+        pauta.Rows.Add(1, 0, 0, 0, 0)
+        Dim unidades As New DataTable
+        unidades.Columns.Add("Unidad")
+        Dim id = ConexionDB.addPruebas(False, 5, "Curr", rutacn, "Prueba i8", 1, 1, Today, 3, {4}, {New Byte() {7, 8}}, {2}, {0.5D}, 1, 1D, 60, 100, 0, {pauta}, 2024, False, unidades)
+        pr = New Estructuras.Prueba().nueva("Prueba i8", CInt(id), 1, "Curr", 1, 1, 60, 100, 1, 0, 2024, False, 3, prega:=1)
+        Return rutacn
+    End Function
+
+    ''' <summary>Runs addCorr the way the correction form does, with OAE, indicator and skill 1.</summary>
+    Public Shared Function Corregir(rutacn As String, pr As Estructuras.Prueba, rut As String, resp As String, fecha As Date, Optional respuesta As DialogResult = DialogResult.OK) As List(Of String)
+        Dim uno As New DataTable
+        uno.Columns.Add("Id", GetType(Integer))
+        uno.Rows.Add(1)
+        Dim pauta = pr.loadPauta(rutacn)
+        Dim cors(2, 0)() As DataTable
+        cors(0, 0) = Funciones.Correctas(pr.loadPauta(rutacn, 1, "OAE"))
+        cors(1, 0) = Funciones.Correctas(pr.loadPauta(rutacn, 1, "Indicador"))
+        cors(2, 0) = Funciones.Correctas(pr.loadPauta(rutacn, 1, "Habilidad"))
+        Return Dialogos.Cerrar(Sub() ConexionDB.addCorr(rutacn, rut, 1, resp, pr, Funciones.Correctas(pauta), pauta, 4D, 5.5D, fecha, New DataTable, cors, uno, uno, uno), respuesta)
+    End Function
+
+    <Fact>
+    Public Sub AddCorrGuardaResultadoDetalleYNivel()
+        Dim pr As Estructuras.Prueba
+        Dim rutacn = Preparar("t_i8_addcorr", pr)
+        BaseDatos.Ejecutar(rutacn, "INSERT INTO CorrAbtasCurr(IdAlumno, IdPrueba, Pregunta, Puntaje) VALUES (1, " & pr.Id & ", 4, 1.5)")
+        Assert.Empty(Corregir(rutacn, pr, "111111111", "acdx", #3/10/2024#))
+        Dim r = BaseDatos.Tabla(rutacn, "SELECT B, M, O, PPon, PCer, PAb, Nota FROM ResultadosCurr")
+        Assert.Equal({4.5D, 1.5D, 0D, 1D, 2D, 1.5D}, r.Rows(0).ItemArray.Take(6).Select(Function(v) CDec(v)))
+        Assert.Equal(5.1, CDbl(r(0)("Nota")), 2)
+        Dim d = BaseDatos.Tabla(rutacn, "SELECT Tipo, B, T FROM DetalleAlumnoCurr ORDER BY Tipo")
+        Assert.Equal({"1 4.50 6.00", "2 4.50 6.00", "3 4.50 6.00"}, d.AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
+        Assert.Equal("2 5.10", String.Join(" ", BaseDatos.Tabla(rutacn, "SELECT Niv, Prom FROM NivelAlumno WHERE IdAlumno = 1").Rows(0).ItemArray))
+
+        ' A second correction asks first: No keeps the stored one, Yes replaces it.
+        Dim vistos = Corregir(rutacn, pr, "111111111", "bbdo", #3/15/2024#, DialogResult.No)
+        Assert.StartsWith("Duplicado: El alumno Ana, Rut 11111111-1 ya cuenta con una corrección", vistos.Single())
+        Assert.Equal(4.5D, CDec(BaseDatos.Valor(rutacn, "SELECT B FROM ResultadosCurr")))
+        Assert.Single(Corregir(rutacn, pr, "111111111", "bbdo", #3/15/2024#, DialogResult.Yes))
+        Assert.Equal("3.00 1.00 1.00", String.Join(" ", BaseDatos.Tabla(rutacn, "SELECT B, M, O FROM ResultadosCurr").Rows(0).ItemArray))
+        Assert.Equal(3L, CLng(BaseDatos.Valor(rutacn, "SELECT COUNT(*) FROM DetalleAlumnoCurr WHERE B = 3")))
+    End Sub
+End Class
