@@ -242,6 +242,8 @@ Partial Public Class ConexionDB
                 cn.Close()
                 Exit For
             End Try
+            ' As addCorr does, the student's level history is rebuilt from the stored date.
+            If prueba.Tipo <> "PME" And prueba.Tipo <> "PTU" And prueba.Tipo <> "Universitario" Then updateClasCorr(rutacn, c1, c2, CInt(dt_res.AsEnumerable.ElementAtOrDefault(i).Item(0)), prueba.Asig, prueba.Tipo, CDate(dt_res.AsEnumerable.ElementAtOrDefault(i).Item(3)))
         Next
     End Sub
 

@@ -10,7 +10,8 @@ Imports MySql.Data.Types
 Partial Public Class ConexionDB
     ''' <summary>
     ''' Replaces one test's detail rows in DetalleAlumno plus tipo. tipoesh picks which pair of
-    ''' levels is written; any value other than 1 to 4 only deletes.
+    ''' levels is rebuilt (Tipo 3 and 4 for tipoesh 3, Tipo 1 and 2 otherwise); the other pair's
+    ''' rows stay. Any value other than 1 to 4 only deletes.
     ''' </summary>
     Public Shared Sub updateDetalle(ByVal rutacn As String, ByVal prueba As Long, ByVal tipo As String, ByVal tipoesh As Integer, ByVal pr As Estructuras.Prueba)
         ' tipo is concatenated into table names, where a parameter can't stand. Any character
@@ -25,11 +26,12 @@ Partial Public Class ConexionDB
         cmd.CommandTimeout = 999999
         ' The old rows go first, in their own statement with no transaction. If a later step
         ' fails, the method exits with the old rows gone and only the rows inserted so far kept.
-        cmd.CommandText = "DELETE FROM DetalleAlumno" + tipo + " WHERE IdPrueba = @prueba"
+        cmd.CommandText = "DELETE FROM DetalleAlumno" + tipo + " WHERE IdPrueba = @prueba AND Tipo IN (@t, @t + 1)"
         ' The @prueba set here is also used by the two SELECTs below, which don't clear the
         ' parameters, so they depend on it staying in place.
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@prueba", prueba)
+        cmd.Parameters.AddWithValue("@t", If(tipoesh = 3, 3, 1))
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
@@ -103,6 +105,9 @@ Partial Public Class ConexionDB
                         Try
                             ' The connection opens and closes once per row. An error stops the
                             ' whole run, and rows already written stay.
+                            ' loadPauta and loadInfoAbtas may have pointed the shared cn at the institutional
+                            ' database, so the detail rows are written back through rutacn.
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -128,6 +133,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -159,6 +165,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -190,6 +197,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -217,6 +225,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -246,6 +255,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -272,6 +282,7 @@ Partial Public Class ConexionDB
                         cmd.Parameters.AddWithValue("@esh", _rw(0))
                         cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                         Try
+                            cn.ConnectionString = rutacn
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -301,6 +312,7 @@ Partial Public Class ConexionDB
                     cmd.Parameters.AddWithValue("@esh", _rw(0))
                     cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                     Try
+                        cn.ConnectionString = rutacn
                         cn.Open()
                         cmd.ExecuteNonQuery()
                         cn.Close()
@@ -326,6 +338,7 @@ Partial Public Class ConexionDB
                     cmd.Parameters.AddWithValue("@esh", _rw(0))
                     cmd.Parameters.AddWithValue("@total", CDec(tblDist(0)(0)) + CDec(tblDist(0)(1)) + CDec(tblDist(0)(2)))
                     Try
+                        cn.ConnectionString = rutacn
                         cn.Open()
                         cmd.ExecuteNonQuery()
                         cn.Close()

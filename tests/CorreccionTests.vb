@@ -60,4 +60,47 @@ Public Class CorreccionTests
         Assert.Equal("3.00 1.00 1.00", String.Join(" ", BaseDatos.Tabla(rutacn, "SELECT B, M, O FROM ResultadosCurr").Rows(0).ItemArray))
         Assert.Equal(3L, CLng(BaseDatos.Valor(rutacn, "SELECT COUNT(*) FROM DetalleAlumnoCurr WHERE B = 3")))
     End Sub
+
+    <Fact>
+    Public Sub UpdateCorrRecalculaTrasCambiarLaPauta()
+        Dim pr As Estructuras.Prueba
+        Dim rutacn = Preparar("t_i8_updcorr", pr)
+        BaseDatos.Ejecutar(rutacn, "INSERT INTO CorrAbtasCurr(IdAlumno, IdPrueba, Pregunta, Puntaje) VALUES (1, " & pr.Id & ", 4, 1.5)")
+        Corregir(rutacn, pr, "111111111", "acdx", #3/10/2024#)
+        Corregir(rutacn, pr, "222222222", "bbmo", #3/10/2024#)
+        ' Question 1 now takes b instead of a.
+        BaseDatos.Ejecutar(rutacn, "UPDATE RespuestasCurr SET A = 0, B = 1 WHERE Pregunta = 1")
+        Assert.Empty(Dialogos.Cerrar(Sub() pr.updateCorr(rutacn, 4D, 5.5D)))
+        Assert.Equal({"1 3.50 2.50 3.9", "2 3.00 1.00 3.5"}, BaseDatos.Tabla(rutacn, "SELECT IdAlumno, B, M, Nota FROM ResultadosCurr ORDER BY IdAlumno").AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
+        ' The levels follow the new grades: both drop to 1.
+        Assert.Equal({"1 1 3.90", "2 1 3.50"}, BaseDatos.Tabla(rutacn, "SELECT IdAlumno, Niv, Prom FROM NivelAlumno ORDER BY IdAlumno").AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
+
+        ' The detail rows follow too, rebuilt for the whole test.
+        Dim pauta = pr.loadPauta(rutacn)
+        Assert.Empty(Dialogos.Cerrar(Sub() pr.updateejesubhab(rutacn, pr.Id, pauta, pauta)))
+        Assert.Equal({"1 1 3.50", "1 2 3.50", "1 3 3.50", "2 1 3.00", "2 2 3.00", "2 3 3.00"}, BaseDatos.Tabla(rutacn, "SELECT IdAlumno, Tipo, B FROM DetalleAlumnoCurr ORDER BY IdAlumno, Tipo").AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
+
+        ' The Alcalde route re-scores the copy IDP against a key loaded elsewhere.
+        BaseDatos.Ejecutar(rutacn, "UPDATE RespuestasCurr SET A = 1, B = 0 WHERE Pregunta = 1")
+        pr.Conexion = rutacn
+        Assert.Empty(Dialogos.Cerrar(Sub() pr.updateCorrAlcalde(rutacn, 4D, 5.5D, pr.Id, pr.loadPauta(rutacn))))
+        Assert.Equal(4.5D, CDec(BaseDatos.Valor(rutacn, "SELECT B FROM ResultadosCurr WHERE IdAlumno = 1")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDetalleReconstruyeSoloSuParYEnLaBaseLocal()
+        Dim pr As Estructuras.Prueba
+        Dim rutacn = Preparar("t_i8_detalle", pr)
+        Corregir(rutacn, pr, "111111111", "acdo", #3/10/2024#)
+        ' The key and the open questions are read from the institutional copy.
+        pr.Conexion = Preparar("t_i8_detalle_inst", Nothing)
+        pr.IDInstitucional = pr.Id
+        Assert.Empty(Dialogos.Cerrar(Sub() ConexionDB.updateDetalle(rutacn, pr.Id, "Curr", 3, pr)))
+        ' Skills (3) and OAH (4) are rebuilt; the OAE (1) and indicator (2) rows addCorr wrote stay.
+        Assert.Equal({"1 3.00", "2 3.00", "3 3.00", "4 3.00"}, BaseDatos.Tabla(rutacn, "SELECT Tipo, B FROM DetalleAlumnoCurr ORDER BY Tipo").AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
+        Assert.Equal(0L, CLng(BaseDatos.Valor(pr.Conexion, "SELECT COUNT(*) FROM DetalleAlumnoCurr")))
+        ' A table suffix that is not a plain name is refused before anything is deleted.
+        Assert.Equal({"Error: El tipo de prueba no es válido."}, Dialogos.Cerrar(Sub() ConexionDB.updateDetalle(rutacn, pr.Id, "Curr;", 1, pr)))
+        Assert.Equal(4L, CLng(BaseDatos.Valor(rutacn, "SELECT COUNT(*) FROM DetalleAlumnoCurr")))
+    End Sub
 End Class
