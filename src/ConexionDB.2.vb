@@ -32,18 +32,18 @@ Partial Public Class ConexionDB
 
         For f = 0 To img.Rows.Count - 1
             ' Every Rut in img must exist in Alumnos. Indexing the first match throws when the Rut
-            ' is missing.
-            ida = tb.Select("Rut = '" & img(f)("Rut").ToString & "'")(0)("IdAlumno")
+            ' is missing. Ruts are stored without the hyphen.
+            ida = tb.Select("Rut = '" & img(f)("Rut").ToString.Replace("-", "") & "'")(0)("IdAlumno")
             ' Column 2 holds one or more sheet file paths joined by "|". Each path becomes its own
             ' row in HojasAbtas.
             rhoja = img(f)(2).ToString.Split("|")
             For z = 0 To rhoja.Length - 1
                 ext = Path.GetExtension(rhoja(z))
-                ' The sheet is copied under a fixed name, and only the copy is read. temp is
-                ' concatenated directly, so it must end with a path separator.
-                File.Copy(rhoja(z), temp & "hoja" & ext, True)
-                Using archivoOriginal As FileStream = New FileStream(temp & "hoja" & ext, FileMode.Open)
-                    Using archivoZip As FileStream = New FileStream(temp & "hoja.cmp", FileMode.Create)
+                ' The sheet is copied under a fixed name inside the temp folder, and only the copy
+                ' is read.
+                File.Copy(rhoja(z), Path.Combine(temp, "hoja" & ext), True)
+                Using archivoOriginal As FileStream = New FileStream(Path.Combine(temp, "hoja" & ext), FileMode.Open)
+                    Using archivoZip As FileStream = New FileStream(Path.Combine(temp, "hoja.cmp"), FileMode.Create)
                         ' This is raw Deflate with no GZip header, so readers of Hoja must inflate
                         ' it with DeflateStream.
                         Using instanciaZip As DeflateStream = New DeflateStream(archivoZip, CompressionMode.Compress)
@@ -53,7 +53,7 @@ Partial Public Class ConexionDB
                 End Using
                 ' This read must come after the Using blocks close. Disposing the DeflateStream
                 ' writes its final block, and reading earlier would give a truncated file.
-                hojas = File.ReadAllBytes(temp & "hoja.cmp")
+                hojas = File.ReadAllBytes(Path.Combine(temp, "hoja.cmp"))
 
                 ' tipo becomes part of the table name, so it must name an existing HojasAbtas
                 ' table.
@@ -74,8 +74,8 @@ Partial Public Class ConexionDB
                 End Try
                 ' The temp names are reused for every sheet, so the files are removed after each
                 ' insert, even when the insert failed.
-                File.Delete(temp & "hoja.cmp")
-                File.Delete(temp & "hoja" & ext)
+                File.Delete(Path.Combine(temp, "hoja.cmp"))
+                File.Delete(Path.Combine(temp, "hoja" & ext))
             Next
         Next
         Dim pt As Integer
@@ -83,7 +83,7 @@ Partial Public Class ConexionDB
         For a = 0 To puntajes.Rows.Count - 1
             pt = 0
             rpt = 0D
-            ida = tb.Select("Rut = '" & puntajes(a)("Rut").ToString & "'")(0)("IdAlumno")
+            ida = tb.Select("Rut = '" & puntajes(a)("Rut").ToString.Replace("-", "") & "'")(0)("IdAlumno")
             ' The first and last columns are skipped. Every column between them is one question,
             ' named after the column. With 5 columns, columns 1 to 3 become three rows per
             ' student.
