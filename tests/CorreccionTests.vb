@@ -103,4 +103,39 @@ Public Class CorreccionTests
         Assert.Equal({"Error: El tipo de prueba no es válido."}, Dialogos.Cerrar(Sub() ConexionDB.updateDetalle(rutacn, pr.Id, "Curr;", 1, pr)))
         Assert.Equal(4L, CLng(BaseDatos.Valor(rutacn, "SELECT COUNT(*) FROM DetalleAlumnoCurr")))
     End Sub
+
+    <Fact>
+    Public Sub DeleteCorreccionesBorraSoloLosAlumnosSeleccionados()
+        Dim pr As Estructuras.Prueba
+        Dim rutacn = Preparar("t_i8_borrar", pr)
+        Corregir(rutacn, pr, "111111111", "acdo", #3/10/2024#)
+        Corregir(rutacn, pr, "222222222", "bbmo", #3/10/2024#)
+        Dim tablas = {"ResultadosCurr", "DetalleAlumnoCurr", "ComentariosCurr", "CorrAbtasCurr", "HojasAbtasCurr", "AlumnoPruebaOnline"}
+        BaseDatos.Ejecutar(rutacn, String.Format("INSERT INTO ComentariosCurr(IdPrueba, IdAlumno) VALUES ({0}, 1), ({0}, 2); INSERT INTO CorrAbtasCurr(IdAlumno, IdPrueba, Pregunta) VALUES (1, {0}, 4), (2, {0}, 4);" &
+            "INSERT INTO HojasAbtasCurr(IdAlumno, IdPrueba) VALUES (1, {0}), (2, {0}); INSERT INTO PruebaOnline(IdPrueba, TipoPrueba) VALUES ({0}, 'Curr'); INSERT INTO AlumnoPruebaOnline VALUES (1, 1), (1, 2)", pr.Id))
+        Dim data = BaseDatos.Tabla(rutacn, "SELECT IdAlumno FROM ResultadosCurr")
+        Dim grilla As New DataGridView With {.SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AllowUserToAddRows = False}
+        grilla.Columns.Add("IdAlumno", "IdAlumno")
+        grilla.Rows.Add("1")
+        grilla.Rows.Add("2")
+        grilla.ClearSelection()
+        grilla.Rows(0).Selected = True
+        Assert.Empty(Dialogos.Cerrar(Sub() pr.deleteCorrecciones(rutacn, grilla.SelectedRows, data)))
+        For Each t In tablas
+            Assert.Equal(t & " 2", t & " " & String.Join(",", BaseDatos.Tabla(rutacn, "SELECT DISTINCT IdAlumno FROM " & t).AsEnumerable.Select(Function(f) f(0))))
+        Next
+        Assert.Equal(2L, CLng(data.Rows.Cast(Of DataRow).Single()("IdAlumno")))
+    End Sub
+
+    <Fact>
+    Public Sub DetalleRespDaElResultadoDeCadaPregunta()
+        Dim pr As Estructuras.Prueba
+        Dim rutacn = Preparar("t_i8_detresp", pr)
+        Dim filas = Function(r As String) pr.detalleResp(rutacn, r, 1).SelectMany(Function(t) t.AsEnumerable).Select(Function(f) String.Join(" ", f.ItemArray))
+        Assert.Equal({"1 a Buena a -", "2 c P. Buena b c", "3 m Mal marcada d -", "4 x Abierta X X"}, filas("acmx"))
+        ' A question with no right option is annulled, whatever was marked.
+        BaseDatos.Ejecutar(rutacn, "UPDATE RespuestasCurr SET D = 0 WHERE Pregunta = 3")
+        Assert.Equal({"1 b Mala a -", "2 o Omitida b c", "3 d Anulada x -"}, filas("bod"))
+        Assert.Equal(2, pr.detalleResp(rutacn, "bod", 1)(0).Rows.Count)
+    End Sub
 End Class
