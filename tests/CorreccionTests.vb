@@ -138,4 +138,33 @@ Public Class CorreccionTests
         Assert.Equal({"1 b Mala a -", "2 o Omitida b c", "3 d Anulada x -"}, filas("bod"))
         Assert.Equal(2, pr.detalleResp(rutacn, "bod", 1)(0).Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub AddCorrEscribeLasColumnasDeCadaTipo()
+        Dim rutacn = BaseDatos.Nueva("t_i8_tipos")
+        BaseDatos.Ejecutar(rutacn, "INSERT INTO Alumnos(Rut, Nombre) VALUES ('111111111', 'Ana')")
+        Dim pauta As New DataTable
+        For Each c In {"Pregunta", "A", "B", "C", "D", "E"}
+            pauta.Columns.Add(c, GetType(Integer))
+        Next
+        pauta.Rows.Add(1, 1, 0, 0, 0, 0)
+        pauta.Rows.Add(2, 0, 1, 0, 0, 0)
+        ' PSU conversion: raw 0 is 150 (percentile 1), raw 2 is 850 (percentile 99).
+        Dim conv As New DataTable
+        For Each c In {"PC", "PS", "P"}
+            conv.Columns.Add(c, GetType(Integer))
+        Next
+        conv.Rows.Add(0, 150, 1)
+        conv.Rows.Add(2, 850, 99)
+        Dim vacia As New DataTable
+        Dim cors(2, 0)() As DataTable
+        For Each tipo In {"Base", "SIMCE", "PSU"}
+            Dim pr = New Estructuras.Prueba().nueva("P", 1, 1, tipo, 1, 1, 60, 100, 1, 0, 2024, False, 2)
+            Assert.Empty(Dialogos.Cerrar(Sub() ConexionDB.addCorr(rutacn, "111111111", 1, "ao", pr, Funciones.Correctas({pauta}), {pauta}, 4D, 5.5D, #3/10/2024#, conv, cors, vacia, vacia, vacia)))
+        Next
+        Assert.Equal("ao", BaseDatos.Valor(rutacn, "SELECT Respuesta FROM ResultadosBase"))
+        ' SIMCE keeps 149 + 2.15 x 50 % in P; PSU keeps raw 1 and its interpolated score and percentile.
+        Assert.Equal("1.00 1.00 3.5 256", String.Join(" ", BaseDatos.Tabla(rutacn, "SELECT B, O, Nota, P FROM ResultadosSIMCE").Rows(0).ItemArray))
+        Assert.Equal("1.00 3.5 1 500 50", String.Join(" ", BaseDatos.Tabla(rutacn, "SELECT B, Nota, PC, PS, P FROM ResultadosPSU").Rows(0).ItemArray))
+    End Sub
 End Class
