@@ -1484,13 +1484,13 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoUniversitario` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada
+-- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is Decimal (ConexionDB.19.vb:13)
 CREATE TABLE IF NOT EXISTS `PregAbtasCurr` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `Enunciado` LONGBLOB NULL,
   `PMax` DECIMAL(10,2) NOT NULL DEFAULT 0,
-  `Salto` INT NOT NULL DEFAULT 0,
+  `Salto` DECIMAL(10,2) NOT NULL DEFAULT 0,
   `Anulada` TINYINT(1) NOT NULL DEFAULT 0,
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1527,13 +1527,13 @@ CREATE TABLE IF NOT EXISTS `ComentariosCurr` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada
+-- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is Decimal (ConexionDB.19.vb:13)
 CREATE TABLE IF NOT EXISTS `PregAbtasDiag` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `Enunciado` LONGBLOB NULL,
   `PMax` DECIMAL(10,2) NOT NULL DEFAULT 0,
-  `Salto` INT NOT NULL DEFAULT 0,
+  `Salto` DECIMAL(10,2) NOT NULL DEFAULT 0,
   `Anulada` TINYINT(1) NOT NULL DEFAULT 0,
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1570,13 +1570,13 @@ CREATE TABLE IF NOT EXISTS `ComentariosDiag` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada
+-- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is Decimal (ConexionDB.19.vb:13)
 CREATE TABLE IF NOT EXISTS `PregAbtasLibre` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `Enunciado` LONGBLOB NULL,
   `PMax` DECIMAL(10,2) NOT NULL DEFAULT 0,
-  `Salto` INT NOT NULL DEFAULT 0,
+  `Salto` DECIMAL(10,2) NOT NULL DEFAULT 0,
   `Anulada` TINYINT(1) NOT NULL DEFAULT 0,
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
@@ -1613,13 +1613,13 @@ CREATE TABLE IF NOT EXISTS `ComentariosLibre` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada
+-- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is Decimal (ConexionDB.19.vb:13)
 CREATE TABLE IF NOT EXISTS `PregAbtasSIMCE` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `Enunciado` LONGBLOB NULL,
   `PMax` DECIMAL(10,2) NOT NULL DEFAULT 0,
-  `Salto` INT NOT NULL DEFAULT 0,
+  `Salto` DECIMAL(10,2) NOT NULL DEFAULT 0,
   `Anulada` TINYINT(1) NOT NULL DEFAULT 0,
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;

@@ -209,7 +209,7 @@ Partial Public Class ConexionDB
 
             Case "Libre"
                 ' Only Libre has columns F to H. For other types, nalt values of 6 to 8 bind
-                ' parameters their statement never uses.
+                ' parameters their statement never uses. Below 6 alternatives F to H are stored as 0.
                 cmd.CommandText = "INSERT INTO Respuestas" & tipo & "(IdPrueba, Forma, Pregunta, A, B, C, D, E, F, G, H) VALUES (@id, @forma, @preg, @A, @B, @C, @D, @E, @F, @G, @H)"
             Case Else
 
@@ -282,6 +282,11 @@ Partial Public Class ConexionDB
                     cmd.Parameters.AddWithValue("@F", matriz(x - 1)(y - 1)(5))
                     cmd.Parameters.AddWithValue("@G", matriz(x - 1)(y - 1)(6))
                     cmd.Parameters.AddWithValue("@H", matriz(x - 1)(y - 1)(7))
+                End If
+                If nalt < 6 Then
+                    cmd.Parameters.AddWithValue("@F", 0)
+                    cmd.Parameters.AddWithValue("@G", 0)
+                    cmd.Parameters.AddWithValue("@H", 0)
                 End If
                 Try
                     cn.Open()

@@ -11,7 +11,7 @@ Partial Public Class ConexionDB
         If tipo = "Curr" Then
             ' Convert.ToInt32 on a Decimal rounds half to even, so 2.5 gives 2 and 3.5 gives 4.
             prueba = prueba.nueva(maestro(fila)(0), maestro(fila)(2), maestro(fila)(3), tipo, maestro(fila)(4), Convert.ToInt32(CDec(maestro(fila)(5))), maestro(fila)(6), maestro(fila)(7), maestro(fila)(8), maestro(fila)(9), 0, CType(maestro(fila)(10), Boolean), maestro(fila)(11), 0, 0, 0, Nothing, maestro(fila)(12), CType(maestro(fila)(13), Boolean), CType(maestro(fila)(14), Boolean))
-        ElseIf tipo = "Diag" Or tipo = "Universitario" Or tipo = "Libre" Or tipo = "Test" Or tipo = "PME" Then
+        ElseIf tipo = "Diag" Or tipo = "Universitario" Or tipo = "Libre" Or tipo = "Test" Or tipo = "PME" Or tipo = "TP" Or tipo = "Base" Then
             If tipo = "Test" Then
                 ' This layout has no third or ninth value, so each later column sits one position
                 ' to the left.
@@ -31,6 +31,8 @@ Partial Public Class ConexionDB
                 prueba = prueba.nueva(maestro(fila)(0), maestro(fila)(2), maestro(fila)(3), tipo, maestro(fila)(4), Convert.ToInt32(CDec(maestro(fila)(5))), maestro(fila)(6), maestro(fila)(7), maestro(fila)(8), 0, maestro(fila)(9), CType(maestro(fila)(10), Boolean), maestro(fila)(11), 0, 0, 0, Nothing, maestro(fila)(13), CInt(maestro(fila)(14)) <> 0, CInt(maestro(fila)(15)) <> 0)
             End If
         End If
+        ' PregA, the open-question count, is selected last where the test's table has it.
+        If maestro.Columns.Contains("PregA") Then prueba.prega = maestro(fila)("PregA")
 
         Return prueba
     End Function

@@ -1,0 +1,151 @@
+Imports System.Text
+
+''' <summary>Tests (pruebas): list, open, create, answer keys and item classification.</summary>
+Public Class PruebasTests
+    Private Shared ReadOnly Fecha As New Date(2024, 5, 10)
+
+    ''' <summary>A school database with two subjects, three grade pairs, a teacher, a course and one ensayo of each family.</summary>
+    Friend Shared Function Colegio(nombre As String) As String
+        Dim r = BaseDatos.Nueva(nombre)
+        BaseDatos.Ejecutar(r, "INSERT INTO Asignaturas(IdAsignatura,Nombre) VALUES (1,'Lenguaje'),(2,'Matematica');
+            INSERT INTO RelAsigGrad(IdRel,IdAsignatura,IdGrado) VALUES (1,1,1),(2,1,2),(3,2,11);
+            INSERT INTO Profesores(IdProfesor,Nombre,Rut) VALUES (1,'Ana','111');
+            INSERT INTO Cursos(IdCurso,Nombre,IdGrado) VALUES (1,'8A',2);
+            INSERT INTO EnsayosSIMCE(IdEnsayo,Nombre,C1,C2) VALUES (1,'SIMCE Len',250,300);
+            INSERT INTO DistEnsayosSIMCE VALUES (1,2);
+            INSERT INTO EnsayosPSU(IdEnsayo,Nombre,NumPreg) VALUES (1,'PSU Mat',80);
+            INSERT INTO DistEnsayosPSU VALUES (1,3);
+            INSERT INTO EnsayosPTU(IdEnsayo,Nombre,NumPreg) VALUES (1,'PTU Mat',80);
+            INSERT INTO EnsayosPME(IdEnsayo,Nombre) VALUES (1,'PME 1');
+            INSERT INTO Ejes(IdEje,Nombre) VALUES (2,'Numeros');
+            INSERT INTO Areas(IdArea,Nombre) VALUES (2,'Fracciones');")
+        Return r
+    End Function
+
+    ''' <summary>Answer key of n questions and nalt alternatives (no question column); question i has alternative i mod nalt right (2).</summary>
+    Friend Shared Function Matriz(n As Integer, nalt As Integer) As DataTable
+        Dim m As New DataTable
+        For k = 1 To nalt
+            m.Columns.Add("C" & k, GetType(Integer))
+        Next
+        For i = 0 To n - 1
+            Dim fila = m.NewRow()
+            For k = 0 To nalt - 1
+                fila(k) = If(k = i Mod nalt, 2, 0)
+            Next
+            m.Rows.Add(fila)
+        Next
+        Return m
+    End Function
+
+    ''' <summary>addPruebas as the creation form calls it: pregc closed questions, open ones at prega.</summary>
+    Friend Shared Function Crear(r As String, tipo As String, nombre As String, rel As Integer, pregc As Integer, Optional prega As Integer() = Nothing, Optional nalt As Integer = 5, Optional unidades As DataTable = Nothing) As Long
+        prega = If(prega, New Integer() {})
+        Dim rtf = prega.Select(Function(p) Encoding.ASCII.GetBytes("{\rtf1 P" & p & "}")).ToArray()
+        Return ConexionDB.addPruebas(False, nalt, tipo, r, nombre, rel, 1, Fecha, pregc, prega, rtf, prega.Select(Function(p) 2).ToArray(),
+                                     prega.Select(Function(p) 0.5D).ToArray(), 1, 2, 60, 100, 0, {Matriz(pregc + prega.Length, nalt)}, 2024, False, unidades, 0, 1, 2)
+    End Function
+
+    Private Shared Function N(r As String, sql As String) As Long
+        Return CLng(BaseDatos.Valor(r, sql))
+    End Function
+
+    <Fact>
+    Public Sub ListarYAbrirPruebas()
+        Dim r = Colegio("t_i7_listar")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,IdProfesor,Fecha,PregC,PregA,Formas,NotaMin,P4,P7,Priv,Institucional) VALUES
+              (1,'Curr abierta',2,1,'2024-03-01',20,2,2,2,60,100,0,0),(2,'Curr privada',2,9,'2024-04-01',10,0,1,2,60,100,1,0);
+            INSERT INTO PruebasPSU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno,PregME) VALUES (5,'PSU 1',1,1,'2024-03-02',1,2,60,100,2024,0);
+            INSERT INTO PruebaOnline(IdPruebaOnline,IdPrueba,TipoPrueba) VALUES (3,1,'Curr'),(4,5,'PSU');
+            INSERT INTO CursoPruebaOnline(IdPruebaOnline,IdCurso,Forma) VALUES (3,1,2);")
+        Dim lista, abierta, online, datos, info As DataTable, oculta As Integer, p As Estructuras.Prueba, ids(2) As Integer
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         lista = ConexionDB.loadPruebas(r, "Curr", 0, False, 1, Nothing, 2)
+                                         oculta = ConexionDB.loadPruebas(r, "Curr", 1, False, 1, Nothing, 2).Rows.Count
+                                         abierta = ConexionDB.loadPrueba(r, "Curr", "1")
+                                         Dim sel As New DataTable
+                                         sel.Columns.Add("Id")
+                                         sel.Rows.Add(1)
+                                         p = ConexionDB.cargarPrueba(r, 0, sel, "Curr")
+                                         online = ConexionDB.loadPruebasOnline(r, "Curr", 1)
+                                         datos = ConexionDB.getDatos(r, 1, "Curr")
+                                         info = ConexionDB.LoadInfoPrueba(r, "PSU", "5")
+                                         ids = {ConexionDB.getidPruebaOnline(1, "Curr", r), ConexionDB.IdPruebaOnlineDePSU(r, 5), ConexionDB.getidPruebaOnline(2, "Curr", r)}
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal({"Curr privada", "Curr abierta"}, lista.AsEnumerable().Select(Function(f) CStr(f("Nombre"))))
+        Assert.Equal(1, oculta)
+        Assert.Equal("Curr abierta", abierta(0)("Nombre"))
+        Assert.Equal(("Curr abierta", 1, 2, 2, 20, 2), (p.Nombre, p.Id, p.Asig, p.Formas, p.pregc, p.prega))
+        Assert.Equal(("8A", 2), (CStr(online(0)("Curso")), CInt(online(0)("Forma"))))
+        Assert.Equal({"Lenguaje", "2", "20", "2", "Ana", "2° Básico"}, datos.Rows(0).ItemArray.Select(Function(v) v.ToString()))
+        Assert.Equal("PSU 1", info(0)("Nombre"))
+        Assert.Equal({3, 4, 0}, ids)
+    End Sub
+
+    <Fact>
+    Public Sub ActivarYDesactivarPruebasYAlumnos()
+        Dim r = Colegio("t_i7_activar")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,Fecha) VALUES (1,'C1',2,'2024-03-01'),(2,'C2',2,'2024-03-02');
+            UPDATE PruebasCurr SET Activo=0 WHERE IdPrueba=2;
+            INSERT INTO Alumnos(IdAlumno,Rut,Nombre) VALUES (7,'124','Luis');")
+        Dim vacia = Function() New DataTable
+        Dim curr, alumnos As DataTable
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         curr = ConexionDB.loadPruebas(r, 0)
+                                         For Each f As DataRow In curr.Rows
+                                             f("Activo") = CInt(f("IdPrueba")) = 2
+                                         Next
+                                         alumnos = BaseDatos.Tabla(r, "SELECT IdAlumno, Activo FROM Alumnos")
+                                         alumnos.Rows(0)("Activo") = False
+                                         ConexionDB.updatePruebas(r, curr, vacia(), vacia(), vacia(), vacia(), vacia(), alumnos, vacia(), vacia(), vacia(), vacia(), vacia(), vacia())
+                                     End Sub)
+        Assert.Equal({"Terminado: Cambios realizados"}, vistos)
+        Assert.Equal("Nota mínima", curr.Columns(4).ColumnName)
+        Assert.Equal("0,1", String.Join(",", BaseDatos.Tabla(r, "SELECT Activo+0 FROM PruebasCurr ORDER BY IdPrueba").AsEnumerable().Select(Function(f) f(0))))
+        Assert.Equal(0L, N(r, "SELECT Activo+0 FROM Alumnos"))
+    End Sub
+
+    <Fact>
+    Public Sub CrearPruebaDeCadaTipo()
+        Dim r = Colegio("t_i7_crear")
+        BaseDatos.Ejecutar(r, "INSERT INTO DistEjesPSU(IdEnsayo,Pregunta,IdEje,IdArea) VALUES (1,1,2,2),(1,2,2,1);
+            INSERT INTO RelTest VALUES (50,3);")
+        Dim unidades As New DataTable
+        unidades.Columns.Add("Unidad")
+        unidades.Rows.Add(4)
+        Dim ids As New Dictionary(Of String, Long)
+        Dim alcalde As Long, rel As Boolean
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         ids("Curr") = Crear(r, "Curr", "Curr 1", 2, 3, {4}, 5, unidades)
+                                         For Each t In {"Diag", "Libre", "Universitario", "Base", "Test", "PME", "TP"}
+                                             ids(t) = Crear(r, t, t & " 1", 1, 3, {4})
+                                         Next
+                                         ids("SIMCE") = Crear(r, "SIMCE", "SIMCE 1", 1, 3, {4})
+                                         ids("PSU") = Crear(r, "PSU", "PSU 1", 1, 80)
+                                         ids("PTU") = Crear(r, "PTU", "PTU 1", 1, 3)
+                                         alcalde = ConexionDB.addPruebasAlcalde(True, 7, 5, "Diag", r, "Diag inst", 1, 1, Fecha, 3, 0, Nothing, Nothing, Nothing, 1, 2, 60, 100, 0, Nothing, 2024, False)
+                                         rel = ConexionDB.addrelTest(r, 50, ids("Test"))
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.True(ids.Values.All(Function(i) i > 0))
+        For Each t In {"Curr", "Diag", "Libre", "SIMCE", "Universitario", "PME", "Test", "TP"}
+            Assert.Equal(4L, N(r, $"SELECT COUNT(*) FROM Respuestas{t} WHERE IdPrueba={ids(t)}"))
+            Assert.Equal(4L, N(r, $"SELECT COUNT(*) FROM EjesHabs{t} WHERE IdPrueba={ids(t)}"))
+        Next
+        For Each t In {"Curr", "Diag", "Libre", "SIMCE"}
+            Assert.Equal("4 2.00 0.50 {\rtf1 P4}", String.Join(" ", BaseDatos.Tabla(r, $"SELECT Pregunta, PMax, Salto, CAST(Enunciado AS CHAR) FROM PregAbtas{t} WHERE IdPrueba={ids(t)}").Rows(0).ItemArray))
+        Next
+        Assert.Equal(2L, N(r, $"SELECT C FROM RespuestasCurr WHERE IdPrueba={ids("Curr")} AND Pregunta=3"))
+        Assert.Equal(4L, N(r, $"SELECT IdUnidad FROM UnidadesPruebasCurr WHERE IdPrueba={ids("Curr")}"))
+        Assert.Equal("1 2", String.Join(" ", BaseDatos.Tabla(r, $"SELECT PregA, Medicion FROM PruebasPME WHERE IdPrueba={ids("PME")}").Rows(0).ItemArray))
+        Assert.Equal(3L, N(r, $"SELECT PregC FROM PruebasBase WHERE IdPrueba={ids("Base")}"))
+        Assert.Equal(80L, N(r, $"SELECT COUNT(*) FROM RespuestasPSU WHERE IdPrueba={ids("PSU")}"))
+        Assert.Equal("1 2 2|2 2 1", String.Join("|", BaseDatos.Tabla(r, $"SELECT Pregunta, IdEje, IdArea FROM EjesHabsPSU WHERE IdPrueba={ids("PSU")}").AsEnumerable().Select(Function(f) String.Join(" ", f.ItemArray))))
+        Assert.Equal(3L, N(r, $"SELECT PregME FROM PruebasPTU WHERE IdPrueba={ids("PTU")}"))
+        Assert.Equal(3L, N(r, $"SELECT COUNT(*) FROM EjesHabsPTU WHERE IdPrueba={ids("PTU")}"))
+        Assert.Equal("7 Diag inst", String.Join(" ", BaseDatos.Tabla(r, $"SELECT Institucional, Nombre FROM PruebasDiag WHERE IdPrueba={alcalde}").Rows(0).ItemArray))
+        Assert.True(rel)
+        Assert.Equal(3L, N(r, $"SELECT IdTipoTest FROM RelTest WHERE IdPrueba={ids("Test")}"))
+    End Sub
+End Class
