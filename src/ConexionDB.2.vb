@@ -481,7 +481,9 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        ' tipo becomes part of the table name. A missing row converts Nothing to False.
+        ' tipo becomes part of the table name; the Mini variants are read from the PSU and PTU
+        ' tables. A missing row converts Nothing to False.
+        tipo = tipo.Replace("Mini", "")
         cmd.CommandText = "SELECT AplicableWeb FROM Pruebas" & tipo & " WHERE IdPrueba=@id "
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", idprueba)
@@ -505,6 +507,7 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
+        tipo = tipo.Replace("Mini", "")
         cmd.CommandText = "SELECT BasePreg FROM Pruebas" & tipo & " WHERE IdPrueba=@id "
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", idprueba)

@@ -34,8 +34,8 @@ Partial Public Class ConexionDB
         ElseIf tipo = "Universitario" Then
             cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS Eje, EH.IdEje, EH.IdArea,A.Nombre FROM EjesHabs" & tipo & " EH, EjesUniversitario E, AreasUniversitario A WHERE E.IdEjes = EH.IdEje AND A.IdArea = EH.IdArea AND EH.IdPrueba = @id ORDER BY Pregunta ASC"
         ElseIf tipo = "PTUMini" Then
-            ' Reads EjesHabsPTUMini but resolves names against the PTU axis and area tables.
-            cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS Eje, EH.IdEje, EH.IdArea,A.Nombre FROM EjesHabs" & tipo & " EH, EjesPTU E, AreasPTU A WHERE E.IdEjes = EH.IdEje AND A.IdArea = EH.IdArea AND EH.IdPrueba = @id ORDER BY Pregunta ASC"
+            ' A Mini PTU keeps its rows in EjesHabsPTU, like every writer maps it.
+            cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS Eje, EH.IdEje, EH.IdArea,A.Nombre FROM EjesHabsPTU EH, EjesPTU E, AreasPTU A WHERE E.IdEjes = EH.IdEje AND A.IdArea = EH.IdArea AND EH.IdPrueba = @id ORDER BY Pregunta ASC"
         Else
             cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS Eje, E.IdEje, A.IdArea,A.Nombre FROM EjesHabs" & tipo & " EH, Ejes E, Areas A WHERE E.IdEje = EH.IdEje AND A.IdArea = EH.IdArea AND EH.IdPrueba = @id ORDER BY Pregunta ASC"
         End If

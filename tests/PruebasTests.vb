@@ -148,4 +148,120 @@ Public Class PruebasTests
         Assert.True(rel)
         Assert.Equal(3L, N(r, $"SELECT IdTipoTest FROM RelTest WHERE IdPrueba={ids("Test")}"))
     End Sub
+    <Fact>
+    Public Sub ArchivosBanderasYParametrosDeUnaPrueba()
+        Dim r = Colegio("t_i7_banderas")
+        Dim pdf = Encoding.ASCII.GetBytes("%PDF-1.4 forma")
+        Dim id As Long, ok(2) As Boolean, nulos(1) As Boolean, web(1) As Boolean, banco As Boolean, med As Integer, roman As String, leido As Byte()
+        Dim existe(2) As Boolean, p As Estructuras.Prueba
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         id = Crear(r, "PME", "PME 1", 1, 2)
+                                         ok = {ConexionDB.addPruebasPDF(id, "PME", pdf, Nothing, Nothing, Nothing, r), ConexionDB.updatePruebasPDF(id, "PME", 2, pdf, r), ConexionDB.updateAplicableWeb(id, "PME", 2, r)}
+                                         nulos = {ConexionDB.pdf_null(id, "PME", 2, r), ConexionDB.pdf_null(id, "PME", 3, r)}
+                                         web = {ConexionDB.aplicableWeb(id, "PME", r), False}
+                                         banco = ConexionDB.desdeBanco(id, "PME", r)
+                                         med = ConexionDB.getMedicion(r, id)
+                                         roman = ConexionDB.Medicion_PME(id, r)
+                                         p = p.nueva("PME 1", id, 1, "PME", 1, 2, 60, 100, 1, 0, 2024, False, 2)
+                                         leido = p.getPDF("PDF2", r)
+                                         existe = {ConexionDB.valida_prueba("PME", "PME 1", 1, r), ConexionDB.valida_prueba("PME", "PME 1", 2, r), ConexionDB.existeNombre(r, "PME", "PME 1")}
+                                         p.Nombre = "PME final"
+                                         p.notamin = 3
+                                         p.updateParam(r)
+                                         ConexionDB.updateAplicableWeb(id, "PME", 1, r)
+                                         web(1) = ConexionDB.aplicableWeb(id, "PME", r)
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal({True, True, True}, ok)
+        Assert.Equal({True, False}, nulos)
+        Assert.Equal({True, False}, web)
+        Assert.False(banco)
+        Assert.Equal((2, "II"), (med, roman))
+        Assert.Equal(pdf, leido)
+        Assert.Equal({True, False, True}, existe)
+        Assert.Equal("PME final 3", String.Join(" ", BaseDatos.Tabla(r, $"SELECT Nombre, NotaMin FROM PruebasPME WHERE IdPrueba={id}").Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub NombreRepetidoNoCreaLaPrueba()
+        Dim r = Colegio("t_i7_repetido")
+        Dim ids(1) As Long
+        Dim vistos = Dialogos.Cerrar(Sub() ids = {Crear(r, "Curr", "Curr 1", 2, 2, Nothing, 5, New DataTable), Crear(r, "Curr", "Curr 1", 2, 2, Nothing, 5, New DataTable)})
+        Assert.Equal({"Error: El nombre de la prueba ya existe. Error: "}, vistos)
+        Assert.Equal(0L, ids(1))
+        Assert.Equal(1L, N(r, "SELECT COUNT(*) FROM PruebasCurr"))
+    End Sub
+
+    <Fact>
+    Public Sub LibreDeCuatroAlternativasGuardaPautaYPreguntaAbierta()
+        Dim r = Colegio("t_i7_libre")
+        Dim id As Long
+        Assert.Empty(Dialogos.Cerrar(Sub() id = Crear(r, "Libre", "Libre 4", 1, 3, {4}, 4)))
+        Assert.Equal("3 0 0 0 2 0 0 0", String.Join(" ", BaseDatos.Tabla(r, $"SELECT Pregunta, A, B, C, D, E, F, H FROM RespuestasLibre WHERE IdPrueba={id} AND Pregunta=4").Rows(0).ItemArray.Skip(1).Prepend(3)))
+        Assert.Equal(4L, N(r, $"SELECT COUNT(*) FROM EjesHabsLibre WHERE IdPrueba={id}"))
+        Assert.Equal(1L, N(r, $"SELECT COUNT(*) FROM PregAbtasLibre WHERE IdPrueba={id}"))
+    End Sub
+
+    <Fact>
+    Public Sub MiniPSUYPTUSeLeenEnSusTablas()
+        Dim r = Colegio("t_i7_mini")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasPTU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno,PregME,AplicableWeb,BasePreg) VALUES (4,'PTU mini',1,1,'2024-01-01',1,2,60,100,2024,30,1,1);
+            INSERT INTO EjesPTU(IdEjes,Nombre,Visible,IdEnsayo) VALUES (5,'Algebra',1,1);
+            INSERT INTO AreasPTU(IdArea,Nombre,Visible,IdEjes) VALUES (6,'Ecuaciones',1,5);
+            INSERT INTO EjesHabsPTU(IdPrueba,Pregunta,IdEje,IdArea) VALUES (4,1,5,6);")
+        Dim flags(1) As Boolean, ejes As DataTable
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         flags = {ConexionDB.aplicableWeb(4, "PTUMini", r), ConexionDB.desdeBanco(4, "PTUMini", r)}
+                                         ejes = ConexionDB.loadEjes(r, 4, "PTUMini")
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal({True, True}, flags)
+        Assert.Equal("1 Algebra 5 6 Ecuaciones", String.Join(" ", ejes.Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub AbrirPruebasTPYBaseDesdeSusTablas()
+        Dim r = Colegio("t_i7_tpbase")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasTP(IdPrueba,Nombre,IDTP_Mod,IdProfesor,Fecha,PregC,PregA,Formas,Institucional) VALUES (3,'TP 1',8,1,'2024-01-01',12,1,2,0);
+            INSERT INTO PruebasBase(IdPrueba,Nombre,IdRel,IdProfesor,Fecha,PregC,NAlt) VALUES (3,'Base 1',2,1,'2024-01-01',15,4);
+            INSERT INTO PruebasPSU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno) VALUES (3,'PSU 3',1,1,'2024-01-01',1,2,60,100,2024);")
+        Dim sel As New DataTable
+        sel.Columns.Add("Id")
+        sel.Rows.Add(3)
+        Dim tp, base As Estructuras.Prueba
+        Assert.Empty(Dialogos.Cerrar(Sub()
+                                         tp = ConexionDB.cargarPrueba(r, 0, sel, "TP")
+                                         base = ConexionDB.cargarPrueba(r, 0, sel, "Base")
+                                     End Sub))
+        Assert.Equal(("TP 1", 8, 2, 12, 1), (tp.Nombre, tp.Asig, tp.Formas, tp.pregc, tp.prega))
+        Assert.Equal(("Base 1", 2, 1, 15), (base.Nombre, base.Asig, base.Formas, base.pregc))
+    End Sub
+
+    <Fact>
+    Public Sub PruebaInstitucionalYSusCopias()
+        Dim manager = Colegio("t_i7_inst_manager")
+        Dim cliente = Colegio("t_i7_inst_cliente")
+        BaseDatos.Ejecutar(manager, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,Fecha,Formas,PregC,Institucional) VALUES (9,'Inst',2,'2024-01-01',1,2,-1);
+            INSERT INTO RespuestasCurr(IdPrueba,Forma,Pregunta,A,B) VALUES (9,1,1,2,0),(9,1,2,0,2);")
+        BaseDatos.Ejecutar(cliente, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,Fecha,Formas,PregC,Institucional) VALUES (4,'Copia',2,'2024-01-01',1,2,9),(5,'Propia',2,'2024-01-01',1,2,0);")
+        Dim p As New Estructuras.Prueba
+        p = p.nueva("Copia", 4, 2, "Curr", 1, 2, 60, 100, 1, 0, 2024, False, 2)
+        Dim inst, es, num, desde As String, enCliente As Long, pauta As DataTable(), borrada As Boolean
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         inst = p.getInstitucional(cliente)
+                                         es = CStr(p.EsInstitucional(cliente))
+                                         num = ConexionDB.numeroInstitucional(5, "Curr", cliente)
+                                         enCliente = ConexionDB.PruebaEnCliente(9, "Curr", cliente)
+                                         desde = ConexionDB.IdPruebasDesdeInstitucional(9, "Curr", cliente)
+                                         p.IDInstitucional = CInt(inst)
+                                         p.Conexion = manager
+                                         pauta = p.loadPauta(cliente)
+                                         borrada = ConexionDB.DelPruebaInstitucional(4, "Curr", cliente)
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal({"9", "9", "0", "4", "4"}, {inst, es, num, CStr(enCliente), desde})
+        Assert.Equal("1 2 0|2 0 2", String.Join("|", pauta(0).AsEnumerable().Select(Function(f) String.Join(" ", f.ItemArray.Take(3)))))
+        Assert.True(borrada)
+        Assert.Equal(0L, N(cliente, "SELECT COUNT(*) FROM PruebasCurr WHERE IdPrueba=4"))
+    End Sub
 End Class
