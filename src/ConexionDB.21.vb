@@ -106,6 +106,8 @@ Partial Public Class ConexionDB
         If tipo = "Curr" Then
             cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS 'TipoTexto', E.IdTipoTexto from EjesHabsCurr EH inner join TipoTexto E on E.IdTipoTexto = EH.IdTipoTexto WHERE EH.IdPrueba = @id ORDER BY Pregunta ASC"
         Else
+            ' Only Curr tests carry this column; the others get an empty table.
+            Return dt
         End If
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)
@@ -129,6 +131,8 @@ Partial Public Class ConexionDB
         If tipo = "Curr" Then
             cmd.CommandText = "SELECT EH.Pregunta, E.Nombre AS 'HabilidadCognitiva', E.IDHabilidadCognitiva from EjesHabsCurr EH inner join HabilidadCognitiva E on E.IDHabilidadCognitiva = EH.IDHabilidadCognitiva WHERE EH.IdPrueba = @id ORDER BY Pregunta ASC"
         Else
+            ' Only Curr tests carry this column; the others get an empty table.
+            Return dt
         End If
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", id)

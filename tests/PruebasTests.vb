@@ -264,4 +264,104 @@ Public Class PruebasTests
         Assert.True(borrada)
         Assert.Equal(0L, N(cliente, "SELECT COUNT(*) FROM PruebasCurr WHERE IdPrueba=4"))
     End Sub
+    ''' <summary>A grid as the editing forms pass it: one row per question, cells as given.</summary>
+    Friend Shared Function Grilla(ParamArray filas As Object()()) As DataGridView
+        Dim g As New DataGridView With {.AllowUserToAddRows = False}
+        For k = 0 To filas(0).Length - 1
+            g.Columns.Add("c" & k, "c" & k)
+        Next
+        For Each f In filas
+            g.Rows.Add(f)
+        Next
+        Return g
+    End Function
+
+    <Fact>
+    Public Sub PautaYClasificacionDeLasPreguntas()
+        Dim r = Colegio("t_i7_pauta")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasDiag(IdPrueba,Nombre,IdRel,IdProfesor,Fecha,PregC,Formas) VALUES (6,'Diag',2,1,'2024-01-01',2,1);
+            INSERT INTO RespuestasDiag(IdPrueba,Forma,Pregunta,A,B) VALUES (6,1,1,2,0),(6,1,2,2,0);
+            INSERT INTO EjesHabsDiag(IdPrueba,Pregunta) VALUES (6,1),(6,2);
+            INSERT INTO Ejes(IdEje,Nombre,Mineduc) VALUES (3,'Lectura',0);
+            INSERT INTO EjesEnRel VALUES (3,2);
+            INSERT INTO Areas(IdArea,Nombre) VALUES (4,'Inferencia');
+            INSERT INTO Habilidades(IdHabilidad,Nombre,Mineduc,PME) VALUES (5,'Analizar',0,1);
+            INSERT INTO HabsEnRel VALUES (5,2);
+            INSERT INTO OAH(IdOAH,Nombre) VALUES (6,'OAH 6');
+            INSERT INTO IndicadorOAH(IdIndicador,Nombre) VALUES (7,'Ind 7');")
+        Dim p As New Estructuras.Prueba
+        p = p.nueva("Diag", 6, 2, "Diag", 1, 2, 60, 100, 1, 0, 2024, False, 2)
+        Dim pauta, porEje As DataTable(), ejes, habs, cbEjes, cbHabs, texto As DataTable
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         p.updatePauta(r, {Grilla({1, 0, 2, 0, 0, 0}, {2, 0, 0, 0, 2, 0})})
+                                         pauta = p.loadPauta(r)
+                                         p.updateEjes(r, Grilla({1, "", 3, 4}, {2, "", 1, 1}))
+                                         p.updateHabs(r, Grilla({1, "", 5, 6, "", "", 7}, {2, "", 5, 6, "", "", 7}))
+                                         porEje = p.loadPauta(r, 3, "Eje")
+                                         ejes = p.loadEjes(r)
+                                         habs = p.loadHabs(r)
+                                         texto = p.loadTipoTexto(r)
+                                         cbEjes = p.loadCbEjes(r)
+                                         cbHabs = p.loadCbHabs(r)
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal("1 0 2 0 0 0|2 0 0 0 2 0", String.Join("|", pauta(0).AsEnumerable().Select(Function(f) String.Join(" ", f.ItemArray))))
+        Assert.Equal(1, porEje(0).Rows.Count)
+        Assert.Equal("1 Lectura 3 4 Inferencia|2 Transversal 1 1 Transversal", String.Join("|", ejes.AsEnumerable().Select(Function(f) String.Join(" ", f.ItemArray))))
+        Assert.Equal("2 Analizar 5 6 OAH 6 7 Ind 7", String.Join(" ", habs.Rows(1).ItemArray.Where(Function(v) Not IsDBNull(v))))
+        Assert.Equal(0, texto.Rows.Count)
+        Assert.Equal("Lectura 3", String.Join(" ", cbEjes.Rows(0).ItemArray))
+        Assert.Equal("Analizar 5", String.Join(" ", cbHabs.Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub ObjetivosTipoTextoYUnidadesDeUnaCurricular()
+        Dim r = Colegio("t_i7_oae")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,IdProfesor,Fecha,PregC,Formas) VALUES (8,'Curr',2,1,'2024-01-01',1,1);
+            INSERT INTO EjesHabsCurr(IdPrueba,Pregunta,IdTipoTexto,IDHabilidadCognitiva) VALUES (8,1,2,3);
+            INSERT INTO OAE(IdOAE,Nombre,Detalle,Mineduc) VALUES (4,'OA 4','Leer',1);
+            INSERT INTO IndicadoresEvaluacion(IdIndicador,Nombre,Detalle) VALUES (5,'IE 5','Identifica');
+            INSERT INTO Unidades(IdUnidad,IdRel,Nombre) VALUES (9,2,'Cuentos');
+            INSERT INTO RelUnidadOAE VALUES (9,4);
+            INSERT INTO UnidadesPruebasCurr VALUES (8,9);
+            INSERT INTO TipoTexto VALUES (2,'Narrativo');
+            INSERT INTO HabilidadCognitiva(IDHabilidadCognitiva,Nombre) VALUES (3,'Recordar');")
+        Dim p As New Estructuras.Prueba
+        p = p.nueva("Curr", 8, 2, "Curr", 1, 2, 60, 100, 1, 0, 2024, False, 1)
+        Dim ejes, texto, cognitiva, cb As DataTable
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         p.Unidades = p.loadUnidades(r)
+                                         p.updateOAE(r, Grilla({1, "", 4, "", "", "", 5}))
+                                         ejes = p.loadEjes(r)
+                                         texto = p.loadTipoTexto(r)
+                                         cognitiva = p.loadHabilidadCognitiva(r)
+                                         cb = p.loadCbEjes(r)
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal("1 OA 4 4 Leer IE 5 Identifica 5", String.Join(" ", ejes.Rows(0).ItemArray))
+        Assert.Equal("1 Narrativo 2", String.Join(" ", texto.Rows(0).ItemArray))
+        Assert.Equal("1 Recordar 3", String.Join(" ", cognitiva.Rows(0).ItemArray))
+        Assert.Equal("OA 4 4", String.Join(" ", cb.Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub ClasificacionTPGuardaObjetivosYCriterios()
+        Dim r = Colegio("t_i7_tp")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasTP(IdPrueba,Nombre,IDTP_Mod,IdProfesor,Fecha,PregC,Formas) VALUES (2,'TP',1,1,'2024-01-01',1,1);
+            INSERT INTO EjesHabsTP(IdPrueba,Pregunta) VALUES (2,1);
+            INSERT INTO TP_OA(IDTP_OA,Clave,Detalle,Tipo) VALUES (3,'OA3','Soldar',1);
+            INSERT INTO TP_AprendizajeEsperado(TP_IDAE,Clave,Detalle) VALUES (4,'AE4','Unir');
+            INSERT INTO `TP_CriteriosEvaluación`(TP_IDCE,Clave,Detalle,TP_IDAE) VALUES (5,'CE5','Limpio',4);")
+        Dim p As New Estructuras.Prueba
+        p = p.nueva("TP", 2, 1, "TP", 1, 2, 60, 100, 1, 0, 2024, False, 1)
+        Dim ejes, habs As DataTable
+        Assert.Empty(Dialogos.Cerrar(Sub()
+                                         p.updateEjesTP(r, Grilla({1, "", 3}))
+                                         p.updateHabs(r, Grilla({1, "", 4, "", 5}))
+                                         ejes = p.loadEjes(r)
+                                         habs = p.loadHabs(r)
+                                     End Sub))
+        Assert.Equal("1 OA3 3 Soldar", String.Join(" ", ejes.Rows(0).ItemArray))
+        Assert.Equal("1 AE4 4 Unir 5 CE5 Limpio", String.Join(" ", habs.Rows(0).ItemArray))
+    End Sub
 End Class
