@@ -220,7 +220,7 @@ Partial Public Class ConexionDB
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        cmd.CommandText = "SELECT D.IdEje,COUNT(D.IdEje) AS Cantidad,E.Nombre FROM DistEjesPTU D,Ejes E WHERE IdEnsayo=@ensayo AND E.IdEje =D.IdEje  GROUP BY D.IdEje ASC"
+        cmd.CommandText = "SELECT D.IdEje,COUNT(D.IdEje) AS Cantidad,E.Nombre FROM DistEjesPTU D,EjesPTU E WHERE D.IdEnsayo=@ensayo AND E.IdEjes =D.IdEje  GROUP BY D.IdEje ASC"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@ensayo", ensayo)
         Try

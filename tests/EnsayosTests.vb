@@ -47,4 +47,90 @@ Public Class EnsayosTests
         Assert.Equal("Matematica 2", Filas(asigPsu))
         Assert.Equal(0L, CLng(BaseDatos.Valor(r, "SELECT COUNT(*) FROM EnsayosPSU WHERE IdEnsayo=1")))
     End Sub
+    <Fact>
+    Public Sub ConversionEjesYLargoDeEnsayosPSUYPTU()
+        Dim r = PruebasTests.Colegio("t_i7_conversion")
+        BaseDatos.Ejecutar(r, "INSERT INTO AnnoPSU VALUES (1,2023,0,150,0),(1,2023,2,850,100),(1,2024,0,200,0);
+            INSERT INTO AnnoPTU VALUES (1,2024,0,100,0),(1,2024,3,1000,100);
+            INSERT INTO PruebasPSU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno,PregME) VALUES (1,'PSU full',1,1,'2024-01-01',1,2,60,100,2023,0),(2,'PSU mini',1,1,'2024-01-01',1,2,60,100,2023,1);
+            INSERT INTO PruebasPTU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno,PregME) VALUES (1,'PTU 1',1,1,'2024-01-01',1,2,60,100,2024,3);
+            INSERT INTO DistEjesPSU VALUES (1,1,1,1),(1,2,1,1);
+            INSERT INTO EjesEnRel VALUES (2,3);
+            INSERT INTO EjesPTU(IdEjes,Nombre,Visible,IdEnsayo) VALUES (7,'Algebra PTU',1,1);
+            INSERT INTO DistEjesPTU VALUES (1,1,7,1),(1,2,7,1);
+            INSERT INTO PreguntasBase(IdPregunta,Nombre,IdRel,NAlt) VALUES (1,'p1',3,5),(2,'p2',3,4);
+            INSERT INTO PreguntaBaseEnTipo(IdPregunta,Curr,Diag,PME) VALUES (1,0,1,0),(2,0,1,0);
+            INSERT INTO RelPreguntaDiag(IdPregunta,IdEje,IdArea,IdHabilidad,IdOAH,IndicadorOAH) VALUES (1,2,1,1,1,1),(2,2,1,1,1,1);")
+        Dim p As New Estructuras.Prueba
+        p = p.nueva("PTU 1", 1, 1, "PTU", 1, 2, 60, 100, 1, 0, 2024, False, 3)
+        Dim anos, anosPtu, conv, convAno, convPtu, ejes, ejesPsu, grupos, gruposPtu, pruebas As DataTable, pregs As Integer, largo As Boolean(), multi As Boolean()
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         ConexionDB.updateEjes(r, 1, PruebasTests.Grilla({1, "", 2, 2}, {2, "", 2, 1}))
+                                         anos = ConexionDB.loadAñoPSU(r, 1)
+                                         anosPtu = ConexionDB.loadAñoPTU(r, 1)
+                                         conv = ConexionDB.loadConvPSU(r, p)
+                                         convAno = ConexionDB.loadConvPSU(r, 1, 2023)
+                                         convPtu = ConexionDB.loadConvPTU(r, 1, 2024)
+                                         ejes = ConexionDB.loadEjes(r, 1)
+                                         ejesPsu = ConexionDB.loadEjesPSU(r, 1)
+                                         grupos = ConexionDB.grupoEjesEnsayo(1, r)
+                                         gruposPtu = ConexionDB.grupoEjesEnsayoPTU(1, r)
+                                         pregs = ConexionDB.pregsConEjesEnsayo(1, 2, r)
+                                         pruebas = ConexionDB.getPruebas(r, 1, "PSU")
+                                         largo = {ConexionDB.PSUEsPSU(r, 1), ConexionDB.PSUEsPSU(r, 2), ConexionDB.PTUEsPTU(r, 1)}
+                                         multi = {ConexionDB.multiAsig(r, 1, "PSU"), ConexionDB.multiAsig(r, p), ConexionDB.multiAsig(r, 1, "Curr")}
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal(("2023|2024", "2024"), (Filas(anos), Filas(anosPtu)))
+        Assert.Equal("0 100 0|3 1000 100", Filas(conv))
+        Assert.Equal("0 150 0|2 850 100", Filas(convAno))
+        Assert.Equal(Filas(conv), Filas(convPtu))
+        Assert.Equal("1 Numeros 2 2|2 Numeros 2 1", Filas(ejes))
+        Assert.Equal(Filas(ejes), Filas(ejesPsu))
+        Assert.Equal("2 2 Numeros", Filas(grupos))
+        Assert.Equal("7 2 Algebra PTU", Filas(gruposPtu))
+        Assert.Equal(1, pregs)
+        Assert.Equal("PSU full 1|PSU mini 2", Filas(pruebas))
+        Assert.Equal({True, False, True}, largo)
+        Assert.Equal({2, 3, 3}, {ConexionDB.CantidadPreguntasPruebaPSU(r, 2), ConexionDB.CantidadPreguntasPruebaPTU(r, 1), ConexionDB.CantidadPreguntasPruebaPTUSegunEnsayo(r, 1)})
+        Assert.Equal({2, 0, 3}, {ConexionDB.CantidadPreguntasEnsayoAnno(r, 2023, 1), ConexionDB.CantidadPreguntasEnsayoAnno(r, 2024, 1), ConexionDB.CantidadPreguntasEnsayoAnnoPTU(r, 2024, 1)})
+        Assert.Equal({True, False, False}, multi)
+    End Sub
+
+    <Fact>
+    Public Sub RelacionesYCortesDeUnSIMCE()
+        Dim r = PruebasTests.Colegio("t_i7_simce")
+        Dim rels As String, anterior As Integer, grados, niveles, cortes As DataTable
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         rels = ConexionDB.idrel_ensayo(1, r)
+                                         anterior = ConexionDB.idrel_anterior(1, 2, r)
+                                         grados = ConexionDB.loadGradosSIMCE(r, rels)
+                                         niveles = ConexionDB.GetNivelesSIMCE(r, 1)
+                                         cortes = ConexionDB.getCorteSIMCE(r, 1)
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal(("2, 1", 1), (rels, anterior))
+        Assert.Equal("1° Básico Lenguaje 1 1|2° Básico Lenguaje 2 2", Filas(grados))
+        Assert.Equal(("250 300", "250 300"), (Filas(niveles), Filas(cortes)))
+    End Sub
+
+    <Fact>
+    Public Sub CortesPMEYPreguntasDeUnaPrueba()
+        Dim r = PruebasTests.Colegio("t_i7_pme")
+        BaseDatos.Ejecutar(r, "INSERT INTO PruebasPME(IdPrueba,Nombre,IdEnsayo,IdRel,Fecha) VALUES (3,'PME',1,2,'2024-01-01');
+            INSERT INTO PregAbtasCurr(IdPrueba,Pregunta) VALUES (3,5);")
+        Dim config As DataTable, corte, idrel As Integer, ensayo As String, abiertas(1) As Boolean
+        Dim vistos = Dialogos.Cerrar(Sub()
+                                         ConexionDB.GuardaConfigPME(r, 1, 40, 60, 80)
+                                         config = ConexionDB.cargarconfiguracionPME(r)
+                                         corte = ConexionDB.getCortePME(r, 1, "corte2")
+                                         ensayo = ConexionDB.GetIdEnsayoPME(r, "3")
+                                         idrel = ConexionDB.idrel_prueba(3, "PME", r)
+                                         abiertas = {ConexionDB.esPreguntaAbierta("Curr", "5", "3", r), ConexionDB.esPreguntaAbierta("Curr", "4", "3", r)}
+                                     End Sub)
+        Assert.Empty(vistos)
+        Assert.Equal("1 PME 1 40 60 80", Filas(config))
+        Assert.Equal((60, "1", 2), (corte, ensayo, idrel))
+        Assert.Equal({True, False}, abiertas)
+    End Sub
 End Class
