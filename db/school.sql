@@ -1703,7 +1703,7 @@ CREATE TABLE IF NOT EXISTS `AlumnoPruebaOnline` (
   `IdAlumno` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.3.vb:32, ConexionProf.vb:695,1170
+-- ConexionDB.3.vb:32, ConexionProf.vb:695,1170; DificultadM gets 2 decimals (ConexionDB.37.vb:266)
 CREATE TABLE IF NOT EXISTS `PreguntasBase` (
   `IdPregunta` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NULL,
@@ -1715,7 +1715,7 @@ CREATE TABLE IF NOT EXISTS `PreguntasBase` (
   `NAlt` INT NULL DEFAULT 5,
   `EnColegio` TINYINT(1) NOT NULL DEFAULT 0,
   `IdRel` BIGINT NULL,
-  `DificultadM` INT NULL DEFAULT 0,
+  `DificultadM` DECIMAL(10,2) NULL DEFAULT 0,
   `IdProfesor` BIGINT NULL,
   `Diag` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
