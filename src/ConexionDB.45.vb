@@ -117,15 +117,16 @@ Partial Public Class ConexionDB
         Return dt
     End Function
 
-    Public Shared Sub addResp(ByVal rutacn As String, ByVal resp As String, ByVal enc As Estructuras.Encuesta, ByVal fecha As Date)
+    Public Shared Sub addResp(ByVal rutacn As String, ByVal resp As String, ByVal enc As Estructuras.Encuesta, ByVal fecha As Date, Optional ByVal grupo As Integer = 0)
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        cmd.CommandText = "INSERT INTO ResultadosEncuesta(IdEncuesta, Respuesta, Fecha) VALUES (@id, @resp, @fecha)"
+        cmd.CommandText = "INSERT INTO ResultadosEncuesta(IdEncuesta, Respuesta, Fecha, Grupo) VALUES (@id, @resp, @fecha, @grupo)"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@id", enc.Id)
         cmd.Parameters.AddWithValue("@resp", resp)
         cmd.Parameters.AddWithValue("@fecha", fecha)
+        cmd.Parameters.AddWithValue("@grupo", grupo)
 
         Try
             cn.Open()
