@@ -271,7 +271,7 @@ ManejoError:
             ErrorInicio = ErrorInicio + "  Grupo y = 2"
             Exit Sub
         End If
-        MarcaRutX(2) = EncontrarDerecha200(picture, MarcaRutX(1) + AnchoLinea / 2, MarcaRutY(1) - 3 - AnchoLinea, 10)
+        MarcaRutX(2) = EncontrarDerecha200(picture, MarcaRutX(1) + AnchoLinea / 2, MarcaRutY(2) - 3 - AnchoLinea, 10)
         If MarcaRutX(2) = -1 Then
             DetectaError = True
             ErrorInicio = ErrorInicio + "  Grupo x = 2"
@@ -281,7 +281,7 @@ ManejoError:
         If MarcaRutY(3) = AnchoLinea - 1 Then
             MarcaRutY(3) = -1
         End If
-        MarcaRutX(3) = EncontrarDerecha200(picture, MarcaRutX(2) + AnchoLinea / 2, MarcaRutY(2) - 3 - AnchoLinea, 10)
+        MarcaRutX(3) = EncontrarDerecha200(picture, MarcaRutX(2) + AnchoLinea / 2, MarcaRutY(3) - 3 - AnchoLinea, 10)
         If MarcaRutX(3) = -1 Then
             MarcaRutY(3) = -1
         End If
@@ -323,7 +323,7 @@ ManejoError:
         End If
 
         ' The first alternatives mark is located from RUT group 2's x position.
-        MarcaAlternativasY(1) = EncontrarSuperior200(picture, MarcaRutX(2) - AnchoLinea / 2, OrigenY + Math.Round((MarcaRutY(2) + InicioRut) * KAjuste), 20) + AnchoLinea
+        MarcaAlternativasY(1) = EncontrarSuperior200(picture, MarcaRutX(2) - AnchoLinea / 2, MarcaRutY(2) + Math.Round(InicioRut * KAjuste), 20) + AnchoLinea
         MarcaAlternativasX(1) = EncontrarDerecha200(picture, MarcaRutX(2) + AnchoLinea / 2, MarcaAlternativasY(1) - 3 - AnchoLinea, 15)
 
         For MarcaActual = 2 To CantMarcas
@@ -397,7 +397,7 @@ ManejoError:
                         Next
                     Else
                         FilaNumber = LetraMasBajaNuevo(TonoMarca, Grupo, 10)
-                        If FilaNumber < 0 Or FilaNumber > 9 Then
+                        If FilaNumber < 0 Or FilaNumber > 10 Then
                             Fila = "X"
                         Else
                             ' Index 1 is the first column, so the digit is the column number minus
@@ -452,7 +452,7 @@ ManejoError:
                         Next
                     Else
                         FilaNumber = LetraMasBajaNuevo(TonoMarca, 3, 10)
-                        If FilaNumber < 0 Or FilaNumber > 9 Then
+                        If FilaNumber < 0 Or FilaNumber > 10 Then
                             Fila = "X"
                         Else
                             Fila = (FilaNumber - 1).ToString
