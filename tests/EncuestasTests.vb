@@ -50,6 +50,18 @@ Public Class EncuestasTests
     End Sub
 
     <Fact>
+    Public Sub ErroresSeAvisanSinEscribir()
+        Dim rutacn = Preparar("t_i12_errores")
+        Dim vistos = Dialogos.Cerrar(Sub() ConexionDB.addEncuesta(rutacn, Nothing, 1, 1, D1, New DataTable, 0, Nothing))
+        Assert.StartsWith("Error: Se produjo un error al crear la encuesta.", Assert.Single(vistos))
+        Assert.Equal(1L, CLng(BaseDatos.Valor(rutacn, "SELECT COUNT(*) FROM Encuestas")))
+        Dim n As Integer = -1, tema As String = Nothing
+        Assert.Single(Dialogos.Cerrar(Sub() n = ConexionDB.GetCantidadOpcionesEncuesta(rutacn, "99")))
+        Assert.Single(Dialogos.Cerrar(Sub() tema = ConexionDB.nombre_tema(99, rutacn)))
+        Assert.Equal((0, ""), (n, tema))
+    End Sub
+
+    <Fact>
     Public Sub TiposDeRespuestaYBancoDePreguntas()
         Dim rutacn = Preparar("t_i12_tipos")
         ConexionDB.addTipo(rutacn, "SiNo", "Sí", "No", "", "", "", 2)
