@@ -121,9 +121,11 @@ Partial Public Class ConexionDB
     ''' Each insSEjePME attaches to the id returned by the insEjePME just before it, so every
     ''' sub-axis must stay directly after its axis.
     ''' </summary>
-    Public Shared Function AgregarEjesPME() As Boolean
-
+    Public Shared Function AgregarEjesPME(ByVal rutacn As String) As Boolean
+        cn.ConnectionString = rutacn
+        cmd.Connection = cn
         Dim idEje As Long = 0
+        Try
         idEje = insEjePME("Número y Operaciones", 57, 62)
         idEje = insEjePME("Patrones y Álgebra", 57, 62)
         idEje = insEjePME("Geometría", 57, 62)
@@ -191,7 +193,11 @@ Partial Public Class ConexionDB
         insHabPME("Extracción de información implícita", 45, 50)
         insHabPME("Reconocimiento de Funciones gramaticales y usos ortográficos", 46, 50)
         insHabPME("Reflexión sobre el contenido", 49, 50)
-
+        Catch ex As Exception
+            cn.Close()
+            Return False
+        End Try
+        Return True
     End Function
 
     ' FUNCION QUE ENTREGA LAS FILAS PARA EL REPORTE SIPPSU ALUMNO

@@ -1152,10 +1152,12 @@ Public Class ConexionProf
         End Try
 
         cmd.CommandText = "SELECT Serie FROM Serie"
+        Dim serie As String = ""
         Try
-            ' Only opens and closes baseprof. If that fails, the import stops before anything is
-            ' written to base.
+            ' Reads the teacher's serie from baseprof. If that fails, the import stops before
+            ' anything is written to base.
             cn.Open()
+            serie = CStr(cmd.ExecuteScalar)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al importar las preguntas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
@@ -1166,6 +1168,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
+            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
             If relpreg.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PreguntasBase(Nombre, IdEje, IdSubeje, IdHabilidad, Dificultad, Corr, NAlt, EnColegio, IdRel, DificultadM, IdProfesor) VALUES (@nombre, @eje, @seje, @hab, @dif, @corr, @nalt, @encol, @rel, @difm, @prof)"
                 cmd.Parameters.Clear()
@@ -1216,7 +1219,7 @@ Public Class ConexionProf
                 ' the only link between the two numbers.
                 cmd.CommandText = "INSERT INTO PreguntasProfesor(Serie, IdPregProf, IdPregunta) VALUES (@serie, @pregprof, @preg)"
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@serie", row("IdProfesor"))
+                cmd.Parameters.AddWithValue("@serie", serie)
                 cmd.Parameters.AddWithValue("@pregprof", row("IdPregunta"))
                 cmd.Parameters.AddWithValue("@preg", id)
                 Try
@@ -1275,6 +1278,8 @@ Public Class ConexionProf
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
             cmd.Parameters.Clear()
+            relgrup.DefaultView.RowFilter = "IdGrupProf = " & row("IdGrupo").ToString
+            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
             ' When the view does not give exactly one row, id keeps whatever it held before,
             ' possibly a value from an earlier import.
             If relgrup.DefaultView.ToTable.Rows.Count = 1 Then id = CLng(relgrup.DefaultView.ToTable()(0)("IdGrupo"))
@@ -1331,9 +1336,22 @@ Public Class ConexionProf
             Exit Sub
         End Try
 
+        cmd.CommandText = "SELECT Serie FROM Serie"
+        Dim serie As String = ""
+        Try
+            cn.Open()
+            serie = CStr(cmd.ExecuteScalar)
+            cn.Close()
+        Catch ex As Exception
+            MsgBox("Se produjo un error al importar los grupos de preguntas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
+            Exit Sub
+        End Try
+
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
+            relgrup.DefaultView.RowFilter = "IdGrupProf = " & row("IdGrupo").ToString
             If relgrup.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO Grupos(Nombre, EnColegio) VALUES (@nombre, @encol)"
                 cmd.Parameters.Clear()
@@ -1364,6 +1382,7 @@ Public Class ConexionProf
 
                 cmd.CommandText = "INSERT INTO GruposProfesor(Serie, IdGrupProf, IdGrupo) VALUES (@serie, @grupprof, @grup)"
                 cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@serie", serie)
                 cmd.Parameters.AddWithValue("@grupprof", row("IdGrupo"))
                 cmd.Parameters.AddWithValue("@grup", id)
                 Try
@@ -1412,6 +1431,7 @@ Public Class ConexionProf
         ' The loop runs over this table's rows even though importaFormas and importaDistPr assign
         ' a new table to data inside it.
         For Each row As DataRow In data.Rows
+            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasCurrBase(Nombre, IdRel, IdProfesor, Fecha, PregC, PregA, Formas, NotaMin, P4, P7, Des, Priv, EnColegio) VALUES (@nombre, @rel, @prof, @fecha, @pregc, @prega, @for, @nmin, @p4, @p7, @des, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1491,6 +1511,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
+            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasPSUBase(Nombre, IdEnsayo, IdProfesor, Fecha, Formas, NotaMin, P4, P7, Anno, PregME, Priv, EnColegio) VALUES (@nombre, @ens, @prof, @fecha, @for, @nmin, @p4, @p7, @año, @pregme, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1564,6 +1585,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
+            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasSIMCEBase(Nombre, IdEnsayo, IdProfesor, Fecha, PregC, PregA, Formas, NotaMin, P4, P7, Priv, EnColegio) VALUES (@nombre, @ens, @prof, @fecha, @pregc, @prega, @for, @nmin, @p4, @p7, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1679,6 +1701,7 @@ Public Class ConexionProf
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@id", pruebanueva)
             cmd.Parameters.AddWithValue("@preg", row("Pregunta"))
+            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
             ' When the view gives no row, preg keeps the value from the previous row.
             If relpreg.DefaultView.ToTable.Rows.Count > 0 Then preg = CLng(relpreg.DefaultView.ToTable()(0)("IdPregunta"))
             cmd.Parameters.AddWithValue("@idpreg", preg)

@@ -61,6 +61,7 @@ Partial Public Class Funciones
     End Function
     Public Shared Sub restauraBase(ByVal rutacn As String, ByVal rtf As String)
         Dim respuesta As MsgBoxResult = MsgBox("Está a punto de reemplazar la base de datos existente. Es recomendable respaldar la base actual antes de reemplazarla, en caso de posible errores. ¿Desea continuar?", MsgBoxStyle.YesNo, "Precaución")
+        If respuesta <> MsgBoxResult.Yes Then Exit Sub
         Dim carpeta As New FolderBrowserDialog
         carpeta.Description = "Seleccione la carpeta de origen de datos"
         carpeta.ShowNewFolderButton = False
