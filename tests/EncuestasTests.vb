@@ -149,9 +149,9 @@ Public Class EncuestasTests
         File.Delete(filtro)
         ' Then Process.Start(file) fails under Mono 6.8 ("Access denied": no xdg-open fallback), after the save.
         Assert.Equal({"Seleccione el destino...: " & todo, "Finalizado: Datos exportados exitosamente."},
-                     Dialogos.Cerrar(Sub() Funciones.ReporteGeneralEncuestaExcel(rutacn, Nothing, Enc), archivo:=todo).Take(2))
+                     Dialogos.Cerrar(Sub() Funciones.ReporteGeneralEncuestaExcel(rutacn, Nothing, Enc), ruta:=todo).Take(2))
         Assert.Equal("Finalizado: Datos exportados exitosamente.",
-                     Dialogos.Cerrar(Sub() Funciones.ReporteGeneralEncuestaFiltroExcel(rutacn, Nothing, Enc, "42", D2), archivo:=filtro)(1))
+                     Dialogos.Cerrar(Sub() Funciones.ReporteGeneralEncuestaFiltroExcel(rutacn, Nothing, Enc, "42", D2), ruta:=filtro)(1))
         Using wb As New XLWorkbook(todo), wf As New XLWorkbook(filtro)
             Dim h = wb.Worksheet("Matriz de Respuestas"), hf = wf.Worksheet("Matriz de Respuestas")
             Assert.Equal("Convivencia: Frecuencia", h.Cell(2, 4).GetString())
