@@ -114,25 +114,25 @@ Partial Public Class ConexionDB
         ' otherwise. Only the first three join DistEnsayos.
         If tipo = "PSU" Then
             If niv.Length = 0 Then
-                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, IdNivel"
+                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso"
             Else
                 cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, RA.IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, RA.IdNivel"
             End If
         ElseIf tipo = "PTU" Then
             If niv.Length = 0 Then
-                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, IdNivel"
+                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso"
             Else
                 cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, RA.IdNivel, AVG(R.PS) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, RA.IdNivel"
             End If
         ElseIf tipo = "SIMCE" Then
             If niv.Length = 0 Then
-                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.P) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, IdNivel"
+                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.P) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso"
             Else
                 cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, RA.IdNivel, AVG(R.P) AS Prom FROM DistEnsayos" & tipo & " D INNER JOIN Pruebas" & tipo & " P ON D.IdEnsayo = P.IdEnsayo INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno AND RA.IdRel = D.IdRel where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, RA.IdNivel"
             End If
         Else
             If niv.Length = 0 Then
-                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.Nota) AS Prom FROM Pruebas" & tipo & " P INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, IdNivel"
+                cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, CAST('0' AS SIGNED) AS IdNivel, AVG(R.Nota) AS Prom FROM Pruebas" & tipo & " P INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso"
             Else
                 cmd.CommandText = "SELECT P.IdPrueba, RA.IdCurso, RA.IdNivel, AVG(R.Nota) AS Prom FROM Pruebas" & tipo & " P INNER JOIN Resultados" & tipo & " R ON P.IdPrueba = R.IdPrueba INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno where " & strF & " GROUP BY P.IdPrueba, RA.IdCurso, RA.IdNivel"
             End If

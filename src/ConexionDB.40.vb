@@ -20,6 +20,7 @@ Partial Public Class ConexionDB
 
         Dim consulta As String = ""
         Dim count As Integer = 0
+        Dim idDBInstitucional As Integer = IdDBAlcalde
 
         For Each prueba As DataRow In pruebas.Rows
             Dim JA As Estructuras.Prueba
@@ -30,6 +31,7 @@ Partial Public Class ConexionDB
 
             If JA.IDInstitucional > 0 Then
                 IdBusqueda = JA.IDInstitucional
+                IdDBAlcalde = idDBInstitucional
             Else
                 IdBusqueda = JA.Id
                 IdDBAlcalde = idDBLocal
@@ -114,7 +116,6 @@ Partial Public Class ConexionDB
             count += 1
         Next
         cmd.CommandText = "SELECT DISTINCT * FROM (" & consulta & ") U ORDER BY U.Tipo, U.ESH"
-        MsgBox("SQL: " & cmd.CommandText, MsgBoxStyle.Critical, "Error")
         da.SelectCommand = cmd
         Try
             da.Fill(CargarESH)

@@ -96,7 +96,7 @@ Partial Public Class ConexionDB
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        If tipo = "PSU" Or tipo = "SIMCE" Then
+        If tipo = "PSU" Or tipo = "PTU" Or tipo = "SIMCE" Then
             If niv1.Length() = 0 Then
                 cmd.CommandText = "SELECT DISTINCT '" & cliente & "' as 'Cliente', A.Nombre, A.IdAlumno " _
                 & "FROM Resultados" & tipo & " R " _
@@ -246,12 +246,12 @@ Partial Public Class ConexionDB
                 al = "SELECT D.IdPrueba, D.IdAlumno, D.B AS Buenas, D.T AS Total " _
                 & "FROM DetalleAlumno" & tipo & " D " _
                 & "INNER JOIN RelAlumCur RA ON D.IdAlumno = RA.IdAlumno " _
-                & "WHERE D.Tipo = 1 AND D.Id in (@id) AND RA.IdCurso = @curso"
+                & "WHERE D.Tipo = 1 AND D.Id in (" & MarcadoresLista("id", idesh) & ") AND RA.IdCurso = @curso"
             Else
                 al = "SELECT D.IdPrueba, D.IdAlumno, D.B AS Buenas, D.T AS Total " _
                 & "FROM DetalleAlumno" & tipo & " D " _
                 & "INNER JOIN RelAlumCur RA ON D.IdAlumno = RA.IdAlumno " _
-                & "WHERE D.Tipo = 1 AND D.Id = (@id) AND RA.IdCurso = @curso AND RA.IdNivel = @nivel"
+                & "WHERE D.Tipo = 1 AND D.Id in (" & MarcadoresLista("id", idesh) & ") AND RA.IdCurso = @curso AND RA.IdNivel = @nivel"
             End If
         End If
 
@@ -260,8 +260,9 @@ Partial Public Class ConexionDB
         If tipoesh < 4 Then
             cmd.Parameters.AddWithValue("@tipo", tipoesh)
         End If
-        ' idesh is bound as a single string value.
+        ' @id carries the single id below 4; from 4 up each listed id gets its own placeholder.
         cmd.Parameters.AddWithValue("@id", idesh)
+        If tipoesh >= 4 Then AgregarLista(cmd, "id", idesh)
         cmd.Parameters.AddWithValue("@curso", curso)
         cmd.Parameters.AddWithValue("@nivel", nivel)
         da.SelectCommand = cmd

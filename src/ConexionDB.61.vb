@@ -410,7 +410,7 @@ Partial Public Class ConexionDB
         Return cant
     End Function
 
-    Public Shared Function RespuestaPreguntaPSU(rutacn As String, IdPrueba As Integer, Pregunta As Integer) As String
+    Public Shared Function RespuestaPreguntaPSU(rutacn As String, IdPrueba As Integer, Pregunta As Integer, Optional Forma As Integer = 1) As String
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         ' If the query finds no row, ExecuteScalar gives Nothing, reading its Length then throws,
@@ -419,7 +419,9 @@ Partial Public Class ConexionDB
         Dim resp As String = -1
         cmd.CommandTimeout = 999999
         ' Declaramos una variable SQL que será empleada para almacenar la sentencia SELECT
-        cmd.CommandText = "select CONCAT(CASE when A =1 then 'A' else '' END, CASE when B =1 then 'B' else '' END, CASE when C =1 then 'C' else '' END, CASE when D =1 then 'D' else '' END, CASE when E =1 then 'E' else '' END) AS RESPUESTA from RespuestasPSU where IdPrueba = " & IdPrueba & " and Pregunta=" & Pregunta
+        cmd.CommandText = "select CONCAT(CASE when A =1 then 'A' else '' END, CASE when B =1 then 'B' else '' END, CASE when C =1 then 'C' else '' END, CASE when D =1 then 'D' else '' END, CASE when E =1 then 'E' else '' END) AS RESPUESTA from RespuestasPSU where IdPrueba = " & IdPrueba & " and Pregunta=" & Pregunta & " and Forma = @forma"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@forma", Forma)
         Try
             cn.Open()
             resp = cmd.ExecuteScalar()

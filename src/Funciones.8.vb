@@ -191,7 +191,7 @@ Partial Public Class Funciones
         End If
     End Sub
 
-    Public Shared Function reportaCurso(tabla As Integer, rutacn As String, pruebas As DataTable, tipo As String, niv1 As String, niv2 As String, niv3 As String, asig As Long, tipoesh As String, id As String, cursos As DataTable) As DataTable
+    Public Shared Function reportaCurso(tabla As Integer, rutacn As String, pruebas As DataTable, tipo As String, niv1 As String, niv2 As String, niv3 As String, asig As Long, tipoesh As Integer, id As String, cursos As DataTable) As DataTable
         Dim dt As DataTable = ConexionDB.getCursos(rutacn, pruebas, tipo, niv1, niv2, niv3, asig)
         Dim dt1 As New DataTable
         dt1 = dt
@@ -226,7 +226,7 @@ Partial Public Class Funciones
         End If
         Return dt
     End Function
-    Public Shared Function reportaCursoAlcalde(tabla As Integer, rutacn As String, pruebas As DataTable, tipo As String, niv1 As String, niv2 As String, niv3 As String, asig As Long, tipoesh As String, id As String, cursos As DataTable, cliente As Long) As DataTable
+    Public Shared Function reportaCursoAlcalde(tabla As Integer, rutacn As String, pruebas As DataTable, tipo As String, niv1 As String, niv2 As String, niv3 As String, asig As Long, tipoesh As Integer, id As String, cursos As DataTable, cliente As Long) As DataTable
         Dim _filter As String = ""
         ' This is the same filter as in reportaCurso, but each course must also belong to cliente,
         ' for example "(IdCurso = '5' AND Cliente= '3')".
