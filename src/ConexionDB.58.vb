@@ -188,7 +188,7 @@ Partial Public Class ConexionDB
         ' The comma joins are inner joins, so a question whose IdOAE or IdIndicador has no match
         ' is left out. GROUP_CONCAT(' ', Pregunta) puts a space before each number and commas
         ' between them, as in " 1, 4, 7". MySQL cuts the text at group_concat_max_len.
-        cmd.CommandText = "Select IdOAE,OAE, GROUP_CONCAT(' ', Pregunta) as Preguntas from (SELECT EH.Pregunta,OAE.Nombre AS OAE, OAE.IdOAE,OAE.Detalle,I.Nombre ,I.Detalle as DetalleI ,I.IdIndicador FROM " + Identificador("EjesHabs" + TipoPrueba) + " EH, OAE,IndicadoresEvaluacion I" + _
+        cmd.CommandText = "Select IdOAE,OAE, GROUP_CONCAT(' ', Pregunta ORDER BY Pregunta) as Preguntas from (SELECT EH.Pregunta,OAE.Nombre AS OAE, OAE.IdOAE,OAE.Detalle,I.Nombre ,I.Detalle as DetalleI ,I.IdIndicador FROM " + Identificador("EjesHabs" + TipoPrueba) + " EH, OAE,IndicadoresEvaluacion I" + _
 " WHERE OAE.IdOAE = EH.IdOAE AND EH.IdIndicador=I.IdIndicador AND EH.IdPrueba = @IdPrueba ORDER BY Pregunta ASC) as A Group by IdOAE order by OAE"
         '  la conexion con la BD en una Instrucciones Try - Catch para capturar errores
         Try

@@ -487,7 +487,7 @@ left join ResultadosPSU as MAT on Rendidos.IdAlumno = MAT.IdAlumno and MAT.IdPru
 left join ResultadosPSU as HIS on Rendidos.IdAlumno = HIS.IdAlumno and HIS.IdPrueba= " & IdHis & "
 left join ResultadosPSU as BIO on Rendidos.IdAlumno = BIO.IdAlumno and BIO.IdPrueba= " & IdBio & "
 left join ResultadosPSU as FIS on Rendidos.IdAlumno = FIS.IdAlumno and FIS.IdPrueba= " & IdFis & "
-left join ResultadosPSU as QUI on Rendidos.IdAlumno = QUI.IdAlumno and QUI.IdPrueba= " & IdQui
+left join ResultadosPSU as QUI on Rendidos.IdAlumno = QUI.IdAlumno and QUI.IdPrueba= " & IdQui & " order by Rendidos.Alumno"
 
         ' The science columns take the first non-NULL score in the order biology, physics,
         ' chemistry and subtract that subject's average. Esp holds its letter. The query expects
