@@ -363,8 +363,6 @@ Partial Public Class ConexionDB
             End If
 
         End If
-        MsgBox(cmd.CommandText, MsgBoxStyle.Critical, "Error")
-
         ' cmd is shared by every call, so parameters from an earlier call would still be attached;
         ' clearing first leaves exactly one @prueba. Only the Area queries reference @prueba. The
         ' other queries put the id straight into the text, and the unused parameter is ignored.

@@ -172,9 +172,9 @@ salir:
             cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM RelAlumCur RA INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("DistEnsayos", tipo) & " D ON D.IdRel = RA.IdRel INNER JOIN RelAsigGrad AG ON RA.IdRel = AG.IdRel AND C.IdGrado = AG.IdGrado  WHERE  D.IdEnsayo = " & asig.ToString
         Else
             If tipo = "Test" Then
-                cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM RelAlumCur RA INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso WHERE RA.IdRel = " & asig.ToString
+                cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM RelAlumCur RA INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN RelAsigGrad AG ON RA.IdRel = AG.IdRel AND C.IdGrado = AG.IdGrado WHERE RA.IdRel = " & asig.ToString
             Else
-                cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM RelAlumCur RA INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso WHERE RA.IdRel = " & asig.ToString
+                cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM RelAlumCur RA INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN RelAsigGrad AG ON RA.IdRel = AG.IdRel AND C.IdGrado = AG.IdGrado WHERE RA.IdRel = " & asig.ToString
             End If
         End If
 

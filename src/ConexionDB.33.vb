@@ -76,7 +76,7 @@ Partial Public Class ConexionDB
             For Each bw As DataRow In temp.Rows
                 ' Each student's counts are added to the axis totals in esh before the axis index
                 ' is checked, scaled by check.
-                dt = Funciones.DistResp(resps, bw(1), bw(0).ToString, pauta, prueba.PtjeAbtasTodas(rutacn, temp(2).ToString), prueba.loadInfoAbtas(rutacn, False))
+                dt = Funciones.DistResp(resps, bw(1), bw(0).ToString, pauta, prueba.PtjeAbtasTodas(rutacn, CLng(bw(2))), prueba.loadInfoAbtas(rutacn, False))
                 row(3) = CInt(row(3)) + check * CInt(dt(0)(0))
                 row(5) = CInt(row(5)) + check * CInt(dt(0)(1))
                 row(7) = CInt(row(7)) + check * CInt(dt(0)(2))

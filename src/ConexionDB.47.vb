@@ -80,7 +80,7 @@ Partial Public Class ConexionDB
             Dim dgv3() As DataTable = prueba.loadPauta(RutaACTUAL, Fila.Item(0), tiporep)
             Dim cor() As DataTable = Funciones.Correctas(dgv3)
             Dim ptje As Integer = 0
-            ptje = Funciones.PuntajeTotal(dgv3, cor, prueba.PtjeAbtas(NombreCliente))
+            ptje = Funciones.PuntajeTotal(dgv3, cor, prueba.PtjeAbtas(If(CambioPrueba, RutaACTUAL, NombreCliente)))
             ' Course totals are scaled by check, so a call with -1 subtracts what a call with 1
             ' added for the same course.
             For Each FilaAbtas As DataRow In InfAlumnosCursos.Rows

@@ -79,7 +79,7 @@ Partial Public Class ConexionDB
             Dim dtCorrectas() As DataTable = Correctas(pauta)
             Dim puntaje As Integer = 0
             ' puntaje is the maximum score for this skill. It divides every percentage below.
-            puntaje = PuntajeTotal(pauta, dtCorrectas, prueba.PtjeAbtas(ruta))
+            puntaje = PuntajeTotal(pauta, dtCorrectas, prueba.PtjeAbtas(If(es, rutaActual, ruta)))
             For Each filaa As DataRow In dt.Rows
                 Dim distribucion As System.Data.DataTable
                 If es Then
@@ -276,14 +276,14 @@ Partial Public Class ConexionDB
     End Function
 
     ''' <summary>
-    ''' Shows a message and returns an empty string when the lookup fails.
+    ''' Shows a message and returns "0" when the lookup fails.
     ''' </summary>
     Public Shared Function EsInstitucional(ByVal id As Long, ByVal Tipo As String, ByVal Ruta As String) As String
         Dim cn As New MySqlConnection
         Dim dr As MySqlDataReader
         Dim cmd As New MySqlCommand
         Dim da As New MySqlDataAdapter
-        Dim str As String = ""
+        Dim str As String = "0"
         cn.ConnectionString = Ruta
         cmd.Connection = cn
         cmd.CommandTimeout = 999999

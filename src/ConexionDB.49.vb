@@ -192,7 +192,7 @@ Partial Public Class ConexionDB
                         If check = 1 Then
                             data2(auxctd + dt.Rows.IndexOf(rws))(0) = rws(3).ToString
 
-                            data2(auxctd + dt.Rows.IndexOf(rws))(25) = Funciones.Puntaje(pauta, cp, CInt(rws(1)), rws(0).ToString, prueba.desc, prueba.PtjeAbtas(rutacn, CLng(rws(2))))
+                            data2(auxctd + dt.Rows.IndexOf(rws))(25) = Funciones.Puntaje(pauta, cp, CInt(rws(1)), rws(0).ToString, prueba.desc, If(inst, PtjeAbtas(cs, CLng(rws(2)), idnp, prueba.Tipo, prueba.prega), prueba.PtjeAbtas(rutacn, CLng(rws(2)))))
                             data2(auxctd + dt.Rows.IndexOf(rws))(26) = Funciones.Rendimiento(CDec(data2(auxctd + dt.Rows.IndexOf(rws))(25)), Funciones.PuntajeTotal(pauta, cp, prueba.PtjeAbtas(rutacn)))
 
                             If prueba.Tipo = "SIMCE" Then

@@ -71,7 +71,7 @@ Partial Public Class ConexionDB
                  " from (" & sqlsecundaria & ") AS A"
         ElseIf cantidad = 4 Then
             If ClasActivo Then
-                If tipo = "PSU" Then
+                If tipo = "PSU" Or tipo = "SIMCE" Then
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _

@@ -243,7 +243,7 @@ Partial Public Class ConexionDB
                 pauta = "Indicador"
             End If
             matriz = prueba.loadPauta(rutacn, CInt(subeje(0).ToString), pauta)
-            dt = Funciones.DistResp(cors(1, subejes.Rows.IndexOf(subeje)), forma, resp, matriz, prueba.PtjeAbtasTodas(rutacn, CLng(idalumno)), prueba.loadInfoAbtas(rutacn, False))
+            dt = Funciones.DistResp(cors(1, subejes.Rows.IndexOf(subeje)), forma, resp, matriz, PtjeAbtasTodas(rutacn, CLng(idalumno), CLng(ID), prueba.Tipo, prueba.prega), prueba.loadInfoAbtas(rutacn, False))
 
             cmd2.CommandText = consult
             cmd2.Parameters.Clear()
@@ -268,7 +268,7 @@ Partial Public Class ConexionDB
         For Each hab As DataRow In habs.Rows
             Dim pautaHab As String = "Habilidad"
             matriz = prueba.loadPauta(rutacn, CInt(hab(0).ToString), pautaHab)
-            dt = Funciones.DistResp(cors(2, habs.Rows.IndexOf(hab)), forma, resp, matriz, prueba.PtjeAbtasTodas(rutacn, CLng(idalumno)), prueba.loadInfoAbtas(rutacn, False))
+            dt = Funciones.DistResp(cors(2, habs.Rows.IndexOf(hab)), forma, resp, matriz, PtjeAbtasTodas(rutacn, CLng(idalumno), CLng(ID), prueba.Tipo, prueba.prega), prueba.loadInfoAbtas(rutacn, False))
 
             cmd2.CommandText = consult
             cmd2.Parameters.Clear()
