@@ -46,7 +46,11 @@ Public Class ReportesTests
             INSERT INTO DistEnsayosSIMCE VALUES (1, 5);
             INSERT INTO PruebasSIMCE (IdPrueba, Nombre, IdEnsayo, Fecha, Institucional) VALUES (1, 'Simce 1', 1, '2024-07-01', 0);
             INSERT INTO ResultadosSIMCE (IdPrueba, IdAlumno, Forma, Respuesta, B, M, O, Nota, P, Fecha) VALUES
-              (1, 1, 1, 'abcd', 4, 0, 0, 7, 364, '2024-07-01'), (1, 2, 1, 'abaa', 2, 2, 0, 3.5, 256, '2024-07-01');")
+              (1, 1, 1, 'abcd', 4, 0, 0, 7, 364, '2024-07-01'), (1, 2, 1, 'abaa', 2, 2, 0, 3.5, 256, '2024-07-01');
+            INSERT INTO EjesUniversitario (IdEjes, Nombre, IdRel) VALUES (2, 'Álgebra U', 5);
+            INSERT INTO AreasUniversitario (IdArea, Nombre, IdEjes) VALUES (2, 'Matrices', 2);
+            INSERT INTO RespuestasUniversitario (IdPrueba, Forma, Pregunta, A) VALUES (1, 1, 1, 1);
+            INSERT INTO EjesHabsUniversitario (IdPrueba, Pregunta, IdEje, IdArea) VALUES (1, 1, 2, 2);")
         Return r
     End Function
 
@@ -306,6 +310,10 @@ Public Class ReportesTests
         Assert.Equal({"Total|2|2|50|Medio", "Medir|0|2|0|Bajo", "Sumar|2|0|100|Alto", "Suma dos cifras|1|0|100|Alto", "Modelar|0|2|0|Bajo", "Resolver|2|0|100|Alto", "Argumentar|2|0|100|Alto"},
                      dgv.Rows.Cast(Of DataGridViewRow)().Where(Function(r) r.DefaultCellStyle.BackColor <> System.Drawing.Color.Gray).
                          Select(Function(r) $"{r.Cells(1).Value}|{CDec(r.Cells(2).Value)}|{CDec(r.Cells(3).Value)}|{CDec(r.Cells(7).Value)}|{r.Cells(8).Value}"))
+
+        ' University tests list each area under its axis of EjesUniversitario.
+        Dim uni = ConexionDB.repAlumInit(Ruta, New Estructuras.Prueba With {.Tipo = "Universitario", .Id = 1, .Formas = 1})
+        Assert.Equal({"Total", "Ejes", "Álgebra U", "Matrices"}, Textos(CType(uni(0), DataTable), "Nombre"))
 
         Dim graf = ConexionDB.getDataGrafCurso(Ruta, 1, 1, "Curr")
         Assert.Equal({"1-2", "2-3", "3-4", "4-5", "5-6", "6-7"}, Textos(graf, "Rango"))
