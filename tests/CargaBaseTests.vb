@@ -343,6 +343,9 @@ Public Class CargaBaseTests
     <Fact>
     Public Sub UpdateDB33333CargaElCurriculoDesdeLaCarpetaCarga()
         Dim cn = BaseDatos.Nueva("t_i14_carga")
+        ' A unit already loaded for the subject and grade is set inactive before the workbook's units come in.
+        BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(Nombre) VALUES ('Filosofia'); INSERT INTO RelAsigGrad(IdAsignatura, IdGrado) SELECT IdAsignatura, 11 FROM Asignaturas WHERE Nombre = 'Filosofia';
+            INSERT INTO Unidades(Nombre, IdRel, Numero, Activo) SELECT 'Vieja', IdRel, 1, 1 FROM RelAsigGrad WHERE IdGrado = 11")
         Dim carga = Path.Combine(Application.StartupPath, "Carga")
         Libro(Path.Combine(carga, "Unidad", "Filosofia 11.xlsx"), "Unidad", CabeceraUnidad.Concat({
             New Object() {1, "Ética", 1, "OA 1", "Argumentar", "IE 1", "Da razones", "Ética", Nothing}}).ToArray())
@@ -357,7 +360,7 @@ Public Class CargaBaseTests
             Directory.Delete(carga, True)
         End Try
         Dim idrel = Cuenta(cn, "SELECT R.IdRel FROM RelAsigGrad R JOIN Asignaturas A ON A.IdAsignatura=R.IdAsignatura WHERE A.Nombre='Filosofia' AND R.IdGrado=11")
-        Assert.Equal("Ética 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT Nombre, Activo+0 FROM Unidades WHERE IdRel=" & idrel).Rows(0).ItemArray))
+        Assert.Equal({"Vieja 0", "Ética 1"}, BaseDatos.Tabla(cn, "SELECT Nombre, Activo+0 FROM Unidades WHERE IdRel=" & idrel & " ORDER BY IdUnidad").AsEnumerable().Select(Function(r) String.Join(" ", r.ItemArray)))
         Assert.Equal(1, Cuenta(cn, "SELECT COUNT(*) FROM OAH WHERE Nombre='OAH 1' AND IdRel=" & idrel))
         Assert.Equal(1, Cuenta(cn, "SELECT COUNT(*) FROM PLAN_Resumen WHERE Proposito='Argumentar' AND IdRel=" & idrel))
         Assert.DoesNotContain(vistos, Function(v) v.Contains("Filosofia"))

@@ -30,8 +30,8 @@ Public Class ConfigTests
     <Fact>
     Public Sub CortesJaldaviaSeGuardanYElModuloSeLeeDeLaMaestra()
         Dim cn = BaseDatos.Nueva("t_i5_jaldavia")
-        BaseDatos.Ejecutar(Master, "DELETE FROM Clientes WHERE Nombre IN ('t_i5_activo', 't_i5_inactivo');
-            INSERT INTO Clientes(Nombre, JaldaviaEduca) VALUES ('t_i5_activo', 1), ('t_i5_inactivo', 0)")
+        BaseDatos.Nueva("main_db", "master.sql")
+        BaseDatos.Ejecutar(Master, "INSERT INTO Clientes(Nombre, JaldaviaEduca) VALUES ('t_i5_activo', 1), ('t_i5_inactivo', 0)")
         Dim activo = CInt(BaseDatos.Valor(Master, "SELECT IdCliente FROM Clientes WHERE Nombre = 't_i5_activo'"))
         Dim inactivo = CInt(BaseDatos.Valor(Master, "SELECT IdCliente FROM Clientes WHERE Nombre = 't_i5_inactivo'"))
         Dim conf As DataTable
@@ -46,6 +46,5 @@ Public Class ConfigTests
         Assert.Equal({"Exito: Cambios guardados exitosamente"}, vistos)
         Dim r = conf.Rows.Cast(Of DataRow).Single()
         Assert.Equal("30|50|70|a|b|c|d|e|f|g|h", String.Join("|", Enumerable.Range(1, 3).Select(Function(i) r("Corte" & i)).Concat(Enumerable.Range(1, 8).Select(Function(i) r("Texto" & i)))))
-        BaseDatos.Ejecutar(Master, "DELETE FROM Clientes WHERE Nombre IN ('t_i5_activo', 't_i5_inactivo')")
     End Sub
 End Class

@@ -23,8 +23,7 @@ Public Class CursosAlumnosTests
     End Function
 
     Private Shared Sub LimpiarMaster()
-        BaseDatos.Ejecutar(Master, "DELETE FROM RelAlumClien WHERE IdAlumno IN (SELECT IdAlumno FROM Alumnos WHERE Rut IN ('" & Rut1 & "', '" & Rut2 & "'));
-            DELETE FROM Alumnos WHERE Rut IN ('" & Rut1 & "', '" & Rut2 & "')")
+        BaseDatos.Nueva("main_db", "master.sql")
     End Sub
 
     <Fact>

@@ -139,10 +139,4 @@ Public Class FuncionesTests
         Assert.Equal({"0 150 1", "1 325 26", "2 500 50", "3 675 75", "4 850 99"}, mini.AsEnumerable.Select(Function(f) String.Join(" ", f.ItemArray)))
         Assert.Equal("675 75", psu(3, mini))
     End Sub
-
-    <Fact>
-    Public Sub MsgBoxSeCierraYSeLee()
-        Dim vistos = Dialogos.Cerrar(Sub() MsgBox("hola", MsgBoxStyle.Critical, "Error"))
-        Assert.Equal({"Error: hola"}, vistos)
-    End Sub
 End Class

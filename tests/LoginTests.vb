@@ -3,10 +3,7 @@ Public Class LoginTests
     Private Const Master As String = "Server=db.example;Database=main_db;Uid=app_user;Pwd='<password>';"
 
     Private Shared Sub Limpiar()
-        BaseDatos.Ejecutar(Master, "DELETE FROM Conteo WHERE IdCliente IN (41, 46) OR IdProfesor IN (4101, 4102); " &
-            "DELETE FROM RelProfClien WHERE IdCliente IN (41, 46) OR IdProfesor IN (4101, 4102); DELETE FROM Clientes WHERE IdCliente IN (41, 46); " &
-            "DELETE FROM Profesores WHERE IdProfesor IN (4101, 4102); DELETE FROM Manager WHERE IdManager = 41; " &
-            "DELETE FROM RelManagerCliente WHERE IdManager = 41; DELETE FROM RelManSubCliente WHERE IdManager = 41")
+        BaseDatos.Nueva("main_db", "master.sql")
     End Sub
 
     Private Shared Function Colegio() As String

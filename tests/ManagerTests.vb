@@ -6,9 +6,7 @@ Public Class ManagerTests
     Private Const Master As String = "Server=db.example;Database=main_db;Uid=app_user;Pwd='<password>';"
 
     Private Shared Sub Limpiar()
-        BaseDatos.Ejecutar(Master, "DELETE FROM Clientes WHERE IdCliente IN (43, 44, 45); DELETE FROM Manager WHERE IdManager = 42; " &
-            "DELETE FROM RelManagerCliente WHERE IdManager = 42; DELETE FROM RelManSubCliente WHERE IdManager = 42; " &
-            "DELETE FROM RelProfClien WHERE IdProfesor IN (4201, 4202, 4203) OR IdCliente IN (43, 44, 45); DELETE FROM Profesores WHERE IdProfesor IN (4201, 4202, 4203)")
+        BaseDatos.Nueva("main_db", "master.sql")
     End Sub
 
     ''' <summary>The manager 42 (rut 333333333) and its clients; each institution's database holds the manager and one teacher.</summary>

@@ -4,8 +4,7 @@ Public Class ProfesoresAsignaturasTests
     Private Const RutP As String = "555000030", RutQ As String = "555000049"
 
     Private Shared Sub LimpiarMaster()
-        BaseDatos.Ejecutar(Master, "DELETE FROM RelProfClien WHERE IdProfesor IN (SELECT IdProfesor FROM Profesores WHERE Rut IN ('" & RutP & "', '" & RutQ & "'));
-            DELETE FROM Profesores WHERE Rut IN ('" & RutP & "', '" & RutQ & "')")
+        BaseDatos.Nueva("main_db", "master.sql")
     End Sub
 
     <Fact>

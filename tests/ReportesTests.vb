@@ -3,8 +3,8 @@
 ''' student's result sheet. One school database (t_i9_reportes): Matemática of 4° básico (IdRel 5),
 ''' courses 4A (Ana level 1, Beto level 2) and 4B (Carla), Curr test 1 (key a b c d; Ana abcd, Beto
 ''' abaa, Carla a---), Curr test 2 a manager test (Institucional -1) with open question 5 worth 2,
-''' SIMCE test 1 of ensayo 1. The manager reports read client 1 (TalnevioDB8, rows 9901-9902) and
-''' repGenESHInitAlcalde reads lectorop_db42 (rows 9901-9902).
+''' SIMCE test 1 of ensayo 1. The manager reports read client 1 (TalnevioDB8, made fresh) and
+''' repGenESHInitAlcalde reads lectorop_db42 (made fresh).
 ''' </summary>
 Public Class ReportesTests
     Private Shared ReadOnly Ruta As String = Preparar()
@@ -233,10 +233,8 @@ Public Class ReportesTests
     <Fact>
     Public Sub LogroDelSostenedorSobreLaCopiaDeUnColegio()
         ' Client 1 (TalnevioDB8) holds the copy 9901 of manager test 2 with Ana 9901 and Beto 9902 in course 9901.
-        BaseDatos.Ejecutar(Cliente1, "DELETE FROM PruebasCurr WHERE IdPrueba = 9901; DELETE FROM ResultadosCurr WHERE IdPrueba = 9901;
-            DELETE FROM CorrAbtasCurr WHERE IdPrueba = 9901; DELETE FROM PregAbtasCurr WHERE IdPrueba = 9901;
-            DELETE FROM Alumnos WHERE IdAlumno IN (9901, 9902); DELETE FROM RelAlumCur WHERE IdCurso = 9901; DELETE FROM Cursos WHERE IdCurso = 9901;
-            INSERT INTO PruebasCurr (IdPrueba, Nombre, IdRel, PregC, PregA, Institucional) VALUES (9901, 'i9 copia', 5, 4, 1, 2);
+        BaseDatos.Nueva("TalnevioDB8")
+        BaseDatos.Ejecutar(Cliente1, "INSERT INTO PruebasCurr (IdPrueba, Nombre, IdRel, PregC, PregA, Institucional) VALUES (9901, 'i9 copia', 5, 4, 1, 2);
             INSERT INTO PregAbtasCurr (IdPrueba, Pregunta, PMax) VALUES (9901, 5, 2);
             INSERT INTO Cursos (IdCurso, Nombre, IdGrado) VALUES (9901, 'i9 4A', 4);
             INSERT INTO Alumnos (IdAlumno, Rut, Nombre) VALUES (9901, '990100011', 'Ana i9'), (9902, '990100022', 'Beto i9');
@@ -272,9 +270,8 @@ Public Class ReportesTests
                      data.AsEnumerable().Select(Function(r) $"{r(0)}|{CDbl(r(25))}|{CDbl(r(26))}|{r(29)}|{r("IdAlumno")}"))
 
         ' The school's own copy read across databases: local answers, institutional catalogue.
-        BaseDatos.Ejecutar(Lectorop, "DELETE FROM RespuestasCurr WHERE IdPrueba = 9901; DELETE FROM EjesHabsCurr WHERE IdPrueba = 9902;
-            DELETE FROM Habilidades WHERE IdHabilidad = 9901;
-            INSERT INTO Habilidades (IdHabilidad, Nombre) VALUES (9901, 'Hab i9');
+        BaseDatos.Nueva("lectorop_db42")
+        BaseDatos.Ejecutar(Lectorop, "INSERT INTO Habilidades (IdHabilidad, Nombre) VALUES (9901, 'Hab i9');
             INSERT INTO RespuestasCurr (IdPrueba, Forma, Pregunta, A, B) VALUES (9901, 1, 1, 1, 0), (9901, 1, 2, 0, 1);
             INSERT INTO EjesHabsCurr (IdPrueba, Pregunta, IdHabilidad) VALUES (9902, 1, 9901), (9902, 2, 9901);")
         Dim inst As New Estructuras.Prueba With {.Tipo = "Curr", .Id = 9901, .IDInstitucional = 9902, .IdDBLocal = 42, .IdDBInstitucional = 42}
