@@ -44,12 +44,14 @@ CREATE TABLE IF NOT EXISTS `RelProfClien` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- CargaBase.4.vb:65 (SELECT * + positional Rows.Add of 5 values at 4.vb:312: IdAlumno, Rut, Correo, Pass, <5th>), CargaBase.12.vb:232,268, ConexionDB.25.vb:235
+-- Correo is unique: ConexionDB.16.vb:399 and CargaBase.5.vb:128 find an existing account by the failed INSERT, CargaBase.4.vb:263 loads it as unique.
 CREATE TABLE IF NOT EXISTS `Alumnos` (
   `IdAlumno` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
   `Correo` VARCHAR(100) NULL,
   `Pass` VARCHAR(100) NULL,
-  `Activo` TINYINT(1) NOT NULL DEFAULT 1
+  `Activo` TINYINT(1) NOT NULL DEFAULT 1,
+  UNIQUE KEY `Correo` (`Correo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- CargaBase.4.vb:71, CargaBase.12.vb:300

@@ -1682,7 +1682,7 @@ CREATE TABLE IF NOT EXISTS `PruebaOnline` (
   `TipoPrueba` VARCHAR(50) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.14.vb:76
+-- ConexionDB.14.vb:76 (keyed per course: DataTable.Load takes the reader's key as the table's)
 CREATE TABLE IF NOT EXISTS `CursoPruebaOnline` (
   `IdPruebaOnline` BIGINT NOT NULL,
   `IdCurso` BIGINT NOT NULL,
@@ -1694,7 +1694,8 @@ CREATE TABLE IF NOT EXISTS `CursoPruebaOnline` (
   `MuestraResultados` TINYINT(1) NOT NULL DEFAULT 0,
   `Liberada` TINYINT(1) NOT NULL DEFAULT 0,
   `Modificada` TINYINT(1) NOT NULL DEFAULT 0,
-  `MuestraContenido` TINYINT(1) NOT NULL DEFAULT 0
+  `MuestraContenido` TINYINT(1) NOT NULL DEFAULT 0,
+  PRIMARY KEY (`IdPruebaOnline`, `IdCurso`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- ConexionDB.9.vb:394
@@ -2122,6 +2123,13 @@ INSERT IGNORE INTO `TP_CriteriosEvaluación` (`TP_IDCE`, `Clave`, `Detalle`, `TP
 
 -- The grade catalogue: nothing inserts Grados; ids 1 to 8 are basic grades and 9 to 12 the
 -- secondary ones (ConexionDB.15.vb:67 picks 9 to 12, ConexionDB.14.vb:190 sets 1 to 12 apart).
-INSERT IGNORE INTO `Grados` (`IdGrado`, `Nombre`) VALUES (1, '1° Básico'), (2, '2° Básico'), (3, '3° Básico'),
-  (4, '4° Básico'), (5, '5° Básico'), (6, '6° Básico'), (7, '7° Básico'), (8, '8° Básico'),
-  (9, '1° Medio'), (10, '2° Medio'), (11, '3° Medio'), (12, '4° Medio');
+-- Names and the subjects below are the ones isDBGradosOK and isDBAsigOK check (ConexionDB.2.vb:193,271);
+-- subject 1 is not checked, its name is a guess after the other id 1 rows.
+INSERT IGNORE INTO `Grados` (`IdGrado`, `Nombre`) VALUES (1, 'Primero Básico'), (2, 'Segundo Básico'), (3, 'Tercero Básico'),
+  (4, 'Cuarto Básico'), (5, 'Quinto Básico'), (6, 'Sexto Básico'), (7, 'Séptimo Básico'), (8, 'Octavo Básico'),
+  (9, 'Primero Medio'), (10, 'Segundo Medio'), (11, 'Tercero Medio'), (12, 'Cuarto Medio');
+
+INSERT IGNORE INTO `Asignaturas` (`IdAsignatura`, `Nombre`) VALUES (1, 'Transversal'), (2, 'Artes Visuales'), (3, 'Ciencias Naturales'),
+  (4, 'Educación Física y Salud'), (5, 'Historia, Geografía y Ciencias Sociales'), (6, 'Lenguaje y Comunicación'), (7, 'Matemática'),
+  (8, 'Música'), (9, 'Orientación'), (10, 'Tecnología'), (11, 'Inglés'), (12, 'Biología'), (13, 'Física'), (14, 'Química'),
+  (15, 'Filosofía y Psicología');

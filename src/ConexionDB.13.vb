@@ -55,12 +55,12 @@ Partial Public Class ConexionDB
                 ' The table name is built from tipo, which is always "Test" in this branch, so
                 ' this reads PruebasTest.
                 mysqlcommand.CommandText = "SELECT P.Nombre, P.Fecha, P.IdPrueba, P.Formas, P.NotaMin, P.P4, P.P7, P.Des, P.Priv, P.PregC,  CASE Institucional WHEN 0 THEN 'NO' ELSE 'SI' END AS 'Institucional' FROM Pruebas" & tipo & " P  WHERE P.Activo = '1'  ORDER BY Fecha DESC"
+            ElseIf tipo = "PTU" Then
+                mysqlcommand.CommandText = "(SELECT P.Nombre, P.Fecha, P.IdPrueba, P.IdEnsayo, P.Formas, P.NotaMin, P.P4, P.P7, P.IdProfesor, P.Anno, P.Priv, P.PregME, E.Nombre AS 'Tipo ensayo',P.NAlt,P.BasePreg,P.AplicableWeb, '0' AS 'IdBase', CASE BasePreg WHEN 0 THEN 'Desde Pauta' ELSE 'Base Preg' END AS 'Origen',CASE AplicableWeb WHEN 0 THEN 'NO' ELSE 'SI' END AS 'Aplicable Web',  CASE Institucional WHEN 0 THEN 'NO' ELSE 'SI' END AS 'Institucional' FROM PruebasPTU P INNER JOIN EnsayosPTU E ON P.IdEnsayo = E.IdEnsayo WHERE P.Activo = '1' )  ORDER BY Fecha DESC"
             Else
                 ' A tipo not matched above is read from PruebasPSU joined to EnsayosPSU, and
                 ' tipopr picks the subset. 1 gives all active rows, 2 gives only PregME = '0', and
-                ' 3 gives only PregME > '0'. Any other tipopr leaves the query text unset. When
-                ' logged is 0 this also covers "PTU", because this branch has no case of its own
-                ' for it.
+                ' 3 gives only PregME > '0'. Any other tipopr leaves the query text unset.
                 Select Case tipopr
                     Case 1
                         ' PSU rows carry Anno and PregME where the other kinds carry Des and
@@ -74,7 +74,7 @@ Partial Public Class ConexionDB
             End If
         Else
             ' Administrators see every active exam regardless of Priv or owner. These queries
-            ' match the logged = 0 ones text for text, apart from the extra PTU case.
+            ' match the logged = 0 ones text for text.
             If admin Then
                 If tipo = "Curr" Then
                     mysqlcommand.CommandText = "(SELECT DISTINCT P.Nombre, P.Fecha, P.IdPrueba, P.IdRel, P.Formas, P.NotaMin, P.P4, P.P7, P.IdProfesor, P.Des, P.Priv, P.PregC,P.NAlt,P.BasePreg,P.AplicableWeb, '0' As 'IdBase', CASE BasePreg WHEN 0 THEN 'Desde Pauta' ELSE 'Base Preg' END AS 'Origen',CASE AplicableWeb WHEN 0 THEN 'NO' ELSE 'SI' END AS 'Aplicable Web', CASE Institucional WHEN 0 THEN 'NO' ELSE 'SI' END AS 'Institucional' FROM PruebasCurr P WHERE P.Activo = '1' AND P.IdRel=" & idrel.ToString() & " )  ORDER BY Fecha DESC"

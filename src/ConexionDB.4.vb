@@ -330,15 +330,14 @@ Partial Public Class ConexionDB
     End Function
 
     ''' <summary>
-    ''' The parameter is compared with H.IdHabilidad, and the filter IdHabilidad &gt; 1 makes any
-    ''' value of 1 or less return False. For example, asig = 5 is True only when skill 5 is linked
-    ''' through HabsEnRel and RelAsigGrad to some row of Asignaturas.
+    ''' True when the subject has at least one skill with IdHabilidad above 1, linked through
+    ''' HabsEnRel and RelAsigGrad. An error shows a dialog and returns False.
     ''' </summary>
     Public Shared Function contarHabAsig(ByVal rutacn As String, ByVal asig As Integer) As Boolean
         Dim resultado As Integer = 0
 
         cn.ConnectionString = rutacn : cmd.Connection = cn : cmd.CommandTimeout = 999999
-        cmd.CommandText = " SELECT COUNT(*) AS Buscar From Habilidades H INNER Join HabsEnRel HR ON H.IdHabilidad = HR.IdHabilidad INNER Join RelAsigGrad R ON HR.IdRel = R.IdRel INNER Join Asignaturas A ON R.IdAsignatura = A.IdAsignatura WHERE H.IdHabilidad > 1 AND H.IdHabilidad =@asig"
+        cmd.CommandText = " SELECT COUNT(*) AS Buscar From Habilidades H INNER Join HabsEnRel HR ON H.IdHabilidad = HR.IdHabilidad INNER Join RelAsigGrad R ON HR.IdRel = R.IdRel INNER Join Asignaturas A ON R.IdAsignatura = A.IdAsignatura WHERE H.IdHabilidad > 1 AND A.IdAsignatura =@asig"
         Try
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@asig", asig)

@@ -30,6 +30,11 @@ Public Class ConexionProf
     Public Shared relgrup As New DataTable
     Public Shared relprue As New DataTable
     ''' <summary>
+    ''' Serie of the teacher database, read by importaPregBase and importaGrupos. The lookups in
+    ''' relpreg, relgrup and relprue match it together with the teacher's local id.
+    ''' </summary>
+    Public Shared serie As String = ""
+    ''' <summary>
     ''' Number of ids already used in the target during the id-preserving copy loops.
     ''' </summary>
     Public Shared k As Integer
@@ -1152,7 +1157,7 @@ Public Class ConexionProf
         End Try
 
         cmd.CommandText = "SELECT Serie FROM Serie"
-        Dim serie As String = ""
+        serie = ""
         Try
             ' Reads the teacher's serie from baseprof. If that fails, the import stops before
             ' anything is written to base.
@@ -1168,7 +1173,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
-            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
+            relpreg.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPregProf = " & row("IdPregunta").ToString
             If relpreg.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PreguntasBase(Nombre, IdEje, IdSubeje, IdHabilidad, Dificultad, Corr, NAlt, EnColegio, IdRel, DificultadM, IdProfesor) VALUES (@nombre, @eje, @seje, @hab, @dif, @corr, @nalt, @encol, @rel, @difm, @prof)"
                 cmd.Parameters.Clear()
@@ -1278,8 +1283,8 @@ Public Class ConexionProf
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
             cmd.Parameters.Clear()
-            relgrup.DefaultView.RowFilter = "IdGrupProf = " & row("IdGrupo").ToString
-            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
+            relgrup.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdGrupProf = " & row("IdGrupo").ToString
+            relpreg.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPregProf = " & row("IdPregunta").ToString
             ' When the view does not give exactly one row, id keeps whatever it held before,
             ' possibly a value from an earlier import.
             If relgrup.DefaultView.ToTable.Rows.Count = 1 Then id = CLng(relgrup.DefaultView.ToTable()(0)("IdGrupo"))
@@ -1337,7 +1342,7 @@ Public Class ConexionProf
         End Try
 
         cmd.CommandText = "SELECT Serie FROM Serie"
-        Dim serie As String = ""
+        serie = ""
         Try
             cn.Open()
             serie = CStr(cmd.ExecuteScalar)
@@ -1351,7 +1356,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
-            relgrup.DefaultView.RowFilter = "IdGrupProf = " & row("IdGrupo").ToString
+            relgrup.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdGrupProf = " & row("IdGrupo").ToString
             If relgrup.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO Grupos(Nombre, EnColegio) VALUES (@nombre, @encol)"
                 cmd.Parameters.Clear()
@@ -1431,7 +1436,7 @@ Public Class ConexionProf
         ' The loop runs over this table's rows even though importaFormas and importaDistPr assign
         ' a new table to data inside it.
         For Each row As DataRow In data.Rows
-            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
+            relprue.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasCurrBase(Nombre, IdRel, IdProfesor, Fecha, PregC, PregA, Formas, NotaMin, P4, P7, Des, Priv, EnColegio) VALUES (@nombre, @rel, @prof, @fecha, @pregc, @prega, @for, @nmin, @p4, @p7, @des, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1511,7 +1516,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
-            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
+            relprue.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasPSUBase(Nombre, IdEnsayo, IdProfesor, Fecha, Formas, NotaMin, P4, P7, Anno, PregME, Priv, EnColegio) VALUES (@nombre, @ens, @prof, @fecha, @for, @nmin, @p4, @p7, @año, @pregme, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1585,7 +1590,7 @@ Public Class ConexionProf
         cn.ConnectionString = base
         cmd.Connection = cn
         For Each row As DataRow In data.Rows
-            relprue.DefaultView.RowFilter = "IdPruebaProf = " & row("IdPruebaBase").ToString
+            relprue.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPruebaProf = " & row("IdPruebaBase").ToString
             If relprue.DefaultView.ToTable.Rows.Count = 0 Then
                 cmd.CommandText = "INSERT INTO PruebasSIMCEBase(Nombre, IdEnsayo, IdProfesor, Fecha, PregC, PregA, Formas, NotaMin, P4, P7, Priv, EnColegio) VALUES (@nombre, @ens, @prof, @fecha, @pregc, @prega, @for, @nmin, @p4, @p7, @priv, @encol)"
                 cmd.Parameters.Clear()
@@ -1701,7 +1706,7 @@ Public Class ConexionProf
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@id", pruebanueva)
             cmd.Parameters.AddWithValue("@preg", row("Pregunta"))
-            relpreg.DefaultView.RowFilter = "IdPregProf = " & row("IdPregunta").ToString
+            relpreg.DefaultView.RowFilter = "Serie = '" & serie & "' AND IdPregProf = " & row("IdPregunta").ToString
             ' When the view gives no row, preg keeps the value from the previous row.
             If relpreg.DefaultView.ToTable.Rows.Count > 0 Then preg = CLng(relpreg.DefaultView.ToTable()(0)("IdPregunta"))
             cmd.Parameters.AddWithValue("@idpreg", preg)

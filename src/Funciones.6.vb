@@ -111,7 +111,7 @@ Partial Public Class Funciones
 
                     ' Borders cover both header rows plus one row per grid row.
                     xlHoja.Range(xlHoja.Cells(1, 1), xlHoja.Cells(dgv.Rows.Count + 2, 4 + TBCur(0).Rows.Count)).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
-                    xlHoja.Range(xlHoja.Cells(1, 1), xlHoja.Cells(2, 3 + TBCur(0).Rows.Count)).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
+                    xlHoja.Range(xlHoja.Cells(1, 1), xlHoja.Cells(2, 4 + TBCur(0).Rows.Count)).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                     xlHoja.Range(xlHoja.Cells(3, 3), xlHoja.Cells(dgv.Rows.Count + 2, 4 + TBCur(0).Rows.Count)).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
 
                     ' This runs after AutoFit so the question columns end up narrow, fitting a

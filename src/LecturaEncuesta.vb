@@ -754,27 +754,26 @@ Salir:
         Next
     End Function
     ''' <summary>
-    ''' Only values strictly below the maximum count, so ties at the top are skipped: counts 90, 90,
-    ''' 10 give 10, not 90. When all values are equal, the result is 0.
+    ''' Only the first column holding the maximum is skipped, so a shared maximum comes back as
+    ''' the second value: counts 90, 90, 10 give 90.
     ''' </summary>
     Private Shared Function SegundoMasAltoNuevo(ByVal valores(,) As Integer, ByVal preg As Integer, ByVal opciones As Integer) As Integer
-        Dim MasAlto As Integer
+        Dim Letra As Integer
         SegundoMasAltoNuevo = 0
-        MasAlto = ValorMasAltoNuevo(valores, preg, opciones)
+        Letra = LetraMasAltaNuevo(valores, preg, opciones)
         For i = 1 To opciones
-            If valores(preg, i) > SegundoMasAltoNuevo And valores(preg, i) < MasAlto Then SegundoMasAltoNuevo = valores(preg, i)
+            If valores(preg, i) > SegundoMasAltoNuevo And i <> Letra Then SegundoMasAltoNuevo = valores(preg, i)
         Next
     End Function
     ''' <summary>
-    ''' The same rule, mirrored. Values equal to the minimum are skipped, and 255 is returned when
-    ''' all values are equal.
+    ''' The same rule, mirrored: only the first column holding the minimum is skipped.
     ''' </summary>
     Private Shared Function SegundoMasBajoNuevo(ByVal valores(,) As Integer, ByVal preg As Integer, ByVal opciones As Integer) As Integer
-        Dim MasBajo As Single
+        Dim Letra As Integer
         SegundoMasBajoNuevo = 255
-        MasBajo = ValorMasBajoNuevo(valores, preg, opciones)
+        Letra = LetraMasBajaNuevo(valores, preg, opciones)
         For i = 1 To opciones
-            If valores(preg, i) < SegundoMasBajoNuevo And valores(preg, i) > MasBajo Then SegundoMasBajoNuevo = valores(preg, i)
+            If valores(preg, i) < SegundoMasBajoNuevo And i <> Letra Then SegundoMasBajoNuevo = valores(preg, i)
         Next
     End Function
     ''' <summary>

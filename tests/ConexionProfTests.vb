@@ -28,7 +28,7 @@ Public Class ConexionProfTests
         Dim base = BaseDatos.Nueva("t_i15_base")
         Dim prof = BaseDatos.Nueva("t_i15_prof", "prof.sql")
         BaseDatos.Ejecutar(base,
-            "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (1, 'Matemática');" &
+            "REPLACE INTO Asignaturas(IdAsignatura, Nombre) VALUES (1, 'Matemática');" &
             "INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 1, 3), (3, 1, 4);" &
             "INSERT INTO Ejes(IdEje, Nombre) VALUES (2, 'Números'); INSERT INTO EjesEnRel VALUES (2, 3);" &
             "INSERT INTO Subejes(IdSubeje, Nombre) VALUES (1, 'Enteros'); INSERT INTO RelEjesSubejes VALUES (2, 1);" &
@@ -113,7 +113,7 @@ Public Class ConexionProfTests
         Assert.Equal({"Asignaturas", "PreguntasBase", "Grupos", "PruebasCurrBase", "DistribucionPruebaCurr", "FormasPruebaCurr", "PreguntaEnGrupo", ""},
                      secciones.Select(Function(s) s.Split("="c)(0)))
         Assert.StartsWith("Asignaturas=IdAsignatura&Nombre&", secciones(0))
-        Assert.EndsWith("$1&Matemática&1&True%", secciones(0))
+        Assert.Contains("$1&Matemática&1&True%", secciones(0))
         Assert.Contains("$1&Suma&", secciones(1))
         Assert.DoesNotContain("Resta", secciones(1))
         Assert.EndsWith("$1&Operaciones&False%", secciones(2))
@@ -163,5 +163,33 @@ Public Class ConexionProfTests
         Assert.Equal("Uno,Dos|S2:1,S2:2|G1,G2|S2:1,S2:2",
             V(base, "SELECT CONCAT_WS('|', (SELECT GROUP_CONCAT(Nombre ORDER BY IdPregunta) FROM PreguntasBase), (SELECT GROUP_CONCAT(Serie, ':', IdPregProf ORDER BY IdPregProf) FROM PreguntasProfesor)," &
                 "(SELECT GROUP_CONCAT(Nombre ORDER BY IdGrupo) FROM Grupos), (SELECT GROUP_CONCAT(Serie, ':', IdGrupProf ORDER BY IdGrupProf) FROM GruposProfesor))"))
+    End Sub
+    ''' <summary>Two teachers whose items share local ids: each one's question, group and test come in under its own serie.</summary>
+    <Fact>
+    Public Sub DosProfesoresConLosMismosIdsLocalesSeImportanPorSerie()
+        Dim base = BaseDatos.Nueva("t_i19_base")
+        Dim rtf = Carpeta("t_i19_rtf")
+        For Each s In {"S1", "S2"}
+            Dim prof = BaseDatos.Nueva("t_i19_" & s, "prof.sql")
+            BaseDatos.Ejecutar(prof, "INSERT INTO Serie VALUES ('" & s & "');" &
+                "INSERT INTO PreguntasBase(IdPregunta, Nombre, IdRel, IdProfesor, Corr) VALUES (1, 'P" & s & "', 3, 1, 'A');" &
+                "INSERT INTO Grupos(IdGrupo, Nombre) VALUES (1, 'G" & s & "'); INSERT INTO PreguntaEnGrupo VALUES (1, 1);" &
+                "INSERT INTO PruebasCurrBase(IdPruebaBase, Nombre, IdRel, IdProfesor, Fecha, PregC) VALUES (1, 'T" & s & "', 3, 1, '2024-04-01', 1);" &
+                "INSERT INTO FormasPruebaCurr VALUES (1, 1, 1, 1, 0, 0, 0, 0); INSERT INTO DistribucionPruebaCurr VALUES (1, 1, 1);")
+            Dim datos = Carpeta("t_i19_datos")
+            Pregunta(datos, 1)
+            File.WriteAllText(datos & "1_EnunciadoGrupoPreguntas.rtf", "g")
+            File.WriteAllText(datos & "1_EnunciadoPrueba.rtf", "t")
+            Assert.Empty(Dialogos.Cerrar(
+                Sub()
+                    ConexionProf.importaPregBase(base, prof, rtf, datos)
+                    ConexionProf.importaGrupos(base, prof, rtf, datos)
+                    ConexionProf.importaPregEnGrupo(base, prof)
+                    ConexionProf.importaCurrBase(base, prof, rtf, datos)
+                End Sub))
+        Next
+        Assert.Equal("S1:1:1,S2:1:2", V(base, "SELECT GROUP_CONCAT(Serie, ':', IdPregProf, ':', IdPregunta ORDER BY IdPregunta) FROM PreguntasProfesor"))
+        Assert.Equal("GS1:1,GS2:2", V(base, "SELECT GROUP_CONCAT(G.Nombre, ':', P.IdPregunta ORDER BY G.IdGrupo) FROM Grupos G JOIN PreguntaEnGrupo P ON P.IdGrupo = G.IdGrupo"))
+        Assert.Equal("TS1:1,TS2:2", V(base, "SELECT GROUP_CONCAT(T.Nombre, ':', D.IdPregunta ORDER BY T.IdPruebaBase) FROM PruebasCurrBase T JOIN DistribucionPruebaCurr D ON D.IdPruebaBase = T.IdPruebaBase"))
     End Sub
 End Class

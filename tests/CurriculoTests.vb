@@ -5,6 +5,7 @@
 Public Class CurriculoTests
     Private Const Semilla As String = "
 INSERT INTO Grados VALUES (13,'Electivo');
+DELETE FROM Asignaturas;
 INSERT INTO Asignaturas (IdAsignatura, Nombre) VALUES (2,'Lenguaje'),(16,'Filosofía');
 INSERT INTO RelAsigGrad VALUES (10,2,1),(11,2,2),(20,16,13);
 INSERT INTO Unidades (IdUnidad, IdRel, Numero, Nombre, Semestre) VALUES (5,10,1,'Unidad Uno',1),(6,10,2,'Unidad Dos',2);
@@ -64,7 +65,7 @@ INSERT INTO HabilidadCognitiva VALUES (1,'Recordar',2);"
                 Assert.Equal("16", Col(ConexionDB.loadAsigOtras(r), 1))
                 Assert.Equal("20", Col(ConexionDB.loadGradsOtros(r, 16), 1))
                 Assert.Equal({11, 2}, {ConexionDB.loadIdrel(r, 2, 2), ConexionDB.loadIdAsig(11, r)})
-                Assert.Equal({"2", "Lenguaje", "Lenguaje", "2° Básico"}, {ConexionDB.id_asig(11, r), ConexionDB.nombre_asig(11, r), ConexionDB.nombre_asignatura(2, r), ConexionDB.nombre_grado(11, r)})
+                Assert.Equal({"2", "Lenguaje", "Lenguaje", "Segundo Básico"}, {ConexionDB.id_asig(11, r), ConexionDB.nombre_asig(11, r), ConexionDB.nombre_asignatura(2, r), ConexionDB.nombre_grado(11, r)})
                 Assert.Equal("1,2", Col(ConexionDB.loadSemestres(r, 10)))
                 Assert.Equal({"Unidad Uno", "Unidad Dos"}, ConexionDB.autocompletar_unidad(r, 10).Cast(Of String).ToArray())
             End Sub))
@@ -81,7 +82,7 @@ INSERT INTO HabilidadCognitiva VALUES (1,'Recordar',2);"
                 Assert.Equal({"OAH 1", "OAH PTU", "OAH Uni", "Analiza", "IndOAH 1", "Compara", "OAH 1", "Analiza"},
                              {ConexionDB.nombre_oah(2, r), ConexionDB.nombre_oahPTU(1, r), ConexionDB.nombre_oahUniversitario(1, r), ConexionDB.detalle_oah(2, r),
                               ConexionDB.nombre_ind_oah(2, r), ConexionDB.detalle_ind_oah(2, r), ConexionDB.OAH_nombre(2, r), ConexionDB.OAH_detalle(2, r)})
-                Assert.Equal({"OA 1", "Leer textos", "Unidad Uno, Lenguaje - 1° Básico", "Ind 1", "Identifica ideas", "S1", "Sub uno"},
+                Assert.Equal({"OA 1", "Leer textos", "Unidad Uno, Lenguaje - Primero Básico", "Ind 1", "Identifica ideas", "S1", "Sub uno"},
                              {ConexionDB.nombre_oae(2, r), ConexionDB.detalle_oae(2, r), ConexionDB.avanzado_oae(2, r), ConexionDB.indicador_nombre(2, r),
                               ConexionDB.indicador_detalle(2, r), ConexionDB.clave_Subeje(2, r), ConexionDB.nombre_Subeje(2, r)})
                 Assert.Equal({"Comprensión", "Area PTU", "Area Uni", "Unidad Uno", "2"},
@@ -131,7 +132,8 @@ INSERT INTO HabilidadCognitiva VALUES (1,'Recordar',2);"
             Sub()
                 Dim u = ConexionDB.loadUnidadesDisp(r, 2, 10), g = ConexionDB.loadgradosDispHabilidad(r, 2, 10), h = ConexionDB.loadUnidadesDispHabilidad(r, 2, 10)
                 Assert.Equal({"6", "5", "11", "10", "6", "5"}, {Col(u.Tables(0), 1), Col(u.Tables(1), 1), Col(g.Tables(0), 1), Col(g.Tables(1), 1), Col(h.Tables(0), 1), Col(h.Tables(1), 1)})
-                Assert.Equal({True, True, False}, {ConexionDB.contarEjesAsig(r, 2), ConexionDB.contarHabAsig(r, 2), ConexionDB.contarEjesAsig(r, 16)})
+                ' Skill 3 exists, subject 3 has none.
+                Assert.Equal({True, True, False, False}, {ConexionDB.contarEjesAsig(r, 2), ConexionDB.contarHabAsig(r, 2), ConexionDB.contarEjesAsig(r, 16), ConexionDB.contarHabAsig(r, 3)})
                 Assert.Equal({4, 3}, {ConexionDB.maxIdEje(r), ConexionDB.maxIdHab(r)})
                 Assert.Equal({"2", "2", "4,3,2", "4,3,2", "3,2", "5,6"}, {Col(ConexionDB.loadAsigEjes(r), 1), Col(ConexionDB.loadAsigHab(r), 1), Col(ConexionDB.loadEjesAsig(r, 2), 1),
                                                                         Col(ConexionDB.loadEjesRelT(r, 10)), Col(ConexionDB.loadAreasAsig(r, 10)), Col(ConexionDB.loadUnidadesRel(r, 10))})

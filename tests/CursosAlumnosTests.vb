@@ -7,7 +7,7 @@ Public Class CursosAlumnosTests
     ''' <summary>A school database with course 1A (IdCurso 5, grade 1) whose grade has subjects IdRel 1 and 2.</summary>
     Private Shared Function Escuela(nombre As String) As String
         Dim cn = BaseDatos.Nueva(nombre)
-        BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (6, 'Lenguaje'), (7, 'Matemática');
+        BaseDatos.Ejecutar(cn, "REPLACE INTO Asignaturas(IdAsignatura, Nombre) VALUES (6, 'Lenguaje'), (7, 'Matemática');
             INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 6, 1), (2, 7, 1), (3, 7, 2);
             INSERT INTO Cursos(IdCurso, Nombre, IdGrado) VALUES (5, '1A', 1)")
         Return cn
@@ -102,6 +102,23 @@ Public Class CursosAlumnosTests
         Assert.Equal(1L, CLng(BaseDatos.Valor(cn, "SELECT COUNT(*) FROM Alumnos")))
         Assert.Empty(Dialogos.Cerrar(Sub() ConexionDB.delAlumnos(cn)))
         Assert.Equal(0L, CLng(BaseDatos.Valor(cn, "SELECT COUNT(*) FROM Alumnos")))
+        LimpiarMaster()
+    End Sub
+
+    ''' <summary>One master account per e-mail: a second school links the same one, another rut with that e-mail gets -2.</summary>
+    <Fact>
+    Public Sub CuentaWebSeCompartePorCorreoYNoSeDaAOtroRut()
+        LimpiarMaster()
+        Dim cn = Escuela("t_i18_web1"), cn2 = Escuela("t_i18_web2")
+        Dim ids As New List(Of Long)
+        Assert.Empty(Dialogos.Cerrar(
+            Sub()
+                ids.Add(ConexionDB.addAlumnos(Rut1, "Ana Soto", Niveles({1, 1}), Curso, cn, "t_i18@correo.example", 42, True))
+                ids.Add(ConexionDB.addAlumnos(Rut1, "Ana Soto", Niveles({1, 1}), Curso, cn2, "t_i18@correo.example", 43, True))
+                ids.Add(ConexionDB.addAlumnos(Rut2, "Luis Paz", Niveles({1, 1}), Curso, cn, "t_i18@correo.example", 42, True))
+            End Sub))
+        Assert.Equal(-2L, ids(2))
+        Assert.Equal("1|42,43", BaseDatos.Valor(Master, "SELECT CONCAT((SELECT COUNT(*) FROM Alumnos), '|', (SELECT GROUP_CONCAT(IdCliente ORDER BY IdCliente) FROM RelAlumClien))"))
         LimpiarMaster()
     End Sub
 

@@ -40,7 +40,7 @@ Public Class EnsayosTests
                                      End Sub)
         Assert.Empty(vistos)
         Assert.Equal(-1, repetido)
-        Assert.Equal($"{simce + 1} SIMCE 3 1° Básico 1 230 280|1 SIMCE Len 2° Básico 2 250 300|{simce} SIMCE Lenguaje 2° Básico 2 245 295", Filas(lista))
+        Assert.Equal($"{simce + 1} SIMCE 3 Primero Básico 1 230 280|1 SIMCE Len Segundo Básico 2 250 300|{simce} SIMCE Lenguaje Segundo Básico 2 245 295", Filas(lista))
         Assert.Equal(psu & " PSU 2|1 PSU Mat", Filas(listaPsu))
         Assert.Equal("Lenguaje 1", Filas(asig))
         Assert.Equal("3|4", Filas(BaseDatos.Tabla(r, $"SELECT IdRel FROM DistEnsayosPSU WHERE IdEnsayo={psu} ORDER BY IdRel")))
@@ -110,7 +110,7 @@ Public Class EnsayosTests
                                      End Sub)
         Assert.Empty(vistos)
         Assert.Equal(("2, 1", 1), (rels, anterior))
-        Assert.Equal("1° Básico Lenguaje 1 1|2° Básico Lenguaje 2 2", Filas(grados))
+        Assert.Equal("Primero Básico Lenguaje 1 1|Segundo Básico Lenguaje 2 2", Filas(grados))
         Assert.Equal(("250 300", "250 300"), (Filas(niveles), Filas(cortes)))
     End Sub
 

@@ -38,6 +38,7 @@ Public Class ExportacionesTests
             Assert.Equal({"Puntajes", "Matriz de Respuestas"}, wb.Worksheets.Take(2).Select(Function(h) h.Name))
             Dim p = wb.Worksheet("Puntajes"), m = wb.Worksheet("Matriz de Respuestas")
             Assert.Equal({"Rut", "Nombre", "Forma", "Curso", "1", "2", "3", "4"}, Enumerable.Range(1, 8).Select(Function(c) p.Cell(2, c).GetString()))
+            Assert.Equal(XLAlignmentHorizontalValues.Center, p.Cell(2, 8).Style.Alignment.Horizontal)
             Assert.Equal({"111111111", "Ana", "1", "1A", "1", "1", "1", "0"}, Enumerable.Range(1, 8).Select(Function(c) p.Cell(3, c).GetString()))
             Assert.Equal({"0", "2", "0"}, Enumerable.Range(5, 3).Select(Function(c) p.Cell(4, c).GetString()))
             Assert.Equal({"b", "b", "x"}, Enumerable.Range(5, 3).Select(Function(c) m.Cell(4, c).GetString()))

@@ -4,7 +4,7 @@ Public Class HistorialTests
     ''' <summary>Courses 1A (5) and 1B (6) of grade 1, subject relation 1; Ana (level 1) and Luis (level 2) in 1A, Eva in 1B.</summary>
     Private Shared Function Escuela(nombre As String) As String
         Dim cn = BaseDatos.Nueva(nombre)
-        BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (7, 'Matemática');
+        BaseDatos.Ejecutar(cn, "REPLACE INTO Asignaturas(IdAsignatura, Nombre) VALUES (7, 'Matemática');
             INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 7, 1);
             INSERT INTO Cursos(IdCurso, Nombre, IdGrado) VALUES (5, '1A', 1), (6, '1B', 1);
             INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (1, '1', 'Ana'), (2, '2', 'Luis'), (3, '3', 'Eva');

@@ -13,7 +13,7 @@ Public Class LecturaEncuestaTests
     ''' 10 px right (the top-left mark widens with it: the reader takes its edge from that band).
     ''' </summary>
     Private Shared Function Hoja(grupos As String, resp As String, marcas As Integer, maxOp As Integer,
-                                 Optional dy As Integer = 0, Optional corrido As Integer = 0, Optional gris As Integer = -1) As Bitmap
+                                 Optional dy As Integer = 0, Optional corrido As Integer = 0, Optional gris As Integer = -1, Optional tono As Integer = 150) As Bitmap
         Dim bmp As New Bitmap(1700, 2600, PixelFormat.Format24bppRgb)
         Using g = Graphics.FromImage(bmp)
             g.Clear(Color.White)
@@ -27,7 +27,7 @@ Public Class LecturaEncuestaTests
                 Dim x = 79 + If(i + 1 = corrido, 10, 0), top = 140 + 39 * i + dy
                 g.FillRectangle(Brushes.Black, x - 29, top, 30, 16)
                 punto(x + (1.25 + 0.5 * Val(grupos(i))) * Kx, top + 8, Brushes.Black)
-                If gris >= 0 Then punto(x + (1.25 + 0.5 * gris) * Kx, top + 8, New SolidBrush(Color.FromArgb(150, 150, 150)))
+                If gris >= 0 Then punto(x + (1.25 + 0.5 * gris) * Kx, top + 8, New SolidBrush(Color.FromArgb(tono, tono, tono)))
             Next
             For q = 0 To marcas - 1
                 g.FillRectangle(Brushes.Black, 50, 330 + 39 * q + dy, 30, 16)
@@ -89,6 +89,9 @@ Public Class LecturaEncuestaTests
         Dim l As Estructuras.LecturaDeHoja
         Dialogos.Cerrar(Sub() l = LecturaEncuesta.EscanearHojaEnc(Hoja("929", "ab", 2, 2, gris:=3), 0, 20, 0, 0, 2, 1, Opciones(2, 2), True))
         Assert.Equal(("929", "ab", False), (l.RutEnHoj, l.RespLeida, l.IndicaError))
+        ' Two equally black digits: the counts and the tones tie, so each group reads X, and a group of all X is 0.
+        Dialogos.Cerrar(Sub() l = LecturaEncuesta.EscanearHojaEnc(Hoja("92", "ab", 2, 2, gris:=3, tono:=0), 0, 20, 0, 0, 2, 1, Opciones(2, 2), True))
+        Assert.Equal("0", l.RutEnHoj)
         Dialogos.Cerrar(Sub() l = LecturaEncuesta.EscanearHojaEnc(Hoja(Nothing, "", 0, 2), 0, 20, 0, 0, 2, 1, Opciones(2, 2), True))
         Assert.Equal(("Hoja no leida correctamente 033", "", True), (l.RutEnHoj, l.RespLeida, l.IndicaError))
     End Sub

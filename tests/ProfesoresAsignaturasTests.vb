@@ -67,7 +67,7 @@ Public Class ProfesoresAsignaturasTests
     <Fact>
     Public Sub AsignaturasSeCreanConSusGradosYTiposYSeEditan()
         Dim cn = BaseDatos.Nueva("t_i5_asigs")
-        BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (6, 'Lenguaje');
+        BaseDatos.Ejecutar(cn, "TRUNCATE TABLE Asignaturas; INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (6, 'Lenguaje');
             INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 6, 1);
             INSERT INTO Cursos(IdCurso, Nombre, IdGrado) VALUES (5, '1A', 1);
             INSERT INTO Alumnos(IdAlumno, Rut, Nombre) VALUES (1, '1', 'A');
@@ -84,7 +84,7 @@ Public Class ProfesoresAsignaturasTests
                 lista2 = ConexionDB.loadAsignaturas2(cn)
                 listaV = ConexionDB.loadAsignaturasV(cn)
             End Sub))
-        Assert.Equal({"Lenguaje|1° Básico|General", "Química|1° Básico|Universitaria", "Química|2° Básico|Universitaria"},
+        Assert.Equal({"Lenguaje|Primero Básico|General", "Química|Primero Básico|Universitaria", "Química|Segundo Básico|Universitaria"},
                      lista.Rows.Cast(Of DataRow).Select(Function(r) r("Nombre") & "|" & r("Grado") & "|" & r("Tipo")))
         ' links to the default axis and skill, and the grade-1 student enrolled at level 1 in the new subject
         Assert.Equal("2:1,3:2", BaseDatos.Valor(cn, "SELECT GROUP_CONCAT(CONCAT(IdRel, ':', IdGrado) ORDER BY IdRel) FROM RelAsigGrad WHERE IdAsignatura = 7"))
@@ -102,7 +102,7 @@ Public Class ProfesoresAsignaturasTests
     Public Sub ListasDeGradosYAsignaturas()
         Dim cn = BaseDatos.Nueva("t_i5_listas")
         BaseDatos.Ejecutar(cn, "INSERT INTO Grados(IdGrado, Nombre) VALUES (13, 'Magíster');
-            INSERT INTO Asignaturas(IdAsignatura, Nombre, Activo) VALUES (6, 'Lenguaje', 1), (7, 'Matemática', 1), (8, 'Música', 0);
+            REPLACE INTO Asignaturas(IdAsignatura, Nombre, Activo) VALUES (6, 'Lenguaje', 1), (7, 'Matemática', 1), (8, 'Música', 0);
             INSERT INTO RelAsigGrad(IdRel, IdAsignatura, IdGrado) VALUES (1, 6, 4), (2, 7, 4), (3, 8, 4), (4, 7, 9), (5, 7, 10);
             INSERT INTO EnsayosSIMCE(IdEnsayo, Nombre) VALUES (1, 'E1');
             INSERT INTO DistEnsayosSIMCE(IdEnsayo, IdRel) VALUES (1, 2);
@@ -125,7 +125,7 @@ Public Class ProfesoresAsignaturasTests
         Dim fila = Function(k As String) l(k).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
         Assert.Equal(13, l("grad").Rows.Count)
         Assert.Equal({"Magíster|13"}, fila("uni"))
-        Assert.Equal({"4° Básico|4"}, fila("simce"))
+        Assert.Equal({"Cuarto Básico|4"}, fila("simce"))
         Assert.Equal({"Lenguaje|1", "Matemática|2", "Música|3"}, fila("asigSIMCE"))
         Assert.Equal({"Matemática|7"}, fila("asigMedia"))
         Assert.Equal({"Lenguaje|1|6", "Matemática|2|7"}, fila("asig"))
@@ -137,17 +137,13 @@ Public Class ProfesoresAsignaturasTests
     <Fact>
     Public Sub CatalogoMineducSeReconoceSoloConNombresExactos()
         Dim cn = BaseDatos.Nueva("t_i5_catalogo")
-        BaseDatos.Ejecutar(cn, "INSERT INTO Asignaturas(IdAsignatura, Nombre) VALUES (2, 'Artes Visuales'), (3, 'Ciencias Naturales'),
-            (4, 'Educación Física y Salud'), (5, 'Historia, Geografía y Ciencias Sociales'), (6, 'Lenguaje y Comunicación'), (7, 'Matemática'),
-            (8, 'Música'), (9, 'Orientación'), (10, 'Tecnología'), (11, 'Inglés'), (12, 'Biología'), (13, 'Física'), (14, 'Química'), (15, 'Filosofía y Psicología')")
         Assert.Empty(Dialogos.Cerrar(
             Sub()
+                ' The catalogue of the shipped dump passes both checks; one name off fails each.
                 Assert.True(ConexionDB.isDBAsigOK(cn))
-                Assert.False(ConexionDB.isDBGradosOK(cn))
-                BaseDatos.Ejecutar(cn, "UPDATE Grados SET Nombre = ELT(IdGrado, 'Primero Básico', 'Segundo Básico', 'Tercero Básico', 'Cuarto Básico', 'Quinto Básico',
-                    'Sexto Básico', 'Séptimo Básico', 'Octavo Básico', 'Primero Medio', 'Segundo Medio', 'Tercero Medio', 'Cuarto Medio');
-                    UPDATE Asignaturas SET Nombre = 'Matematica' WHERE IdAsignatura = 7")
                 Assert.True(ConexionDB.isDBGradosOK(cn))
+                BaseDatos.Ejecutar(cn, "UPDATE Grados SET Nombre = '1° Básico' WHERE IdGrado = 1; UPDATE Asignaturas SET Nombre = 'Matematica' WHERE IdAsignatura = 7")
+                Assert.False(ConexionDB.isDBGradosOK(cn))
                 Assert.False(ConexionDB.isDBAsigOK(cn))
             End Sub))
     End Sub

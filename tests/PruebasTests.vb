@@ -7,7 +7,7 @@ Public Class PruebasTests
     ''' <summary>A school database with two subjects, three grade pairs, a teacher, a course and one ensayo of each family.</summary>
     Friend Shared Function Colegio(nombre As String) As String
         Dim r = BaseDatos.Nueva(nombre)
-        BaseDatos.Ejecutar(r, "INSERT INTO Asignaturas(IdAsignatura,Nombre) VALUES (1,'Lenguaje'),(2,'Matematica');
+        BaseDatos.Ejecutar(r, "REPLACE INTO Asignaturas(IdAsignatura,Nombre) VALUES (1,'Lenguaje'),(2,'Matematica');
             INSERT INTO RelAsigGrad(IdRel,IdAsignatura,IdGrado) VALUES (1,1,1),(2,1,2),(3,2,11);
             INSERT INTO Profesores(IdProfesor,Nombre,Rut) VALUES (1,'Ana','111');
             INSERT INTO Cursos(IdCurso,Nombre,IdGrado) VALUES (1,'8A',2);
@@ -56,11 +56,14 @@ Public Class PruebasTests
         BaseDatos.Ejecutar(r, "INSERT INTO PruebasCurr(IdPrueba,Nombre,IdRel,IdProfesor,Fecha,PregC,PregA,Formas,NotaMin,P4,P7,Priv,Institucional) VALUES
               (1,'Curr abierta',2,1,'2024-03-01',20,2,2,2,60,100,0,0),(2,'Curr privada',2,9,'2024-04-01',10,0,1,2,60,100,1,0);
             INSERT INTO PruebasPSU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno,PregME) VALUES (5,'PSU 1',1,1,'2024-03-02',1,2,60,100,2024,0);
+            INSERT INTO PruebasPTU(IdPrueba,Nombre,IdEnsayo,IdProfesor,Fecha,Formas,NotaMin,P4,P7,Anno) VALUES (6,'PTU 1',1,1,'2024-03-03',1,2,60,100,2024);
             INSERT INTO PruebaOnline(IdPruebaOnline,IdPrueba,TipoPrueba) VALUES (3,1,'Curr'),(4,5,'PSU');
-            INSERT INTO CursoPruebaOnline(IdPruebaOnline,IdCurso,Forma) VALUES (3,1,2);")
-        Dim lista, abierta, online, datos, info As DataTable, oculta As Integer, p As Estructuras.Prueba, ids(2) As Integer
+            INSERT INTO Cursos(IdCurso,Nombre,IdGrado) VALUES (2,'8B',2);
+            INSERT INTO CursoPruebaOnline(IdPruebaOnline,IdCurso,Forma) VALUES (3,1,2),(3,2,1);")
+        Dim lista, ptu, abierta, online, datos, info As DataTable, oculta As Integer, p As Estructuras.Prueba, ids(2) As Integer
         Dim vistos = Dialogos.Cerrar(Sub()
                                          lista = ConexionDB.loadPruebas(r, "Curr", 0, False, 1, Nothing, 2)
+                                         ptu = ConexionDB.loadPruebas(r, "PTU", 0, False, 1, Nothing, 2)
                                          oculta = ConexionDB.loadPruebas(r, "Curr", 1, False, 1, Nothing, 2).Rows.Count
                                          abierta = ConexionDB.loadPrueba(r, "Curr", "1")
                                          Dim sel As New DataTable
@@ -74,11 +77,12 @@ Public Class PruebasTests
                                      End Sub)
         Assert.Empty(vistos)
         Assert.Equal({"Curr privada", "Curr abierta"}, lista.AsEnumerable().Select(Function(f) CStr(f("Nombre"))))
+        Assert.Equal("PTU 1", ptu.Rows.Cast(Of DataRow).Single()("Nombre"))
         Assert.Equal(1, oculta)
         Assert.Equal("Curr abierta", abierta(0)("Nombre"))
         Assert.Equal(("Curr abierta", 1, 2, 2, 20, 2), (p.Nombre, p.Id, p.Asig, p.Formas, p.pregc, p.prega))
-        Assert.Equal(("8A", 2), (CStr(online(0)("Curso")), CInt(online(0)("Forma"))))
-        Assert.Equal({"Lenguaje", "2", "20", "2", "Ana", "2° Básico"}, datos.Rows(0).ItemArray.Select(Function(v) v.ToString()))
+        Assert.Equal({"8A 2", "8B 1"}, online.AsEnumerable().Select(Function(f) f("Curso") & " " & f("Forma")).OrderBy(Function(c) c))
+        Assert.Equal({"Lenguaje", "2", "20", "2", "Ana", "Segundo Básico"}, datos.Rows(0).ItemArray.Select(Function(v) v.ToString()))
         Assert.Equal("PSU 1", info(0)("Nombre"))
         Assert.Equal({3, 4, 0}, ids)
     End Sub

@@ -13,7 +13,7 @@ Public Class ReportesTests
 
     Private Shared Function Preparar() As String
         Dim r = BaseDatos.Nueva("t_i9_reportes")
-        BaseDatos.Ejecutar(r, "INSERT INTO Asignaturas (IdAsignatura, Nombre) VALUES (2, 'Matemática');
+        BaseDatos.Ejecutar(r, "REPLACE INTO Asignaturas (IdAsignatura, Nombre) VALUES (2, 'Matemática');
             INSERT INTO RelAsigGrad VALUES (5, 2, 4);
             INSERT INTO Cursos (IdCurso, Nombre, IdGrado) VALUES (1, '4A', 4), (2, '4B', 4);
             INSERT INTO Alumnos (IdAlumno, Rut, Nombre) VALUES (1, '111111111', 'Ana'), (2, '222222222', 'Beto'), (3, '333333333', 'Carla');
