@@ -43,6 +43,7 @@ Partial Public Class CargaBase
                 If .Range("C" + i.ToString).Value Is Nothing Then
                     Exit For
                 End If
+                cmd.Connection = cn
                 cmd.CommandText = "SELECT C.IdCurso FROM Cursos C WHERE C.Nombre = @Nombre"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@Nombre", .Range("C" + i.ToString).Value.ToString())

@@ -219,9 +219,10 @@ Public Class CargaBaseTests
             New Object() {"141400131", "Mal Rut", "1A", "x@correo.example"},
             New Object() {Rut(14140014), "Sin Curso", "9Z", "y@correo.example"},
             New Object() {Rut(14140015), "Sin Mail", "1A", Nothing},
-            New Object() {Rut(14140016), "Otro Rut", "1A", "ana@correo.example"}})
+            New Object() {Rut(14140016), "Otro Rut", "1A", "ana@correo.example"},
+            New Object() {Rut(14140017), "Sin Curso Dos", "9Z", "z@correo.example"}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnos53(cn, ruta, New ProgressBar, New Form, Cliente, True))
-        Assert.Equal({": Alumnos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 2" & vbLf & "Otros Problemas: 2"}, vistos)
+        Assert.Equal({": Alumnos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 3" & vbLf & "Otros Problemas: 2"}, vistos)
         Assert.Equal("Ana 1 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdRel, N.IdRel FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno JOIN NivelAlumno N ON N.IdAlumno=A.IdAlumno WHERE A.Mail='ana@correo.example'").Rows(0).ItemArray))
         Assert.Equal("Beto 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdCurso FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno WHERE A.Rut='" & Rut(14140012) & "'").Rows(0).ItemArray))
         Assert.Equal(2, Cuenta(Central, "SELECT COUNT(*) FROM Alumnos A JOIN RelAlumClien R ON R.IdAlumno=A.IdAlumno WHERE R.IdCliente=" & Cliente & " AND A.Correo IN ('ana@correo.example','beto@correo.example')"))
@@ -229,7 +230,9 @@ Public Class CargaBaseTests
                      {Nota(ruta, "A1"), Nota(ruta, "A2"), Nota(ruta, "D3"), Nota(ruta, "F3"), Nota(ruta, "A4", "E4"), Nota(ruta, "A5", "E5"), Nota(ruta, "Y6", "E6")})
         ' An e-mail already held by another rut in the master database leaves the row out.
         Assert.Equal("3 Correo ya utilizado en base de datos. (ana@correo.example)", Nota(ruta, "A7", "E7"))
-        Assert.Equal(0, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos WHERE Rut='" & Rut(14140016) & "'"))
+        ' The row after it looks up its own course on the school connection.
+        Assert.Equal("6 Curso mal escrito o no ingresado a la Base.", Nota(ruta, "A8", "E8"))
+        Assert.Equal(0, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos WHERE Rut IN ('" & Rut(14140016) & "','" & Rut(14140017) & "')"))
     End Sub
 
     <Fact>
