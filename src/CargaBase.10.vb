@@ -226,6 +226,7 @@ Partial Public Class CargaBase
             End If
         Catch ex As Exception
             MsgBox("Error al Ingresar Habilidad." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
         End Try
         ' Returns 0 when the skill insert failed. Link failures still return the new id.
         Return id_hab
@@ -265,6 +266,7 @@ Partial Public Class CargaBase
             Return True
         Catch ex As Exception
             MsgBox("Error al buscar Habilidades en Rel." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
@@ -388,6 +390,7 @@ Partial Public Class CargaBase
             Return True
         Catch ex As Exception
             MsgBox("Error al buscar Habilidades en Rel." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
@@ -426,6 +429,7 @@ Partial Public Class CargaBase
             Return True
         Catch ex As Exception
             MsgBox("Error al Buscar Ejes en Rel." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
@@ -461,6 +465,7 @@ Partial Public Class CargaBase
             Return True
         Catch ex As Exception
             MsgBox("Error al Buscar Ejes en relación a Área." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
@@ -501,6 +506,7 @@ Partial Public Class CargaBase
             Return True
         Catch ex As Exception
             MsgBox("Error al Buscar OAE en Rel." + Chr(13) + Chr(10) + "Error: " + ErrorToString, MsgBoxStyle.Critical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
