@@ -254,8 +254,9 @@ Partial Public Class CargaBase
                             cmd.ExecuteNonQuery()
                             cn_main.Close()
                             'Segundo proceso
-                            cmd.CommandText = "SELECT MAX(IdAlumno) FROM Alumnos"
+                            cmd.CommandText = "SELECT IdAlumno FROM Alumnos WHERE Rut = @Rut"
                             cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("@Rut", exrowsCli.Range(ColRun & (numerorow1).ToString).Text.ToString & exrowsCli.Range(ColDv & (numerorow1).ToString).Text.ToString) 'RUT
                             cn_main.Open()
                             IdAlumno = CLng(cmd.ExecuteScalar)
                             cn_main.Close()
@@ -583,6 +584,7 @@ Partial Public Class CargaBase
                 Catch ex As Exception
                     MsgBox("Se produjo un Error al importar los datos. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
                     cn.Close()
+                    Idcurso = 0
                 End Try
 
                 ' A missing course is created with the mapped IdGrado and then looked up again by
@@ -648,7 +650,11 @@ Partial Public Class CargaBase
                         Continue For
                     End If
                 Catch ex As Exception
-                    Exit Sub
+                    barracarga.Value += 1
+                    exrowsCli.Range("A" & (numerorow1).ToString, "Y" & (numerorow1).ToString).Interior.ColorIndex = 3
+                    exrowsCli.Range("Z" & (numerorow1).ToString, "Z" & (numerorow1).ToString).Value = "RUT no válido."
+                    alumretirado = alumretirado + 1
+                    Continue For
                 End Try
 
                 ' Any MySqlException from this insert or the id lookup is handled as an existing
@@ -683,7 +689,7 @@ Partial Public Class CargaBase
                     cn.Close()
                     cmd.CommandText = "SELECT A.IdAlumno FROM Alumnos A WHERE Rut = @Rut"
                     cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("@Rut", exrowsCli.Range(ColRun & (numerorow1).ToString).Value.ToString & exrowsCli.Range(ColDv & (numerorow1).ToString).Value.ToString)
+                    cmd.Parameters.AddWithValue("@Rut", exrowsCli.Range(ColRun & (numerorow1).ToString).Text.ToString & exrowsCli.Range(ColDv & (numerorow1).ToString).Text.ToString)
                     cn.Open()
                     IdAlum = cmd.ExecuteScalar
                     cn.Close()
@@ -775,10 +781,16 @@ Partial Public Class CargaBase
                             exrowsCli.Range("Z" & (numerorow1).ToString, "Z" & (numerorow1).ToString).Value = "Se hizo re-ingreso del alumno, por lo que se reasigno el curso."
                         Catch ex As Exception
                             cn.Close()
+                            exbook.Save()
+                            exapp.Quit()
+                            cerrarExcel()
                             Exit Sub
                         End Try
                     Catch ex As Exception
                         cn.Close()
+                        exbook.Save()
+                        exapp.Quit()
+                        cerrarExcel()
                         Exit Sub
                     End Try
                 End If
