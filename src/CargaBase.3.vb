@@ -57,9 +57,18 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Errores]"       ' Borra todos los errores que pudiese haber en el Excel
-            cmd_ole.ExecuteNonQuery()
-            cn_ole.Close()
+            Dim crear As String = cmd_ole.CommandText
+            Try
+                cmd_ole.CommandText = "DROP TABLE [Errores]"       ' Borra todos los errores que pudiese haber en el Excel
+                cmd_ole.ExecuteNonQuery()
+                cmd_ole.CommandText = crear
+                cmd_ole.ExecuteNonQuery()
+                cn_ole.Close()
+            Catch exx As Exception
+                MsgBox("Se produjo un error al leer el Excel entregado. Error: " + ErrorToString() + " (" + exx.GetType.ToString + ")", MsgBoxStyle.Critical, "Error")           ' vbCritical
+                cn_ole.Close()
+                Exit Sub
+            End Try
         End Try
         cmd_ole.CommandText = "CREATE TABLE [Advertencias]([Curso] Char(200),[Grado] Char(200),[Id Grado] Integer,[Descripción] Char(255))"
         Try
@@ -74,9 +83,18 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Advertencias]"       ' Borra todos las advertencias que pudiese haber en el Excel
-            cmd_ole.ExecuteNonQuery()
-            cn_ole.Close()
+            Dim crear As String = cmd_ole.CommandText
+            Try
+                cmd_ole.CommandText = "DROP TABLE [Advertencias]"       ' Borra todos las advertencias que pudiese haber en el Excel
+                cmd_ole.ExecuteNonQuery()
+                cmd_ole.CommandText = crear
+                cmd_ole.ExecuteNonQuery()
+                cn_ole.Close()
+            Catch exx As Exception
+                MsgBox("Se produjo un error al leer el Excel entregado. Error: " + ErrorToString() + " (" + exx.GetType.ToString + ")", MsgBoxStyle.Critical, "Error")           ' vbCritical
+                cn_ole.Close()
+                Exit Sub
+            End Try
         End Try
 
         Try
@@ -134,7 +152,11 @@ Partial Public Class CargaBase
                         cmd_ole.Parameters.Clear()
                         ' OleDb parameters bind by position to the "?" marks, so the names are
                         ' ignored and the add order must match the column list.
-                        cmd_ole.CommandText = "INSERT INTO [Advertencias]([Curso],[Grado],[Id Grado],[Descripción]) VALUES (?,?,?,'Curso ya ingresado')"
+                        If TypeOf ex Is ConstraintException Then
+                            cmd_ole.CommandText = "INSERT INTO [Advertencias]([Curso],[Grado],[Id Grado],[Descripción]) VALUES (?,?,?,'Curso ya ingresado')"
+                        Else
+                            cmd_ole.CommandText = "INSERT INTO [Errores]([Curso],[Grado],[Id Grado],[Descripción]) VALUES (?,?,?,'Datos del curso no válidos')"
+                        End If
                         cmd_ole.Parameters.AddWithValue("@Curso", drow("Curso").ToString)
                         cmd_ole.Parameters.AddWithValue("@Grado", drow("Grado").ToString)
                         cmd_ole.Parameters.AddWithValue("@IdGrado", drow("Id Grado"))
@@ -203,6 +225,9 @@ Partial Public Class CargaBase
             da.Update(data)
         Catch ex As Exception
             MsgBox(ErrorToString())
+            Dim pendientes As Integer = data.Select("", "", DataViewRowState.Added).Length
+            code -= pendientes
+            cac += pendientes
         End Try
         MsgBox("Cursos ingresados correctamente: " + code.ToString + vbLf + "Mal ingresados al Excel : " + cex.ToString + vbLf + "Otros Problemas: " + cac.ToString, MsgBoxStyle.OkOnly, "")
 

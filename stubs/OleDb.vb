@@ -3,7 +3,7 @@
 ' so OleDb.OleDbConnection and, under Imports System.Data.OleDb, OleDbCommand bind here. It runs
 ' the statements CargaBase sends against the workbook named by the connection string's Data
 ' Source, through ClosedXML: SELECT * FROM [Sheet$] (first row as column names, HDR=Yes), CREATE
-' TABLE (a new sheet with that header), DELETE FROM (empties the data rows), INSERT INTO with
+' TABLE (a new sheet with that header), DROP TABLE (removes the sheet), INSERT INTO with
 ' parameters bound by position, and the adapter's Fill and Update (new rows).
 Imports System.Globalization
 Imports System.Text.RegularExpressions
@@ -107,7 +107,7 @@ Public Module OleDb
         End Sub
 
         Private Shared ReadOnly Crear As New Regex("^\s*CREATE\s+TABLE\s+\[([^\]]+)\]\s*\((.*)\)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Private Shared ReadOnly Borrar As New Regex("^\s*DELETE\s+FROM\s+\[([^\]]+)\]\s*$", RegexOptions.IgnoreCase)
+        Private Shared ReadOnly Borrar As New Regex("^\s*DROP\s+TABLE\s+\[([^\]]+)\]\s*$", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Insertar As New Regex("^\s*INSERT\s+INTO\s+\[([^\]]+)\]\s*\((.*?)\)\s*VALUES\s*\((.*)\)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Private Shared ReadOnly Seleccionar As New Regex("^\s*SELECT\s+\*\s+FROM\s+\[([^\]]+)\]\s*$", RegexOptions.IgnoreCase)
         Private Shared ReadOnly Nombres As New Regex("\[([^\]]+)\]|([^,\s\[\]]+)")
@@ -131,13 +131,9 @@ Public Module OleDb
             End If
             m = Borrar.Match(CommandText)
             If m.Success Then
-                Dim ws = Connection.Hoja(m.Groups(1).Value)
-                Dim u = ws.RangeUsed()
-                If u Is Nothing OrElse u.RowCount() < 2 Then Return 0
-                Dim n As Integer = u.RowCount() - 1
-                ws.Range(u.RangeAddress.FirstAddress.RowNumber + 1, u.RangeAddress.FirstAddress.ColumnNumber, u.RangeAddress.LastAddress.RowNumber, u.RangeAddress.LastAddress.ColumnNumber).Clear(XLClearOptions.Contents)
+                Connection.Hoja(m.Groups(1).Value).Delete()
                 Connection.Cambiado = True
-                Return n
+                Return 0
             End If
             m = Insertar.Match(CommandText)
             If m.Success Then
