@@ -32,8 +32,8 @@ Partial Public Class CargaBase
                     Exit For
                 End If
                 Try
-                    ' Any exception while reading or checking the RUT ends the import with no
-                    ' message.
+                    ' Any exception while reading or checking the RUT ends the import with an
+                    ' error message.
                     If Not verRut(.Range("A" & i.ToString()).Value.ToString) Then
                         barracarga.Value += 1
                         ' ColorIndex 3 is red in the default palette. The reason is written to
@@ -44,6 +44,8 @@ Partial Public Class CargaBase
                         Continue For
                     End If
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al importar los datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    exapp.Quit() : cerrarExcel()
                     Return
                 End Try
                 Dim x As Integer
@@ -61,7 +63,7 @@ Partial Public Class CargaBase
                     cmd.CommandText = "UPDATE Alumnos SET Mail = @Mail WHERE Rut = @Rut"
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@Rut", .Range("A" & i.ToString()).Value.ToString())
-                    cmd.Parameters.AddWithValue("@Mail", .Range("D" & i.ToString()).Value.ToString())
+                    cmd.Parameters.AddWithValue("@Mail", Convert.ToString(.Range("D" & i.ToString()).Value))
                     Try : cn.Open() : x = cmd.ExecuteNonQuery : cn.Close() : Catch ex As MySqlException
                         MsgBox("Se produjo un error al importar los datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
                         cn.Close() : exapp.Quit() : cerrarExcel()
@@ -72,6 +74,7 @@ Partial Public Class CargaBase
                     .Range("A" & i.ToString(), "D" & i.ToString()).Interior.ColorIndex = 4
                     actualizados += 1
                 Else
+                    barracarga.Value += 1
                     ' ColorIndex 6 is yellow in the default palette.
                     .Range("A" & i.ToString(), "D" & i.ToString()).Interior.ColorIndex = 6
                     .Range("E" & i.ToString(), "E" & i.ToString()).Value = "Alumno no existente en la base de datos"
@@ -119,8 +122,14 @@ Partial Public Class CargaBase
         ' If the Errores sheet already exists, the create fails and the catch empties the sheet
         ' instead, so each run starts with no earlier rows.
         Try : cmd_ole.ExecuteNonQuery() : cn_ole.Close() : Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Errores]"
-            cmd_ole.ExecuteNonQuery() : cn_ole.Close()
+            Try
+                cmd_ole.CommandText = "DROP TABLE [Errores]" : cmd_ole.ExecuteNonQuery()
+                cmd_ole.CommandText = "CREATE TABLE [Errores]([Nombre] Char(200),[Rut] Char(10),[Correo] Char(100),[Descripción] Char(255))"
+                cmd_ole.ExecuteNonQuery() : cn_ole.Close()
+            Catch ex2 As Exception
+                MsgBox("Se produjo un error al leer el Excel entregado. Error: " & ErrorToString() & " (" & ex2.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")
+                cn_ole.Close() : Return
+            End Try
         End Try
         cmd_ole.CommandText = "CREATE TABLE [Advertencias]([Nombre] Char(200),[Rut] Char(10),[Correo] Char(100),[Descripción] Char(255))"
         Try : cn_ole.Open() : Catch ex As Exception
@@ -129,8 +138,9 @@ Partial Public Class CargaBase
             Return
         End Try
         Try : cmd_ole.ExecuteNonQuery() : cn_ole.Close() : Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Advertencias]"
-            cmd_ole.ExecuteNonQuery() : cn_ole.Close()
+            Dim crear As String = cmd_ole.CommandText
+            cmd_ole.CommandText = "DROP TABLE [Advertencias]" : cmd_ole.ExecuteNonQuery()
+            cmd_ole.CommandText = crear : cmd_ole.ExecuteNonQuery() : cn_ole.Close()
         End Try
         Try : da.Fill(data) : Catch ex As Exception
             MsgBox("Se produjo un Error al obtener los registros de profesores almacenados en la base de datos asociada a su licencia. Error: " & ErrorToString() & " (" & ex.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")
@@ -211,7 +221,11 @@ Partial Public Class CargaBase
         Next
         ' Only rows added in the loop are sent through InsertCommand. Nothing is written to the
         ' database before this point.
-        Try : da.Update(data) : Catch ex As Exception : MsgBox(ErrorToString()) : End Try
+        Try : da.Update(data) : Catch ex As Exception
+            MsgBox("Se produjo un error al guardar los profesores en la base de datos. Error: " & ErrorToString() & " (" & ex.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")
+            MsgBox("Carga finalizada sin éxito", MsgBoxStyle.Information, "Error")
+            Return
+        End Try
         MsgBox("Profesores ingresados correctamente: " & ok.ToString() & vbLf & _
             "Mal ingresados al Excel : " & up.ToString() & vbLf & "Otros Problemas: " & error_in.ToString(), MsgBoxStyle.OkOnly, "")
     End Sub
