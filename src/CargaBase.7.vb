@@ -50,7 +50,10 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Errores]"
+            Dim crear As String = cmd_ole.CommandText
+            cmd_ole.CommandText = "DROP TABLE [Errores]"
+            cmd_ole.ExecuteNonQuery()
+            cmd_ole.CommandText = crear
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         End Try
@@ -67,7 +70,10 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Advertencias]"
+            Dim crear As String = cmd_ole.CommandText
+            cmd_ole.CommandText = "DROP TABLE [Advertencias]"
+            cmd_ole.ExecuteNonQuery()
+            cmd_ole.CommandText = crear
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         End Try
@@ -196,7 +202,12 @@ Partial Public Class CargaBase
                         Continue For
                     End If
                 End If
-                id_main = data_main.Select("Rut = '" + textoSql(f.Item("Rut")) + "'")(0)("IdProfesor")
+                Dim filaMain As DataRow = data_main.Select("Rut = '" + textoSql(f.Item("Rut")) + "'")(0)
+                If filaMain.RowState = DataRowState.Added Then
+                    id_main = CLng(seed_main) + data_main.Select("IdProfesor < " & filaMain("IdProfesor").ToString, "", DataViewRowState.Added).Length
+                Else
+                    id_main = filaMain("IdProfesor")
+                End If
             Finally
                 If id_main > 0 Then
                     If _
@@ -226,12 +237,35 @@ Partial Public Class CargaBase
             barracarga.Value += 1
         Next f
 
+        Dim tr_main As MySqlTransaction = Nothing
+        Dim tr As MySqlTransaction = Nothing
         Try
+            cn_main.Open()
+            tr_main = cn_main.BeginTransaction()
+            da_main.InsertCommand.Transaction = tr_main
+            da2_main.InsertCommand.Transaction = tr_main
+            cn.Open()
+            tr = cn.BeginTransaction()
+            da.InsertCommand.Transaction = tr
             da_main.Update(data_main)
             da2_main.Update(data2_main)
             da.Update(data)
+            tr_main.Commit()
+            tr.Commit()
         Catch ex As Exception
             MsgBox(ErrorToString())
+            Try
+                If tr_main IsNot Nothing Then tr_main.Rollback()
+            Catch
+            End Try
+            Try
+                If tr IsNot Nothing Then tr.Rollback()
+            Catch
+            End Try
+            Exit Sub
+        Finally
+            cn_main.Close()
+            cn.Close()
         End Try
 
         MsgBox("Profesores ingresados correctamente: " + errFormato.ToString + Chr(10) + "Mal ingresados al Excel : " + advExistenc.ToString + Chr(10) + "Otros Problemas: " + advOtros.ToString, MsgBoxStyle.OkOnly, "")
@@ -293,9 +327,17 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@ensayo", ensayo)
             cmd.Parameters.AddWithValue("@año", ejsheet.Name)
 
-            cn.Open()
             Dim existTabla As New Integer
-            existTabla = cmd.ExecuteScalar()
+            Try
+                cn.Open()
+                existTabla = cmd.ExecuteScalar()
+            Catch ex As Exception
+                MsgBox("Se produjo un error al importar los datos. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
+                cn.Close()
+                exapp.Quit()
+                Funciones.cerrarExcel()
+                Exit Sub
+            End Try
 
             If (existTabla > 0) Then
                 MsgBox("El año " + ejsheet.Name + " ya fue ingresado. La tabla " + ejsheet.Name + " no será ingresada.", MsgBoxStyle.Critical, "Tabla ingresada")
