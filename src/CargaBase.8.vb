@@ -36,15 +36,23 @@ Partial Public Class CargaBase
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@ensayo", ensayo)
             cmd.Parameters.AddWithValue("@año", sheet.Name)
-            cn.Open()
-            ' Any existing row for this ensayo and year makes the whole sheet be skipped.
-            If CInt(cmd.ExecuteScalar) > 0 Then
-                MsgBox("El año " + sheet.Name + " ya fue ingresado. La tabla " + sheet.Name + " no será ingresada.", MsgBoxStyle.Critical, "Tabla ingresada")
+            Try
+                cn.Open()
+                ' Any existing row for this ensayo and year makes the whole sheet be skipped.
+                If CInt(cmd.ExecuteScalar) > 0 Then
+                    MsgBox("El año " + sheet.Name + " ya fue ingresado. La tabla " + sheet.Name + " no será ingresada.", MsgBoxStyle.Critical, "Tabla ingresada")
+                    cn.Close()
+                    Continue For
+                Else
+                    cn.Close()
+                End If
+            Catch ex As Exception
+                MsgBox("Se produjo un error al importar los datos. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
                 cn.Close()
-                Continue For
-            Else
-                cn.Close()
-            End If
+                exapp.Quit()
+                Funciones.cerrarExcel()
+                Exit Sub
+            End Try
 
             'Saca la cantidad de filas utilizadas en el archivo Excel
             Dim filas As Integer = exsheet.UsedRange.Rows.Count
@@ -132,10 +140,9 @@ Partial Public Class CargaBase
             asig_excel = asig_excel.Trim()
             asig_limpio = sinAcentos(asig_excel)
             asig_limpio = sinSimbolos(asig_limpio)
-            ' Split uses a single space, so two spaces in a row give an empty entry that still
-            ' counts as a word in i. A CRLF line break turns into two spaces, so "Lenguaje" CRLF
-            ' "Oral" gives i = 3.
-            Dim asig_palabras() As String = Split(asig_limpio, " ")
+            ' Split drops the empty entries left by repeated spaces. A CRLF line break turns into
+            ' two spaces, so "Lenguaje" CRLF "Oral" gives i = 2.
+            Dim asig_palabras() As String = asig_limpio.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             For Each palabra As String In asig_palabras
                 i += 1
             Next
@@ -427,6 +434,7 @@ Partial Public Class CargaBase
             End If
         Catch ex As Exception
             MsgBox("Error al Ingresar OAH." + Chr(13) + Chr(10) + "Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
+            cn.Close()
         End Try
         ' The new OAH Id is returned even if a link insert failed. It is 0 only when the OAH
         ' insert or the MAX lookup fails.
@@ -512,6 +520,7 @@ Partial Public Class CargaBase
             End If
         Catch ex As Exception
             MsgBox("Error al Ingresar Habilidad." + Chr(13) + Chr(10) + "Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
+            cn.Close()
         End Try
         ' The new habilidad Id is returned even when the relation steps fail. It is 0 only when
         ' the habilidad insert fails.
