@@ -114,7 +114,7 @@ Partial Public Class CargaBase
                     cn.Open()
                     cmd.ExecuteNonQuery()
                     cn.Close()
-                    Return True
+                    Return IdOAH
                 Catch ex As Exception
                     MsgBox("Se produjo un error al ingresar Relación Habilidad y Objetivo de Aprendizaje. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
                     cn.Close()
@@ -271,7 +271,7 @@ Partial Public Class CargaBase
         Catch ex As Exception
             MsgBox("Error al Ingresar Área. " & ControlChars.NewLine & "Error: " & _
                    ErrorToString(), MsgBoxStyle.Critical, "Error")
-
+            cn.Close()
             Return idarea
         End Try
         Return idarea
@@ -375,6 +375,7 @@ Partial Public Class CargaBase
             End If
         Catch ex As Exception
             MsgBox("Error al Ingresar Eje." & ControlChars.NewLine & "Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+            cn.Close()
         End Try
         Return ideje
     End Function
@@ -516,6 +517,7 @@ Partial Public Class CargaBase
             End If
         Catch ex As Exception
             MsgBox("Error al Ingresar Unidad." & ControlChars.NewLine & "Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+            cn.Close()
         End Try
         Return idunidad
     End Function
