@@ -228,6 +228,7 @@ Partial Public Class ConexionDB
             ext = cmd.ExecuteScalar.ToString
             cn.Close()
         Catch ex As Exception
+            cn.Close()
             MsgBox("Se produjo un error al obtener la extensión del logo institucional almacenado en la base de datos. Error: " & ErrorToString() & " (" & ex.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")
         End Try
 
@@ -439,7 +440,7 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
         ' The base record is tied to the highest IdEncuesta. If Encuestas is empty, MAX returns
-        ' NULL, the conversion throws and id stays 0, so IdEncuesta 0 is inserted.
+        ' NULL, the conversion throws and False is returned without inserting.
         cmd.CommandText = "SELECT MAX(IdEncuesta) FROM Encuestas"
         Dim id As Integer = 0
         Try
@@ -449,6 +450,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return False
         End Try
 
         cmd.CommandText = "INSERT INTO EncuestasBase(IdEncuesta) " & _
@@ -460,9 +462,10 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return False
         End Try
 
-        ' True is returned even if either statement failed.
+        ' True is returned only when both statements succeeded.
         Return True
 
     End Function
