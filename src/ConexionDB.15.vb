@@ -122,7 +122,7 @@ Partial Public Class ConexionDB
         Else
             If tipo = "Test" Then
                 If niv1.Length = 0 Then
-                    cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P WHERE P.IdPrueba = @id"
+                    cmd.CommandText = "SELECT DISTINCT C.Nombre AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P ON P.IdPrueba = R.IdPrueba WHERE P.IdPrueba = @id"
                 Else
                     cmd.CommandText = "SELECT DISTINCT CONCAT(C.Nombre,CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso, C.IdCurso, C.IdGrado, RA.IdNivel, C.Nombre FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P ON P.IdPrueba = R.IdPrueba WHERE P.IdPrueba = @id"
                 End If
@@ -242,7 +242,7 @@ salir:
         Else
             If tipo = "Test" Then
                 If niv1.Length = 0 Then
-                    cmd.CommandText = "SELECT DISTINCT CONCAT( @institucion, @guion,C.Nombre) AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre, CAST(@cliente AS SIGNED) as cliente FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P WHERE P.IdPrueba = @id"
+                    cmd.CommandText = "SELECT DISTINCT CONCAT( @institucion, @guion,C.Nombre) AS Curso, C.IdCurso, C.IdGrado, CAST('0' AS SIGNED) AS IdNivel, C.Nombre, CAST(@cliente AS SIGNED) as cliente FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P ON P.IdPrueba = R.IdPrueba WHERE P.IdPrueba = @id"
                 Else
                     cmd.CommandText = "SELECT DISTINCT CONCAT( @institucion, @guion,CONCAT(C.Nombre,CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END)) AS Curso, C.IdCurso, C.IdGrado, RA.IdNivel, C.Nombre, CAST(@cliente AS SIGNED) as cliente FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN RelAlumCur RA ON R.IdAlumno = RA.IdAlumno INNER JOIN Cursos C ON RA.IdCurso = C.IdCurso INNER JOIN " & NombreTabla("Pruebas", tipo) & " P ON P.IdPrueba = R.IdPrueba WHERE P.IdPrueba = @id"
                 End If
