@@ -98,7 +98,6 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
-            cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al crear la prueba en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
@@ -113,10 +112,9 @@ Partial Public Class ConexionDB
         ' the SELECT. For example, PSUMini becomes PruebasPSU.
         If tipo = "PSUMini" Then tipo = "PSU"
         If tipo = "PTUMini" Then tipo = "PTU"
-        cmd.CommandText = "SELECT MAX(IdPrueba) FROM Pruebas" & tipo
+        cmd.CommandText = "SELECT IdPrueba FROM Pruebas" & tipo & " WHERE IdPrueba = LAST_INSERT_ID()"
 
         Try
-            cn.Open()
             idp = CInt(cmd.ExecuteScalar())
             resultado = idp
             cn.Close()
