@@ -437,6 +437,7 @@ Partial Public Class ConexionDB
             idPrueba = cmd.ExecuteScalar
             cn.Close()
         Catch ex As Exception
+            idPrueba = 0
             cn.Close()
         End Try
         Return idPrueba
