@@ -51,13 +51,13 @@ Partial Public Class ConexionDB
         cmd.CommandText = "SELECT MAX(IdHabilidades) FROM HabilidadesPTU"
         Try
             cn.Open()
-            ' If the insert worked but this read fails, result keeps the insert's row count of 1
-            ' instead of an id. The insert's parameters are still attached, but this query has no
-            ' placeholders that use them.
+            ' If the insert worked but this read fails, result is set back to 0. The insert's
+            ' parameters are still attached, but this query has no placeholders that use them.
             result = cmd.ExecuteScalar()
 
             cn.Close()
         Catch ex As Exception
+            result = 0
             cn.Close()
         End Try
 A:
@@ -107,21 +107,21 @@ A:
             Try
                 cn.Open()
                 cmd.ExecuteNonQuery()
+                result = CInt(cmd.LastInsertedId)
                 cn.Close()
             Catch ex As Exception
                 cn.Close()
                 GoTo A
             End Try
-            ' The new id is read as the highest IdEnsayo in the table after the insert, not from
-            ' the insert itself. addHabilidadPTU reads its id the same way.
-            cmd.CommandText = "SELECT MAX(IdEnsayo) FROM Ensayos" & tipo
+            ' The new id is taken from the insert itself and then read back by that id.
+            ' addHabilidadPTU reads its id as the highest id in its table.
+            cmd.CommandText = "SELECT IdEnsayo FROM Ensayos" & tipo & " WHERE IdEnsayo = " & result
             Try
                 cn.Open()
                 result = cmd.ExecuteScalar()
                 cn.Close()
             Catch ex As Exception
                 cn.Close()
-                GoTo A
             End Try
         End If
         For i = 0 To asig.Rows.Count - 1
