@@ -255,6 +255,7 @@ Partial Public Class ConexionDB
             Loop
             cn.Open()
             cmd.ExecuteNonQuery()
+            respuesta = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al crear el eje en la base de datos. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -262,10 +263,11 @@ Partial Public Class ConexionDB
             Return respuesta
         End Try
 
-        ' The new axis id is taken as the highest IdEje. This holds only if no other row is
-        ' inserted into Ejes between the insert and this read. On an empty table MAX gives DBNull,
-        ' the cast to Integer throws, and the catch shows the message and returns 0.
-        cmd.CommandText = "SELECT MAX(IdEje) FROM Ejes"
+        ' The new axis id is taken from the insert above and confirmed by reading its row back.
+        ' If the row is not found the read gives Nothing and respuesta becomes 0.
+        cmd.CommandText = "SELECT IdEje FROM Ejes WHERE IdEje = @eje"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@eje", respuesta)
         Try
             Do Until cn.State = ConnectionState.Closed
             Loop
@@ -454,6 +456,7 @@ Partial Public Class ConexionDB
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    respuest = CInt(cmd.LastInsertedId)
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al crear el Area Tematica en la base de datos. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -461,9 +464,11 @@ Partial Public Class ConexionDB
                     Exit Sub
                 End Try
 
-                ' Each new area's id is read as the highest IdArea right after its own insert, so
-                ' the insert and the read must stay in this order.
-                cmd.CommandText = "SELECT MAX(IdArea) FROM Areas"
+                ' Each new area's id comes from its own insert and is confirmed by reading its row
+                ' back, so the insert and the read must stay in this order.
+                cmd.CommandText = "SELECT IdArea FROM Areas WHERE IdArea = @area"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@area", respuest)
                 Try
                     cn.Open()
                     respuest = cmd.ExecuteScalar
