@@ -233,26 +233,13 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout() = 999999
 
+        Dim nhab As Integer = 0
         ' mineduc is an Integer, so the concatenation can only place a number in the SQL text.
-        cmd.CommandText() = "INSERT INTO Habilidades(Nombre, Mineduc) VALUES (@nombre, " & mineduc & ")"
+        ' LAST_INSERT_ID() is read in the same command and connection, so it is the id of this insert.
+        cmd.CommandText() = "INSERT INTO Habilidades(Nombre, Mineduc) VALUES (@nombre, " & mineduc & "); SELECT LAST_INSERT_ID()"
 
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@nombre", nombre)
-
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            MsgBox("Se produjo un error al crear la habilidad en la base de datos. " & "Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
-            cn.Close()
-            Exit Sub
-        End Try
-
-        Dim nhab As Integer = 0
-        ' The new skill's id is taken as the largest IdHabilidad. That is the row just inserted
-        ' only while no other insert lands between the two statements.
-        cmd.CommandText() = "SELECT MAX(IdHabilidad) FROM Habilidades"
 
         Try
             cn.Open()
