@@ -24,7 +24,7 @@ Partial Public Class ConexionDB
         ' The timeout is in seconds; 999999 is about 11.6 days.
         comm.CommandTimeout = 999999
 
-        ' Today is kept only when the lookup below throws. When no row exists, ExecuteScalar
+        ' Today is only a starting value; a failed lookup below is reported and ends the routine. When no row exists, ExecuteScalar
         ' returns Nothing and the Date takes its default value, which the later "<> Nothing" tests
         ' read as no earlier correction.
         fecha_anterior = Today
@@ -59,6 +59,9 @@ Partial Public Class ConexionDB
             fecha_anterior = comm.ExecuteScalar
             cn.Close()
         Catch ex As Exception
+            MsgBox("Se produjo un error al guardar las correcciones. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+            cn.Close()
+            Exit Sub
         End Try
 
         '***************************************
@@ -164,6 +167,9 @@ Partial Public Class ConexionDB
                     End If
 
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al guardar las correcciones. Error 2: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    cn.Close()
+                    Exit Sub
                 End Try
             ElseIf prueba.Tipo = "SIMCE" Then
                 Try
@@ -195,6 +201,9 @@ Partial Public Class ConexionDB
                         comm.CommandText = "INSERT INTO Resultados" & prueba.Tipo & "(IdPrueba, IdAlumno, Forma, Respuesta, B, M, O, PPon, PCer, PAb, Nota, P, Fecha) VALUES (@id, @idal, @forma, @resp, @b, @m, @o, @PPon, @PCer, @PAb, @nota, @p, @fecha)"
                     End If
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al guardar las correcciones. Error 2: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    cn.Close()
+                    Exit Sub
                 End Try
                 '****************************************************************************
             Else 'iff prueba.Tipo = "PSU"
@@ -237,6 +246,9 @@ Partial Public Class ConexionDB
                         comm.CommandText = "INSERT INTO Resultados" & prueba.Tipo & "(IdPrueba, IdAlumno, Forma, Respuesta, B, M, O, PPon, PCer, PAb, Nota, PC, PS, P, Fecha) VALUES (@id, @idal, @forma, @resp, @b, @m, @o, @PPon, @PCer, @PAb, @nota, @pc, @ps, @p, @fecha)"
                     End If
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al guardar las correcciones. Error 2: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    cn.Close()
+                    Exit Sub
                 End Try
             End If
 
