@@ -121,9 +121,8 @@ Partial Public Class ConexionDB
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        ' Unlike loadRes, Universitario, TP and Base are not listed here, so they return the PS
-        ' column.
-        If tipo = "Curr" Or tipo = "Diag" Or tipo = "Libre" Or tipo = "PME" Or tipo = "Test" Then
+        ' Unlike loadRes, Base is not listed here, so it returns the PS column.
+        If tipo = "Curr" Or tipo = "Universitario" Or tipo = "TP" Or tipo = "Diag" Or tipo = "Libre" Or tipo = "PME" Or tipo = "Test" Then
             cmd.CommandText = "SELECT A.Nombre, R.Nota FROM Resultados" & tipo & " R INNER JOIN Alumnos A ON R.IdAlumno = A.IdAlumno WHERE R.IdPrueba = @id ORDER BY A.Nombre ASC"
         ElseIf tipo = "SIMCE" Then
             cmd.CommandText = "SELECT A.Nombre, R.P FROM Resultados" & tipo & " R INNER JOIN Alumnos A ON R.IdAlumno = A.IdAlumno WHERE R.IdPrueba = @id ORDER BY A.Nombre ASC"
