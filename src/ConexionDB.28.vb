@@ -11,6 +11,8 @@ Partial Public Class ConexionDB
 
         If prueba.Tipo = "Base" Then
             cmd.CommandText = "SELECT DISTINCT A.Nombre, R.Respuesta, C.Nombre as Curso, A.Rut FROM Resultados" & prueba.Tipo & " R INNER JOIN Alumnos A ON R.IdAlumno = A.IdAlumno INNER JOIN RelAlumCur RA ON A.IdAlumno = RA.IdAlumno INNER JOIN Cursos as C on C.IdCurso=RA.IdCurso WHERE R.IdPrueba = @id ORDER BY A.Nombre ASC"
+        Else
+            Return dt
         End If
 
         cmd.Parameters.Clear()
