@@ -123,20 +123,20 @@ Partial Public Class ConexionDB
         Dim i As Integer
         For i = 0 To table.Rows.Count - 1
             cmd.Parameters("@fecha").Value = table(i)(0)
-            ' Each date gets the average of every mark from that date onward, not only the marks
+            ' Each date gets the average of every mark up to and including that date, not only the marks
             ' on that date. UNION ALL keeps repeated marks so each one counts: marks 4.0, 6.0 and
             ' 6.0 average 5.33.
             sql = "(SELECT RC.Nota AS n FROM ResultadosCurr RC INNER JOIN PruebasCurr PC ON RC.IdPrueba = PC.IdPrueba " +
-                                                "WHERE RC.IdAlumno = @alumno AND PC.IdRel = @rel AND RC.Fecha >= @fecha"
+                                                "WHERE RC.IdAlumno = @alumno AND PC.IdRel = @rel AND RC.Fecha <= @fecha"
             sql += " UNION ALL SELECT RC.Nota AS n FROM ResultadosDiag RC INNER JOIN PruebasDiag PC ON RC.IdPrueba = PC.IdPrueba " +
-                                                "WHERE RC.IdAlumno = @alumno AND PC.IdRel = @rel AND RC.Fecha >= @fecha"
+                                                "WHERE RC.IdAlumno = @alumno AND PC.IdRel = @rel AND RC.Fecha <= @fecha"
 
             sql += " UNION ALL SELECT RL.Nota AS n FROM ResultadosLibre RL INNER JOIN PruebasLibre PL ON RL.IdPrueba = PL.IdPrueba " +
-                                                    "WHERE RL.IdAlumno = @alumno AND PL.IdRel = @rel AND RL.Fecha >= @fecha"
+                                                    "WHERE RL.IdAlumno = @alumno AND PL.IdRel = @rel AND RL.Fecha <= @fecha"
             sql += " UNION ALL SELECT RP.Nota AS n FROM ResultadosPSU RP INNER JOIN PruebasPSU PP ON RP.IdPrueba = PP.IdPrueba INNER JOIN DistEnsayosPSU DP ON PP.IdEnsayo = DP.IdEnsayo " +
-                             "WHERE RP.IdAlumno = @alumno AND DP.IdRel = @rel AND RP.Fecha >= @fecha"
+                             "WHERE RP.IdAlumno = @alumno AND DP.IdRel = @rel AND RP.Fecha <= @fecha"
             sql += " UNION ALL SELECT RS.Nota AS n FROM ResultadosSIMCE RS INNER JOIN PruebasSIMCE PS ON RS.IdPrueba = PS.IdPrueba INNER JOIN DistEnsayosSIMCE DS ON PS.IdEnsayo = DS.IdEnsayo " +
-                         "WHERE RS.IdAlumno = @alumno AND DS.IdRel = @rel AND RS.Fecha >= @fecha)"
+                         "WHERE RS.IdAlumno = @alumno AND DS.IdRel = @rel AND RS.Fecha <= @fecha)"
             cmd.CommandText = "SELECT AVG(tabla.n) FROM " + sql + " tabla"
             Dim notaprom As Double = 0
             Dim nivel As Integer = 1

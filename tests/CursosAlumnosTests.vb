@@ -193,8 +193,8 @@ Public Class CursosAlumnosTests
         ' latest level on or before the date: C keeps the March row
         Assert.Equal({"A:1", "B:2", "C:3"}, clas.Rows.Cast(Of DataRow).Select(Function(r) r("Nombre") & ":" & r("Niv")))
         Assert.Equal(#2024-03-01#, desde)
-        ' from April on: average of marks from each date onward (4 and 6 -> 5.0 level 2; then 6 -> level 3)
-        Assert.Equal("2024-03-01:3.50:1,2024-04-10:5.00:2,2024-06-10:6.00:3",
+        ' from April on: average of marks up to each date (4 -> level 1; then 4 and 6 -> 5.0 level 2)
+        Assert.Equal("2024-03-01:3.50:1,2024-04-10:4.00:1,2024-06-10:5.00:2",
                      BaseDatos.Valor(cn, "SELECT GROUP_CONCAT(CONCAT(Fecha, ':', Prom, ':', Niv) ORDER BY Fecha) FROM NivelAlumno WHERE IdAlumno = 1"))
         Assert.Equal("1:1,2:4,3:1", BaseDatos.Valor(cn, "SELECT GROUP_CONCAT(CONCAT(IdAlumno, ':', IdNivel) ORDER BY IdAlumno) FROM RelAlumCur"))
     End Sub
