@@ -27,6 +27,7 @@ Partial Public Class ConexionDB
                 ' Removes the comma after the last placeholder. With two rows the filter becomes "
                 ' TC.IdUnidad IN ( @f0, @f1) ". The names come from valores.Count, so @fN always
                 ' matches valores(N).
+                If valores.Count = 0 Then Return total
                 filtro = filtro.TrimEnd(",")
                 filtro &= ") "
                 cmd.CommandText = "SELECT COUNT(P.IdPregunta) FROM PreguntasBase P, PreguntaBaseEnTipo T, RelPreguntaCurr TC WHERE TC.IdPregunta = P.IdPregunta AND T.IdPregunta = P.IdPregunta and T.Curr=1 AND P.Idrel=@idrel AND " & filtro
@@ -44,6 +45,7 @@ Partial Public Class ConexionDB
                         filtro &= " @f" & valores.Count & ","
                         valores.Add(dr("IdEje"))
                     Next
+                    If valores.Count = 0 Then Return total
                     filtro = filtro.TrimEnd(",")
                     filtro &= ") "
                     cmd.CommandText = "SELECT COUNT(P.IdPregunta) FROM PreguntasBase P, DistEnsayosPSU D, PreguntaBaseEnTipo T, RelPreguntaDiag TD WHERE TD.IdPregunta = P.IdPregunta AND T.IdPregunta = P.IdPregunta and T.Diag = 1 and P.IdRel=D.IdRel AND D.IdEnsayo =@idrel And " & filtro
@@ -100,6 +102,7 @@ Partial Public Class ConexionDB
                         filtro &= " @f" & valores.Count & ","
                         valores.Add(dr("Unidad"))
                     Next
+                    If valores.Count = 0 Then Return total
                     filtro = filtro.TrimEnd(",")
                     filtro &= ") "
                     ' The subquery keeps only tests linked to at least one of the given units. The
