@@ -330,6 +330,11 @@ Partial Public Class ConexionDB
             End Try
         Next
 
+        If dt.Columns.Count = 0 Then
+            For Each c As String In {"Curso", "IdCurso", "IdGrado", "IdNivel", "Nombre"}
+                dt.Columns.Add(c)
+            Next
+        End If
         dt.DefaultView.Sort = "IdGrado ASC, Nombre ASC, IdNivel ASC"
         ' The sorted view keeps its order in the new table. The distinct flag removes courses
         ' repeated across several tests.
