@@ -205,9 +205,9 @@ Partial Public Class ConexionDB
     Public Shared Function respaldaBase(ByVal rutacn As String, ByVal ruta As String) As Boolean
         IO.Directory.CreateDirectory(ruta.Substring(0, 3) & "Talnevio")
         ' The batch file grants full control on the temporary folder to the account named in the
-        ' icacls line. Process.Start does not wait for it to finish.
+        ' icacls line. The backup waits for it to finish.
         File.WriteAllText(Application.StartupPath & "\Permisos.bat", "icacls " & ruta.Substring(0, 3) & "Talnevio " & "/grant " & "MSSQL$" & "TALNEVIO:(F,WD)")
-        Process.Start(Application.StartupPath & "\Permisos.bat")
+        Process.Start(Application.StartupPath & "\Permisos.bat").WaitForExit()
         Dim res As Boolean = False
         Dim cn As New MySqlConnection(rutacn)
         Try
@@ -235,7 +235,7 @@ Partial Public Class ConexionDB
         IO.Directory.CreateDirectory(ruta.Substring(0, 3) & "Talnevio")
         File.Copy(ruta & "\DB50.bak", ruta.Substring(0, 3) & "Talnevio\DB50.bak", True)
         File.WriteAllText(Application.StartupPath & "\Permisos.bat", "icacls " & ruta.Substring(0, 3) & "Talnevio " & "/grant " & "MSSQL$" & "TALNEVIO:(F,WD)")
-        Process.Start(Application.StartupPath & "\Permisos.bat")
+        Process.Start(Application.StartupPath & "\Permisos.bat").WaitForExit()
         Dim res As Boolean = False
         ' The shared connection is closed so it is not left open across the restore. The restore
         ' itself uses its own connection.
