@@ -9,25 +9,15 @@ Partial Public Class ConexionDB
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
-        cmd.CommandText = "INSERT INTO Encuestas(Nombre, Temas, Preguntas, Fecha, Opcion) VALUES(@nombre, @temas, @preguntas, @fecha, @Opcion)"
+        Dim idEncuesta As Long
+        ' The new survey's id is read in the same batch as the insert.
+        cmd.CommandText = "INSERT INTO Encuestas(Nombre, Temas, Preguntas, Fecha, Opcion) VALUES(@nombre, @temas, @preguntas, @fecha, @Opcion); SELECT LAST_INSERT_ID()"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@nombre", nombre)
         cmd.Parameters.AddWithValue("@temas", temas)
         cmd.Parameters.AddWithValue("@preguntas", preguntas)
         cmd.Parameters.AddWithValue("@fecha", fecha)
         cmd.Parameters.AddWithValue("@Opcion", Opcion)
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            MsgBox("Se produjo un error al crear la encuesta. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
-            cn.Close()
-            Exit Sub
-        End Try
-        Dim idEncuesta As Long
-        ' The new survey's id is taken as the highest IdEncuesta right after the insert.
-        cmd.CommandText = "SELECT MAX(IdEncuesta) FROM Encuestas"
         Try
             cn.Open()
             idEncuesta = cmd.ExecuteScalar
