@@ -150,9 +150,12 @@ Partial Public Class ConexionDB
             da.Fill(data)
         Catch ex As Exception
             cn.Open()
-            cmd.CommandText = "ALTER TABLE Alumnos ADD Mail CHAR(200) NOT NULL DEFAULT ''"
-            cmd.ExecuteNonQuery()
-            cn.Close()
+            Try
+                cmd.CommandText = "ALTER TABLE Alumnos ADD Mail CHAR(200) NOT NULL DEFAULT ''"
+                cmd.ExecuteNonQuery()
+            Finally
+                cn.Close()
+            End Try
         End Try
         cmd.CommandText = "SELECT Activo FROM PruebasCurr"
         da.SelectCommand = cmd
@@ -161,15 +164,18 @@ Partial Public Class ConexionDB
             da.Fill(data)
         Catch ex As Exception
             cn.Open()
-            cmd.CommandText = "ALTER TABLE PruebasCurr ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "ALTER TABLE PruebasLibre ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "ALTER TABLE PruebasSIMCE ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "ALTER TABLE PruebasPSU ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cn.Close()
+            Try
+                cmd.CommandText = "ALTER TABLE PruebasCurr ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "ALTER TABLE PruebasLibre ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "ALTER TABLE PruebasSIMCE ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "ALTER TABLE PruebasPSU ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+            Finally
+                cn.Close()
+            End Try
         End Try
         cmd.CommandText = "SELECT Activo FROM Alumnos"
         da.SelectCommand = cmd
@@ -178,13 +184,16 @@ Partial Public Class ConexionDB
             da.Fill(data)
         Catch ex As Exception
             cn.Open()
-            cmd.CommandText = "ALTER TABLE Alumnos ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "ALTER TABLE Cursos ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "ALTER TABLE Asignaturas ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
-            cmd.ExecuteNonQuery()
-            cn.Close()
+            Try
+                cmd.CommandText = "ALTER TABLE Alumnos ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "ALTER TABLE Cursos ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "ALTER TABLE Asignaturas ADD Activo TINYINT(1) NOT NULL DEFAULT 1"
+                cmd.ExecuteNonQuery()
+            Finally
+                cn.Close()
+            End Try
         End Try
     End Sub
 
