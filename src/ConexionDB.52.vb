@@ -4,6 +4,9 @@ Partial Public Class ConexionDB
 
 
     Public Shared Function getNivelesResultadosCursoPorcentaje(ByVal rutacn As String, ByVal ID As String, ByVal cliente As String, ByVal tipo As String, ByVal ClasActivo As Boolean, Optional ByVal niv1 As String = "", Optional niv2 As String = "", Optional niv3 As String = "", Optional ByVal cantidad As Integer = 3, Optional ByVal corte1 As Decimal = 0, Optional ByVal corte2 As Decimal = 0, Optional ByVal corte3 As Decimal = 0, Optional ByVal nombre1 As String = "", Optional ByVal nombre2 As String = "", Optional ByVal nombre3 As String = "", Optional ByVal nombre4 As String = "") As DataTable
+        Dim txtCorte1 As String = corte1.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim txtCorte2 As String = corte2.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim txtCorte3 As String = corte3.ToString(Globalization.CultureInfo.InvariantCulture)
         Dim dt As New DataTable
         Dim es_institucional As String = EsInstitucional(ID, tipo, rutacn)
         Dim nombre_cliente As String = ""
@@ -23,45 +26,45 @@ Partial Public Class ConexionDB
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 ElseIf tipo = "SIMCE" Then
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (P)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (P)<" & corte2 & " and (P)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (P)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
+                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel=P.IdRel group by IdNivel, cliente, IdCurso"
                 End If
             Else
                 If tipo = "PSU" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 ElseIf tipo = "SIMCE" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (P)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (P)<" & corte2 & " and (P)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "', " & _
-                    "count( CASE WHEN (P)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
+                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "', " & _
+                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 End If
             End If
@@ -75,35 +78,35 @@ Partial Public Class ConexionDB
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel=P.IdRel group by IdNivel, cliente, IdCurso"
                 End If
             Else
                 If tipo = "PSU" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
                     "FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
                     "FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 End If
             End If
@@ -134,6 +137,9 @@ Partial Public Class ConexionDB
 
 
     Public Shared Function getNivelesResultadoColegio(ByVal nombre As String, ByVal rutacn As String, ByVal ID As String, ByVal cliente As String, ByVal tipo As String, ByVal ClasActivo As Boolean, Optional ByVal niv1 As String = "", Optional niv2 As String = "", Optional niv3 As String = "", Optional ByVal cantidad As Integer = 3, Optional ByVal corte1 As Decimal = 0, Optional ByVal corte2 As Decimal = 0, Optional ByVal corte3 As Decimal = 0, Optional ByVal nombre1 As String = "", Optional ByVal nombre2 As String = "", Optional ByVal nombre3 As String = "", Optional ByVal nombre4 As String = "") As DataTable
+        Dim txtCorte1 As String = corte1.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim txtCorte2 As String = corte2.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim txtCorte3 As String = corte3.ToString(Globalization.CultureInfo.InvariantCulture)
         Dim dt As New DataTable
         Dim es_institucional As String = EsInstitucional(ID, tipo, rutacn)
         Dim nombre_cliente As String = ""
@@ -148,37 +154,37 @@ Partial Public Class ConexionDB
         If cantidad = 3 Then
             If tipo = "PSU" Then
                 cmd.CommandText = "SELECT 0 as 'IdNivel' , " & cliente & " as cliente, 0 as 'IdCurso', @nombre AS 'Curso'  , " & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & nombre2 & "'," & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & nombre3 & "' " & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & nombre2 & "'," & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & nombre3 & "' " & _
                      " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             ElseIf tipo = "SIMCE" Then
                 cmd.CommandText = "SELECT 0 as 'IdNivel' , " & cliente & " as cliente, 0 as 'IdCurso', @nombre AS 'Curso'  , " & _
-                     "count( CASE WHEN (P)<" & corte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
-                     "count( CASE WHEN (P)<" & corte2 & " and (P)>=" & corte1 & " then 1 else null END) as '" & nombre2 & "'," & _
-                     "count( CASE WHEN (P)>=" & corte2 & " then 1 else null END) as '" & nombre3 & "' " & _
+                     "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
+                     "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '" & nombre2 & "'," & _
+                     "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '" & nombre3 & "' " & _
                      " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             Else
                 cmd.CommandText = "SELECT 0 as 'IdNivel' , " & cliente & " as cliente, 0 as 'IdCurso',  @nombre AS 'Curso' , " & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & nombre2 & "'," & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & nombre3 & "' " & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & nombre2 & "'," & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & nombre3 & "' " & _
                      " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             End If
         ElseIf cantidad = 4 Then
             If tipo = "PSU" Then
                 cmd.CommandText = "SELECT 0 as 'IdNivel' , " & cliente & " as cliente, 0 as 'IdCurso',  @nombre AS 'Curso' , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & nombre2 & "',"
-                cmd.CommandText &= "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & nombre3 & "' ," & _
-                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & nombre4 & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & nombre2 & "',"
+                cmd.CommandText &= "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & nombre3 & "' ," & _
+                     "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & nombre4 & "' " & _
                      "FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             Else
                 cmd.CommandText = "SELECT 0 as 'IdNivel' , " & cliente & " as cliente, 0 as 'IdCurso',  @nombre AS 'Curso' , " & _
-                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
-                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte1 & " then 1 else null END) as '" & nombre2 & "' ," & _
-                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & corte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & corte2 & " then 1 else null END) as '" & nombre3 & "',"
-                cmd.CommandText &= "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & corte3 & " then 1 else null END) as '" & nombre4 & "' " & _
+                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & nombre1 & "' ," & _
+                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & nombre2 & "' ," & _
+                "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & nombre3 & "',"
+                cmd.CommandText &= "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & nombre4 & "' " & _
                   " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             End If
         End If
