@@ -19,9 +19,10 @@ Partial Public Class ConexionDB
         Dim idgrupo As String = ""
         Dim tagenunciado As String = "_EnunciadoPrueba.rtf"
         Dim indextag As Integer = 0
-        ' The seven grades are added only when loadGrad returns exactly 12 rows. After they are
-        ' added the count is 19, so a rerun skips this block.
-        If loadGrad(rutacn).Rows.Count = 12 Then
+        ' The seven grades are added only when loadGrad returns 12 to 18 rows, and each one only
+        ' when it is missing. After they are all added the count is 19, so a rerun skips this block.
+        Dim gradCount As Integer = loadGrad(rutacn).Rows.Count
+        If gradCount >= 12 And gradCount < 19 Then
             For i = 1 To 7
                 Try
                     ' cn and cmd are configured only inside this loop, until the Habilidades reset
@@ -32,7 +33,7 @@ Partial Public Class ConexionDB
                     cmd.CommandTimeout = 999999
                     ' i from 1 to 7 gives names from "1° Enseñanza Superior" to "7° Enseñanza
                     ' Superior".
-                    cmd.CommandText = "INSERT INTO Grados(Nombre) VALUES ('" + i.ToString + "° Enseñanza Superior')"
+                    cmd.CommandText = "INSERT INTO Grados(Nombre) SELECT '" + i.ToString + "° Enseñanza Superior' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM Grados WHERE Nombre = '" + i.ToString + "° Enseñanza Superior')"
                     If cn.State = ConnectionState.Closed Then
                         cn.Open()
                     End If
@@ -46,7 +47,7 @@ Partial Public Class ConexionDB
                     End If
                     ' The first failed grade insert aborts the whole upgrade. Grades already
                     ' inserted stay. For example, a failure at i = 4 leaves 15 rows, so a rerun
-                    ' skips the grades entirely.
+                    ' adds only the grades still missing.
                     MsgBox("Error: " & ErrorToString(), 64, "Error")
                     Exit Sub
                 End Try
