@@ -122,7 +122,7 @@ Partial Public Class ConexionDB
         ' The axis just inserted repeats a name already inserted for 5to Basico, but with a
         ' different number pair. The skills below hang on the id from this later call, not the
         ' earlier one.
-        insSEjePME("Identifica Inforacion", idEje)
+        insSEjePME("Identifica información", idEje)
 
         'Eje: Comprensión de la información y los procesos sociales; Habilidad: Comprende procesos
         insSEjePME("Comprende procesos", idEje)
