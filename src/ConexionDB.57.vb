@@ -149,6 +149,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             MsgBox("Error: " & ErrorToString(), MsgBoxStyle.Information, "Error")
+            cn.Close()
         End Try
 
     End Sub
@@ -326,6 +327,9 @@ Partial Public Class ConexionDB
             Return op0
         End Try
 
+        If _data.Rows.Count = 0 Then
+            Return New String() {"No Sabe/No Responde", "Nula", "", "", "", "", "", "", "", "", "", ""}
+        End If
         'Retornamos las opciones encontradas incluyendo el NS y NR
         Dim ops() As String = {"No Sabe/No Responde", "Nula", _
                                _data(0)(0).ToString, _
