@@ -270,13 +270,13 @@ Partial Public Class ConexionDB
         Else
 
             ' With a minimum grade above 4, the grade rises linearly from notamin at 0 % to 7 at
-            ' p4, but it is capped at 7 only from p7 on. Example: notamin 5, p4 80 and rend 40
+            ' p4, never exceeds 7, and is 7 from p7 on. Example: notamin 5, p4 80 and rend 40
             ' give 5 + 2/80 × 40 = 6.0.
             If notamin > 4 Then
                 If rend < p7 Then
                     ' The division is floating point, so p4 must not be 0, because an infinite or
                     ' NaN result makes CDec throw.
-                    nota = Math.Round(CDec(notamin + ((7 - notamin) / p4 * (rend))), 1, MidpointRounding.AwayFromZero)
+                    nota = Math.Min(Math.Round(CDec(notamin + ((7 - notamin) / p4 * (rend))), 1, MidpointRounding.AwayFromZero), 7D)
                 Else
                     nota = 7
                 End If
@@ -521,8 +521,8 @@ Partial Public Class ConexionDB
 
     ''' <summary>
     ''' Inserts a sector and then returns the highest IDTP_SE in the table, not an id tied to this
-    ''' particular insert. Errors in either step are swallowed. If the insert fails, the current
-    ''' maximum is still returned, and if the select fails, the result is 0.
+    ''' particular insert. Errors in either step are swallowed. If the insert fails or the
+    ''' select fails, the result is 0.
     ''' </summary>
     Public Shared Function InsertaSectorEconomico(ByVal rutacn As String, ByVal texto As String) As Integer
         cn.ConnectionString = rutacn
@@ -537,6 +537,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return 0
         End Try
         ' The command is reused, so @texto stays attached but this query does not use it.
         cmd.CommandText = "SELECT MAX(IDTP_SE) FROM TP_SectorEconomico"
