@@ -19,6 +19,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' The new id is read in a second round trip as the largest IDTP_Esp. That relies on keys
         ' growing with each insert and on no other insert landing in between. On an empty table
@@ -48,6 +49,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' As in InsertaEspecialidad, the id is the largest IDTP_Men after the insert, or 0 if none
         ' can be read.
@@ -80,6 +82,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' The id is the largest IDTP_Mod after the insert, or 0 if none can be read.
         cmd.CommandText = "SELECT MAX(IDTP_Mod) FROM TP_Modulo"
@@ -98,11 +101,11 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         Dim Id As Integer = 0
         cmd.CommandTimeout = 999999
-        ' LIKE with no wildcards in the query matches the whole name, but a % or _ inside texto
-        ' acts as a pattern. Only the first matching id is returned.
+        ' LIKE with no wildcards in the query matches the whole name, and a % or _ inside texto
+        ' is escaped so it matches literally. Only the first matching id is returned.
         cmd.CommandText = "SELECT IDTP_Mod FROM TP_Modulo where Nombre like @Nombre and IDTP_Esp = " & IDTP_Esp.ToString & " and IDTP_Men = " & IDTP_Men.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Nombre", texto.ToString)
+        cmd.Parameters.AddWithValue("@Nombre", texto.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
         Try
             cn.Open()
             ' When no row matches, ExecuteScalar gives Nothing, which converts to 0. So 0 means
@@ -445,6 +448,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' The id is the largest TP_IDAE in the whole table, not only within IDTP_Mod.
         cmd.CommandText = "SELECT MAX(TP_IDAE) FROM TP_AprendizajeEsperado"
@@ -465,12 +469,12 @@ Partial Public Class ConexionDB
         cmd.CommandTimeout = 999999
 
         Dim Id As Integer = 0
-        ' Both Clave and Detalle must match within the module. A % or _ in either text acts as a
-        ' LIKE pattern, and 0 is returned when nothing matches.
+        ' Both Clave and Detalle must match within the module. A % or _ in either text is escaped
+        ' so it matches literally, and 0 is returned when nothing matches.
         cmd.CommandText = "SELECT TP_IDAE FROM TP_AprendizajeEsperado where Clave like @Clave and Detalle like @Detalle and IDTP_Mod = " & IDTP_Mod.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString)
-        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString)
+        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
         Try
             cn.Open()
             Id = cmd.ExecuteScalar
@@ -500,6 +504,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' The id is the largest TP_IDCE in the whole table, not only within TP_IDAE.
         cmd.CommandText = "SELECT MAX(TP_IDCE) FROM TP_CriteriosEvaluación"
@@ -521,8 +526,8 @@ Partial Public Class ConexionDB
         ' or an error.
         cmd.CommandText = "SELECT TP_IDCE FROM TP_CriteriosEvaluación where Clave like @Clave and Detalle like @Detalle and TP_IDAE = " & TP_IDAE.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString)
-        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString)
+        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -676,6 +681,7 @@ Partial Public Class ConexionDB
             cn.Close()
         Catch ex As Exception
             cn.Close()
+            Return Id
         End Try
         ' The id is the largest IDTP_OA in the whole table, regardless of Tipo or module.
         cmd.CommandText = "SELECT MAX(IDTP_OA) FROM TP_OA"
@@ -701,7 +707,7 @@ Partial Public Class ConexionDB
         cmd.Parameters.Clear()
         ' Only this lookup trims the key. Insert and edit store clave as given, so a stored value
         ' with surrounding spaces will not match here.
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Trim)
+        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Trim.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
         ' For Tipo 1 the module is not part of the match, so a Clave of that type counts as taken
         ' across all modules. Any other Tipo is checked only within IDTP_Mod.
         If Tipo <> 1 Then cmd.CommandText &= " and IDTP_Mod = " & IDTP_Mod.ToString
