@@ -86,7 +86,7 @@ Partial Public Class ConexionDB
         ' The pieces inside each table are joined without line breaks. MySQL only needs the ";"
         ' that ends each statement. Index names only have to be unique within a table, so
         ' PruebasUniversitario can reuse the unique key name from PruebasBase.
-        cmdSQL.CommandText = "CREATE TABLE `EjesHabsUniversitario` (" &
+        cmdSQL.CommandText = "CREATE TABLE IF NOT EXISTS `EjesHabsUniversitario` (" &
 "  `IdPrueba` bigint(20) NOT NULL," &
 "  `Pregunta` int(11) NOT NULL," &
 "  `IdEje` bigint(20) DEFAULT '1'," &
@@ -96,27 +96,27 @@ Partial Public Class ConexionDB
 "  `IndicadorOAH` bigint(20) NOT NULL DEFAULT '1'," &
 "  PRIMARY KEY (`IdPrueba`,`Pregunta`)" &
 ") ENGINE=InnoDB DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `EjesUniversitario` (" &
+"CREATE TABLE IF NOT EXISTS `EjesUniversitario` (" &
 "  `IdEjes` bigint(20) NOT NULL AUTO_INCREMENT," &
 "  `Nombre` varchar(200) NOT NULL," &
 "  `Visible` tinyint(1) NOT NULL DEFAULT '1'," &
 "  `IdRel` bigint(20) NOT NULL," &
 "  PRIMARY KEY (`IdEjes`)" &
 ") ENGINE=InnoDB AUTO_INCREMENT=1 DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `AreasUniversitario` (" &
+"CREATE TABLE IF NOT EXISTS `AreasUniversitario` (" &
 "  `IdArea` bigint(20) NOT NULL AUTO_INCREMENT," &
 "  `Nombre` varchar(200) NOT NULL," &
 "  `Visible` tinyint(1) NOT NULL DEFAULT '1'," &
 "  `IdEjes` bigint(20) NOT NULL," &
 "  PRIMARY KEY (`IdArea`)" &
 ") ENGINE=InnoDB AUTO_INCREMENT=1 DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `HabilidadesUniversitario` ( `IdHabilidades` bigint(20) NOT NULL AUTO_INCREMENT," &
+"CREATE TABLE IF NOT EXISTS `HabilidadesUniversitario` ( `IdHabilidades` bigint(20) NOT NULL AUTO_INCREMENT," &
 " `Nombre` varchar(200) NOT NULL," &
 "  `Visible` tinyint(1) DEFAULT '1'," &
 "  `IdRel` bigint(20) NOT NULL," &
 " PRIMARY KEY (`IdHabilidades`)" &
 ") ENGINE=InnoDB AUTO_INCREMENT=1 DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `OAHUniversitario` (" &
+"CREATE TABLE IF NOT EXISTS `OAHUniversitario` (" &
 "  `IdOAH` bigint(20) NOT NULL AUTO_INCREMENT," &
 "  `Nombre` varchar(200) NOT NULL," &
 "  `Detalle` varchar(1500) NOT NULL DEFAULT ' '," &
@@ -124,7 +124,7 @@ Partial Public Class ConexionDB
 "  `IdHabilidad` bigint(20) NOT NULL," &
 "  PRIMARY KEY (`IdOAH`)" &
 ") ENGINE=InnoDB AUTO_INCREMENT=1 DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `PruebasUniversitario` (" &
+"CREATE TABLE IF NOT EXISTS `PruebasUniversitario` (" &
 "  `IdPrueba` bigint(20) NOT NULL AUTO_INCREMENT," &
 "  `Nombre` varchar(200) NOT NULL," &
 "  `IdRel` bigint(20) NOT NULL," &
@@ -150,7 +150,7 @@ Partial Public Class ConexionDB
 "  PRIMARY KEY (`IdPrueba`)," &
 "  UNIQUE KEY `UQ__PruebasDiag__00000000000000AB` (`Nombre`)" &
 ") ENGINE=InnoDB AUTO_INCREMENT=1 DEFAULT CHARSET=latin1;" & Chr(13) & Chr(10) &
-"CREATE TABLE `RespuestasUniversitario` (" &
+"CREATE TABLE IF NOT EXISTS `RespuestasUniversitario` (" &
 "  `IdPrueba` bigint(20) NOT NULL," &
 "  `Forma` int(11) NOT NULL," &
 "  `Pregunta` int(11) NOT NULL," &
@@ -165,9 +165,9 @@ Partial Public Class ConexionDB
         cmdSQL.Parameters.Clear()
         Try
             cnSQL.Open()
-            ' MySQL runs this batch one statement at a time and stops at the first failure. If one
-            ' of these tables already exists, the tables after it and the TipoAsignatura row are
-            ' not created. The tables created before the failure remain, because DDL commits
+            ' MySQL runs this batch one statement at a time and stops at the first failure. A
+            ' table that already exists is skipped, so the tables after it and the TipoAsignatura
+            ' row are still created. The tables created before a failure remain, because DDL commits
             ' implicitly.
             result = cmdSQL.ExecuteNonQuery
             cnSQL.Close()
