@@ -143,6 +143,9 @@ Partial Public Class ConexionDB
                 Try
                     da1.Fill(dt)
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    cn1.Close()
+                    Exit For
                 End Try
 
                 Dim idA As Integer = 0
@@ -194,6 +197,9 @@ Partial Public Class ConexionDB
                 Try
                     da1.Fill(dtr)
                 Catch ex As Exception
+                    MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
+                    cn1.Close()
+                    Exit For
                 End Try
                 Dim idrel As Integer = 0
 
