@@ -254,36 +254,28 @@ Partial Public Class ConexionDB
     End Function
 
     ''' <summary>
-    ''' Returns the highest IdEjes after the insert. It equals the new row's id only while no other
-    ''' insert into EjesPTU happens between the two statements. If the insert fails, no message is
-    ''' shown and the previous highest id is returned.
+    ''' Returns the IdEjes of the row this call inserted, read with LAST_INSERT_ID on the same
+    ''' connection. If the insert fails, a message is shown and 0 is returned.
     ''' </summary>
     Public Shared Function InsertEjePtu(rutacn As String, Nombre As String, IdEnsayo As Integer) As Integer
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        cmd.CommandText = "INSERT INTO EjesPTU(Nombre, IdEnsayo) VALUES (@Nombre, " & IdEnsayo & ")"
+        cmd.CommandText = "INSERT INTO EjesPTU(Nombre, IdEnsayo) VALUES (@Nombre, " & IdEnsayo & "); SELECT LAST_INSERT_ID()"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@Nombre", Nombre.ToString())
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            cn.Close()
-        End Try
-
 
         Dim resultado As Integer
 
-        cmd.CommandText = "SELECT MAX(IdEjes) FROM EjesPTU"
         Try
             cn.Open()
             resultado = cmd.ExecuteScalar()
             cn.Close()
         Catch ex As Exception
+            MsgBox("Error insertando eje. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
+            Return 0
         End Try
 
         resultado = resultado
@@ -292,7 +284,7 @@ Partial Public Class ConexionDB
 
 
     ''' <summary>
-    ''' Uses the same insert-then-MAX pattern on HabilidadesPTU and IdHabilidades, under the same
+    ''' Uses the same insert-and-read-id pattern on HabilidadesPTU and IdHabilidades, under the same
     ''' rules.
     ''' </summary>
     Public Shared Function InsertHabilidadPtu(rutacn As String, Nombre As String, IdEnsayo As Integer) As Integer
@@ -300,27 +292,20 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        cmd.CommandText = "INSERT INTO HabilidadesPTU(Nombre, IdEnsayo) VALUES (@Nombre, " & IdEnsayo & ")"
+        cmd.CommandText = "INSERT INTO HabilidadesPTU(Nombre, IdEnsayo) VALUES (@Nombre, " & IdEnsayo & "); SELECT LAST_INSERT_ID()"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@Nombre", Nombre.ToString())
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            cn.Close()
-        End Try
-
 
         Dim resultado As Integer
 
-        cmd.CommandText = "SELECT MAX(IdHabilidades) FROM HabilidadesPTU"
         Try
             cn.Open()
             resultado = cmd.ExecuteScalar()
             cn.Close()
         Catch ex As Exception
+            MsgBox("Error insertando habilidad. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
+            Return 0
         End Try
 
         resultado = resultado
@@ -329,7 +314,7 @@ Partial Public Class ConexionDB
 
 
     ''' <summary>
-    ''' Uses the same insert-then-MAX pattern on AreasPTU and IdArea. IdEjes links the area to an
+    ''' Uses the same insert-and-read-id pattern on AreasPTU and IdArea. IdEjes links the area to an
     ''' axis row.
     ''' </summary>
     Public Shared Function InsertAreaPtu(rutacn As String, Nombre As String, IdEjes As Integer) As Integer
@@ -337,27 +322,20 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        cmd.CommandText = "INSERT INTO AreasPTU(Nombre, IdEjes) VALUES (@Nombre, " & IdEjes & ")"
+        cmd.CommandText = "INSERT INTO AreasPTU(Nombre, IdEjes) VALUES (@Nombre, " & IdEjes & "); SELECT LAST_INSERT_ID()"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@Nombre", Nombre.ToString())
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            cn.Close()
-        End Try
-
 
         Dim resultado As Integer
 
-        cmd.CommandText = "SELECT MAX(IdArea) FROM AreasPTU"
         Try
             cn.Open()
             resultado = cmd.ExecuteScalar()
             cn.Close()
         Catch ex As Exception
+            MsgBox("Error insertando area. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
+            Return 0
         End Try
 
         resultado = resultado
@@ -366,34 +344,27 @@ Partial Public Class ConexionDB
 
 
     ''' <summary>
-    ''' Uses the same insert-then-MAX pattern on OAHPTU and IdOAH, linked through IdHabilidad.
+    ''' Uses the same insert-and-read-id pattern on OAHPTU and IdOAH, linked through IdHabilidad.
     ''' </summary>
     Public Shared Function InsertOAHPtu(rutacn As String, Nombre As String, IdHabilidad As Integer) As Integer
         cn.ConnectionString = rutacn
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        cmd.CommandText = "INSERT INTO OAHPTU(Nombre, IdHabilidad) VALUES (@Nombre, " & IdHabilidad & ")"
+        cmd.CommandText = "INSERT INTO OAHPTU(Nombre, IdHabilidad) VALUES (@Nombre, " & IdHabilidad & "); SELECT LAST_INSERT_ID()"
         cmd.Parameters.Clear()
         cmd.Parameters.AddWithValue("@Nombre", Nombre.ToString())
-        Try
-            cn.Open()
-            cmd.ExecuteNonQuery()
-            cn.Close()
-        Catch ex As Exception
-            cn.Close()
-        End Try
-
 
         Dim resultado As Integer
 
-        cmd.CommandText = "SELECT MAX(IdOAH) FROM OAHPTU"
         Try
             cn.Open()
             resultado = cmd.ExecuteScalar()
             cn.Close()
         Catch ex As Exception
+            MsgBox("Error insertando OAH. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
+            Return 0
         End Try
 
         resultado = resultado
