@@ -179,6 +179,7 @@ Partial Public Class Funciones
         ' With an empty ptjesabtas, every question is worth the points of its option flagged 2.
         Dim buscaptje As Boolean = ptjesabtas.Rows.Count > 0
         PuntajeTotal = 0
+        Dim sumaPMax As Decimal = 0
         For i = 0 To matriz(0).Rows.Count - 1
             If buscaptje Then
                 Dim ptje As Decimal = 0
@@ -197,7 +198,7 @@ Partial Public Class Funciones
                     End If
                 Next
                 If encontrada Then
-                    PuntajeTotal += ptje
+                    sumaPMax += ptje
                 Else
                     ' A question missing from ptjesabtas falls back to the points of its option
                     ' flagged 2.
@@ -217,6 +218,7 @@ Partial Public Class Funciones
                 Next
             End If
         Next
+        PuntajeTotal += sumaPMax
     End Function
 
     ''' <summary>
