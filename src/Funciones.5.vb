@@ -96,7 +96,7 @@ Partial Public Class Funciones
           porcsal(porcsal.Rows.Count - 1)(0) = fila.Cells(1).Value
           ' This is column 2 as a share of columns 2 to 5, as a percentage to one decimal. For
           ' counts 7, 2, 1, 0 it gives 70.0, and for 1, 1, 1, 0 it gives 33.3.
-          porcsal(porcsal.Rows.Count - 1)(1) = Decimal.Round(100 * CDec(CInt(fila.Cells(2).Value) / (CInt(fila.Cells(2).Value) + CInt(fila.Cells(3).Value) + CInt(fila.Cells(4).Value) + CInt(fila.Cells(5).Value))), 1, MidpointRounding.AwayFromZero)
+          porcsal(porcsal.Rows.Count - 1)(1) = porcentajeFila(fila)
         End If
 
       ElseIf tipo = "OAH" Or tipo = "Criterios de Evaluación" Then
@@ -104,7 +104,7 @@ Partial Public Class Funciones
           If fila.DefaultCellStyle.BackColor = Color.White AndAlso fila.Index > 0 Then
             porcsal.Rows.Add()
             porcsal(porcsal.Rows.Count - 1)(0) = fila.Cells(1).Value
-            porcsal(porcsal.Rows.Count - 1)(1) = Decimal.Round(100 * CDec(CInt(fila.Cells(2).Value) / (CInt(fila.Cells(2).Value) + CInt(fila.Cells(3).Value) + CInt(fila.Cells(4).Value) + CInt(fila.Cells(5).Value))), 1, MidpointRounding.AwayFromZero)
+            porcsal(porcsal.Rows.Count - 1)(1) = porcentajeFila(fila)
           End If
         Else
         End If
@@ -122,7 +122,7 @@ Partial Public Class Funciones
           If fila.DefaultCellStyle.BackColor = Color.LightGray Then
             porcsal.Rows.Add()
             porcsal(porcsal.Rows.Count - 1)(0) = fila.Cells(1).Value
-            porcsal(porcsal.Rows.Count - 1)(1) = Decimal.Round(100 * CDec(CInt(fila.Cells(2).Value) / (CInt(fila.Cells(2).Value) + CInt(fila.Cells(3).Value) + CInt(fila.Cells(4).Value) + CInt(fila.Cells(5).Value))), 1, MidpointRounding.AwayFromZero)
+            porcsal(porcsal.Rows.Count - 1)(1) = porcentajeFila(fila)
           End If
         End If
       End If
@@ -151,6 +151,12 @@ Partial Public Class Funciones
     chart.DataBind()
   End Sub
 
+  Private Shared Function porcentajeFila(fila As DataGridViewRow) As Decimal
+    Dim total As Integer = CInt(fila.Cells(2).Value) + CInt(fila.Cells(3).Value) + CInt(fila.Cells(4).Value) + CInt(fila.Cells(5).Value)
+    If total = 0 Then Return 0
+    Return Decimal.Round(100 * CDec(CInt(fila.Cells(2).Value) / total), 1, MidpointRounding.AwayFromZero)
+  End Function
+
   Public Shared Sub mergePDF(ruta As String, destino As String)
     Dim fFile As New DirectoryInfo(ruta)
     Dim vFile() As FileInfo
@@ -175,7 +181,8 @@ Partial Public Class Funciones
     ' If the old destino could not be removed, nothing is merged and no source file is deleted.
     If sPath.Length > 0 And bolerr = False Then
       Dim oPdfDoc As New Document
-      Dim oPdfWriter As PdfWriter = PdfWriter.GetInstance(oPdfDoc, New FileStream(destino, FileMode.Create))
+      Dim fsDestino As New FileStream(destino, FileMode.Create)
+      Dim oPdfWriter As PdfWriter = PdfWriter.GetInstance(oPdfDoc, fsDestino)
 
       oPdfDoc.Open()
       Array.Sort(sPath)
@@ -185,6 +192,7 @@ Partial Public Class Funciones
           agregaPDF(sInFilePath, oPdfDoc, oPdfWriter)
         Catch ex As Exception
           MsgBox(sInFilePath & vbTab & ex.Message, MsgBoxStyle.Critical, "Error")
+          bolerr = True
         End Try
 
       Next
@@ -196,14 +204,17 @@ Partial Public Class Funciones
         oPdfWriter.Close()
       Catch ex As Exception
         MsgBox(ex.Message, MsgBoxStyle.Critical, "Error")
+        bolerr = True
         Try
+          fsDestino.Close()
           File.Delete(destino)
         Catch ex2 As Exception
         End Try
       End Try
 
-      ' Every listed file is deleted here, regardless of errors reported while appending or
+      ' The listed files are deleted here only if no error was reported while appending or
       ' closing.
+      If bolerr = False Then
       For Each sFilePath As String In sPath
         Try
           File.Delete(sFilePath)
@@ -211,6 +222,7 @@ Partial Public Class Funciones
           MsgBox(sFilePath & " no pudo ser eliminado, " & ex.Message, MsgBoxStyle.Critical, "Error")
         End Try
       Next
+      End If
     End If
   End Sub
 
@@ -239,6 +251,8 @@ Partial Public Class Funciones
         oPdfContByte.AddTemplate(oImportedPage, 1.0F, 0, 0, 1.0F, 0, 0)
       End If
     End While
+    oPdfWriter.FreeReader(oPdfReader)
+    oPdfReader.Close()
   End Sub
 
 End Class
