@@ -98,9 +98,9 @@ Partial Public Class Funciones
 
                                 Next
 
-                                .Cells(2, CInt(dr_s(1)) + 2).Font.Bold = True
-                                .Cells(2, CInt(dr_s(1)) + 2).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
-                                .Cells(2, CInt(dr_s(1)) + 2).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
+                                .Cells(2, CInt(dr_s(1)) + 3).Font.Bold = True
+                                .Cells(2, CInt(dr_s(1)) + 3).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
+                                .Cells(2, CInt(dr_s(1)) + 3).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
 
                                 'Se da color a los bordes de las celdas(Gris)
                                 .Range(.Cells(3, CInt(dr_s(1)) + 3), .Cells(3, CInt(dr_s(2)) + 3)).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
@@ -191,6 +191,11 @@ Partial Public Class Funciones
                         Process.Start(.FileName)
 
                     Catch ex As Exception
+                        Try
+                            xlApp.DisplayAlerts = False
+                            xlApp.Quit()
+                        Catch
+                        End Try
                         MsgBox(ex.Message, MsgBoxStyle.Critical, "Error al exportar a Excel")
                         MsgBox(ErrorToString)
 

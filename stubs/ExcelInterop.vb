@@ -28,6 +28,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
     ''' <summary>An Excel instance: owns the workbooks opened or added through it.</summary>
     Public Class Application
         Public ReadOnly Property Workbooks As New Workbooks()
+        Public Property DisplayAlerts As Boolean = True
 
         ''' <summary>The workbook opened or added last and not closed yet.</summary>
         Public ReadOnly Property ActiveWorkbook As Workbook
