@@ -95,9 +95,9 @@ Partial Public Class Funciones
                             Next
 
                             'centrar el titulo
-                            .Cells(2, CInt(dr(1)) + 2).Font.Bold = True
-                            .Cells(2, CInt(dr(1)) + 2).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
-                            .Cells(2, CInt(dr(1)) + 2).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
+                            .Cells(2, CInt(dr(1)) + 3).Font.Bold = True
+                            .Cells(2, CInt(dr(1)) + 3).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
+                            .Cells(2, CInt(dr(1)) + 3).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
 
                             .Range(.Cells(3, CInt(dr(1)) + 3), .Cells(3, CInt(dr(2)) + 3)).Borders.LineStyle = Excel.XlLineStyle.xlContinuous
                         End With
@@ -186,6 +186,11 @@ Partial Public Class Funciones
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Critical, "Error al exportar a Excel")
                     MsgBox(ErrorToString())
+                    Try
+                        nuevaAplicacion.DisplayAlerts = False
+                        nuevaAplicacion.Quit()
+                    Catch
+                    End Try
                 End Try
             End If
         End If
