@@ -277,7 +277,7 @@ Partial Public Class Funciones
         Dim BackValue As Decimal = 0
         If notamin > 4 Then
             If rend < p7 Then
-                BackValue = Math.Round(CDec(notamin + ((7 - notamin) / p4 * rend)), 1, MidpointRounding.AwayFromZero)
+                BackValue = Math.Min(Math.Round(CDec(notamin + ((7 - notamin) / p4 * rend)), 1, MidpointRounding.AwayFromZero), 7D)
             Else
                 BackValue = 7
             End If
