@@ -137,7 +137,7 @@ Partial Public Class Lectura
                         PintarColorNiño(picture, Fil, PosY)
                     Next
                 Else
-                    Resp = LetraMasAlta(ColorMarca(Col, 1), ColorMarca(Col, 2), ColorMarca(Col, 3), ColorMarca(Col, 4), ColorMarca(Col, 5))
+                    Resp = LetraMasAlta(ColorMarca(Col, 1), ColorMarca(Col, 2), ColorMarca(Col, 3), ColorMarca(Col, 4), 0)
                     If Resp = "a" Then
                         Fil = CInt(MarcaAlternativasX(Col - 15 * Nivel) + (1.4 + 10 * Nivel) * Kx * FactorHoja)
                         PosY = CInt(MarcaAlternativasY(Col - 15 * Nivel) - Math.Round(0.5 * Nivel) * InclinacionY)
