@@ -484,6 +484,7 @@ saliendo200:
                 Temp = 0
             End If
         Next
+        If Max < Temp Then Max = Temp
         Acumula = Max
         LineaHContinua = Acumula
     End Function
@@ -517,6 +518,7 @@ saliendo200:
                 Temp = 0
             End If
         Next
+        If Max < Temp Then Max = Temp
         Acumula = Max
         LineaVContinua = Acumula
     End Function
