@@ -20,13 +20,18 @@ Public Module TwainOperations
     ''' Returns images in memory rather than saved files; failure gives an empty list.
     ''' </summary>
     Public Function ScanImage(imageType As String, CloseUI As Boolean, ScannerInfo As String) As List(Of Image)
+        Dim ScanManager As MainCode.TwainHandler = Nothing
         Try
-            Dim ScanManager = New MainCode.TwainHandler
+            ScanManager = New MainCode.TwainHandler
             Dim Imagenes = ScanManager.ScanAndReturnImages(imageType, CloseUI, ScannerInfo)
             ScanManager.Close()
             ScanManager.Dispose()
             Return Imagenes
         Catch ex As Exception
+            If ScanManager IsNot Nothing Then
+                ScanManager.Close()
+                ScanManager.Dispose()
+            End If
             Return New List(Of Image)
         End Try
     End Function
@@ -34,13 +39,20 @@ Public Module TwainOperations
     ''' Opens the source picker; returns the chosen source's info, or empty on failure.
     ''' </summary>
     Public Function GetScanSource() As String
+        Dim ScanManager As MainCode.TwainHandler = Nothing
         Try
-            Dim ScanManager = New MainCode.TwainHandler
+            ScanManager = New MainCode.TwainHandler
             Dim ScanObj As MainCode.Twain = ScanManager.GetScanObj()
             ScanObj.SelectImageSource()
             Dim Scanner As String = ScanObj.GetSelectedSourceInfo()
+            ScanManager.Close()
+            ScanManager.Dispose()
             Return Scanner
         Catch ex As Exception
+            If ScanManager IsNot Nothing Then
+                ScanManager.Close()
+                ScanManager.Dispose()
+            End If
             Return ""
         End Try
     End Function
