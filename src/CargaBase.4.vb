@@ -117,12 +117,15 @@ Partial Public Class CargaBase
                 Exit Sub
             End Try
             ' If the sheet already exists, CREATE TABLE throws and the outer Catch empties the
-            ' sheet instead, so each run writes to a clean Errores sheet. The DELETE relies on the
+            ' sheet instead, so each run writes to a clean Errores sheet. The DROP relies on the
             ' connection still being open from the inner Open.
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Errores]"
+            Dim crear As String = cmd_ole.CommandText
+            cmd_ole.CommandText = "DROP TABLE [Errores]"
+            cmd_ole.ExecuteNonQuery()
+            cmd_ole.CommandText = crear
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         End Try
@@ -140,7 +143,10 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            cmd_ole.CommandText = "DELETE FROM [Advertencias]"
+            Dim crear As String = cmd_ole.CommandText
+            cmd_ole.CommandText = "DROP TABLE [Advertencias]"
+            cmd_ole.ExecuteNonQuery()
+            cmd_ole.CommandText = crear
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         End Try
