@@ -43,6 +43,7 @@ Partial Public Class CargaBase
             Return True     ' la relación existe en la base de datos
         Catch ex As Exception               ' error!!!
             MsgBox("Error al Buscar OAH en Rel." + vbCrLf + "Error: " + ErrorToString, vbCritical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
@@ -80,6 +81,7 @@ Partial Public Class CargaBase
             Return True     ' la relación existe en la base de datos
         Catch ex As Exception               ' error!!!
             MsgBox("Error al Buscar OAH en Rel." + vbCrLf + "Error: " + ErrorToString, vbCritical, "Error")
+            cn.Close()
             Return False
         End Try
     End Function
