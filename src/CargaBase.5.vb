@@ -78,9 +78,11 @@ Partial Public Class CargaBase
                         Continue For
                     End If
                 Catch ex As Exception
-                    ' Any exception from the RUT check ends the import at once, before the
-                    ' workbook is saved or Excel is closed.
-                    Exit Sub
+                    barracarga.Value += 1
+                    .Range("A" + i.ToString, "D" + i.ToString).Interior.ColorIndex = 3
+                    .Range("E" + i.ToString, "E" + i.ToString).Value = "RUT no válido."
+                    otros = otros + 1
+                    Continue For
                 End Try
 
                 '--MAIL --
@@ -134,8 +136,9 @@ Partial Public Class CargaBase
                             cn_main.Close()
 
                             'Saco el ID del Alumno que acabo de insertar
-                            cmd.CommandText = "SELECT MAX(IdAlumno) FROM Alumnos"
+                            cmd.CommandText = "SELECT IdAlumno FROM Alumnos WHERE Rut = @Rut"
                             cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("@Rut", .Range("A" + i.ToString).Value.ToString())
                             cn_main.Open()
                             existealum = CLng(cmd.ExecuteScalar())
                             cn_main.Close()
