@@ -405,9 +405,9 @@ Partial Public Class ConexionDB
                 cn.Open()
                 cmd.ExecuteNonQuery()
                 cn.Close()
-                ' The new account's id is taken as the highest IdAlumno in the master table.
-                cmd.CommandText = "SELECT MAX(IdAlumno) FROM Alumnos"
+                cmd.CommandText = "SELECT IdAlumno FROM Alumnos WHERE Rut = @Rut"
                 cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@Rut", rut)
                 cn.Open()
                 idAlumno = cmd.ExecuteScalar
                 cn.Close()
