@@ -144,6 +144,11 @@ Partial Public Class Funciones
                     Funciones.cerrarExcel()
                     Process.Start(saveFileDialog.FileName)
                 Catch ex As Exception
+                    Try
+                        oXL.DisplayAlerts = False
+                        oXL.Quit()
+                    Catch
+                    End Try
                     MsgBox(ex.Message, MsgBoxStyle.Critical, "Error al exportar a Excel")
                     MsgBox(ErrorToString, MsgBoxStyle.OkOnly)
                 End Try
@@ -228,6 +233,11 @@ Partial Public Class Funciones
                     Funciones.cerrarExcel()
                     Process.Start(saveFileDialog.FileName)
                 Catch ex As Exception
+                    Try
+                        oXL.DisplayAlerts = False
+                        oXL.Quit()
+                    Catch
+                    End Try
                     MsgBox(ex.Message, MsgBoxStyle.Critical, "Error al exportar a Excel")
                     MsgBox(ErrorToString, MsgBoxStyle.OkOnly)
                 End Try
