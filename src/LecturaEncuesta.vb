@@ -83,6 +83,7 @@ Public Class LecturaEncuesta
                 ContadorPrueba = 0
             End If
         Next
+        If ContadorLineaMasLarga < ContadorPrueba Then ContadorLineaMasLarga = ContadorPrueba
         LineaVContinua = ContadorLineaMasLarga
     End Function
     ''' <summary>
