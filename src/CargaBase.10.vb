@@ -18,12 +18,15 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
             cn.Open()
             resultado = cmd.ExecuteNonQuery()
+            id_oae = CInt(cmd.LastInsertedId)
             cn.Close()
             If resultado > 0 Then
                 Try
-                    ' This reads the highest IdOAE as the id of the row just inserted. The query
-                    ' has no placeholders, so the leftover insert parameters are not used.
-                    cmd.CommandText = "SELECT MAX(IdOAE) FROM OAE"
+                    ' The id of the row just inserted comes from the insert and is read back here.
+                    ' The leftover insert parameters are cleared first.
+                    cmd.CommandText = "SELECT IdOAE FROM OAE WHERE IdOAE = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", id_oae)
                     cn.Open()
                     id_oae = cmd.ExecuteScalar
                     cn.Close()
@@ -184,11 +187,14 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@min", mineduc)
             cn.Open()
             result = cmd.ExecuteNonQuery()
+            id_hab = CInt(cmd.LastInsertedId)
             cn.Close()
             If result > 0 Then
                 Try
-                    ' The highest IdHabilidad is taken as the id of the skill just inserted.
-                    cmd.CommandText = "SELECT MAX(IdHabilidad) FROM Habilidades"
+                    ' The id of the skill just inserted comes from the insert and is read back here.
+                    cmd.CommandText = "SELECT IdHabilidad FROM Habilidades WHERE IdHabilidad = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", id_hab)
                     cn.Open()
                     id_hab = cmd.ExecuteScalar
                     cn.Close()

@@ -141,6 +141,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
             cn.Open()
             cont = cmd.ExecuteNonQuery           ' ejecutamos comando cmd y capturamos en cont
+            maximo = CInt(cmd.LastInsertedId)
             cn.Close()                      ' cerramos conexion
         Catch ex As Exception
             MsgBox("Se produjo un error al ingresar Indicador " + nombre_excel + vbCrLf + ". Error: " + ErrorToString, vbCritical, "Error")
@@ -153,9 +154,10 @@ Partial Public Class CargaBase
             ' se ingresó el Indicador de Evaluación
             ' Buscamos el máximo indicador
             Try
-                ' Takes the highest IdIndicador as the row just inserted; this holds only
-                ' while no other insert into IndicadorOAH lands in between.
-                cmd.CommandText = "SELECT MAX(IdIndicador) FROM IndicadorOAH"
+                ' The id of the row just inserted comes from the insert and is read back here.
+                cmd.CommandText = "SELECT IdIndicador FROM IndicadorOAH WHERE IdIndicador = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", maximo)
                 cn.Open()
                 maximo = cmd.ExecuteScalar
                 cn.Close()

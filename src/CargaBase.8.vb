@@ -249,11 +249,14 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@asig", asig)
             cn.Open()
             afec = cmd.ExecuteNonQuery
+            id_asig_max = CInt(cmd.LastInsertedId)
             cn.Close()
-            ' The new Id is read as the highest IdAsignatura after the insert. When nothing is
+            ' The new Id comes from the insert and is read back by that Id. When nothing is
             ' inserted, 0 is returned.
             If afec > 0 Then
-                cmd.CommandText = "SELECT MAX(IdAsignatura) FROM Asignaturas"
+                cmd.CommandText = "SELECT IdAsignatura FROM Asignaturas WHERE IdAsignatura = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id_asig_max)
                 Try
                     cn.Open()
                     id_asig_max = cmd.ExecuteScalar
@@ -389,12 +392,15 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
             cn.Open()
             afec = cmd.ExecuteNonQuery
+            oah_max_id = CInt(cmd.LastInsertedId)
             cn.Close()
             If afec > 0 Then
                 'Se debe buscar el OAH ingresado, asociarlo al Indicador por defecto
                 'Insertarlo en la habilidad correspondiente y retornar la id del OAH ingresado
                 Try
-                    cmd.CommandText = "SELECT MAX(IdOAH) FROM OAH"
+                    cmd.CommandText = "SELECT IdOAH FROM OAH WHERE IdOAH = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", oah_max_id)
                     cn.Open()
                     oah_max_id = cmd.ExecuteScalar
                     cn.Close()
@@ -437,7 +443,7 @@ Partial Public Class CargaBase
             cn.Close()
         End Try
         ' The new OAH Id is returned even if a link insert failed. It is 0 only when the OAH
-        ' insert or the MAX lookup fails.
+        ' insert or the read-back fails.
         Return oah_max_id
     End Function
 
@@ -458,12 +464,15 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@hab", hab)
             cn.Open()
             afec = cmd.ExecuteNonQuery
+            hab_max_id = CInt(cmd.LastInsertedId)
             cn.Close()
             If afec > 0 Then
                 'Se debe buscar la Habilidad ingresada, inseretela en la relación con la asignatura y el grado (de existir)
                 'Arrogar el último Id de la habilidad ingresada
                 Try
-                    cmd.CommandText = "SELECT MAX(IdHabilidad) FROM Habilidades"
+                    cmd.CommandText = "SELECT IdHabilidad FROM Habilidades WHERE IdHabilidad = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", hab_max_id)
                     cn.Open()
                     hab_max_id = cmd.ExecuteScalar
                     cn.Close()
@@ -474,8 +483,8 @@ Partial Public Class CargaBase
                     cn.Open()
                     id_rel = cmd.ExecuteScalar
                     cn.Close()
-                    ' When no asignatura-grado link exists, one is created and its Id is taken as
-                    ' the highest IdRel.
+                    ' When no asignatura-grado link exists, one is created and its Id is taken from
+                    ' the insert and read back.
                     If id_rel = 0 Then
                         'No existía relación, se crea y se saca su Id
                         Try
@@ -485,9 +494,12 @@ Partial Public Class CargaBase
                             cmd.Parameters.AddWithValue("@grado", grado)
                             cn.Open()
                             afec = cmd.ExecuteNonQuery
+                            id_rel = CInt(cmd.LastInsertedId)
                             cn.Close()
                             'Se saca la relación
-                            cmd.CommandText = "SELECT MAX(IdRel) FROM RelAsigGrad"
+                            cmd.CommandText = "SELECT IdRel FROM RelAsigGrad WHERE IdRel = @nuevo"
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("@nuevo", id_rel)
                             cn.Open()
                             id_rel = cmd.ExecuteScalar
                             cn.Close()

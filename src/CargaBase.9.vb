@@ -23,6 +23,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             regsIndicador = cmd.ExecuteNonQuery()
+            IdIndicador = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al ingresar Indicador " & nombre_excel & ControlChars.NewLine & _
@@ -32,11 +33,11 @@ Partial Public Class CargaBase
         End Try
         If regsIndicador > 0 Then
             Try
-                cmd.CommandText = "SELECT MAX(IdIndicador) FROM IndicadoresEvaluacion"
+                cmd.CommandText = "SELECT IdIndicador FROM IndicadoresEvaluacion WHERE IdIndicador = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", IdIndicador)
                 cn.Open()
-                ' ExecuteScalar gives the highest IdIndicador in the whole table, not one tied to
-                ' this insert. It matches the new row only if no other row was inserted in
-                ' between.
+                ' The id comes from the insert above; ExecuteScalar reads that row back.
                 IdIndicador = cmd.ExecuteScalar()
                 cn.Close()
             Catch ex As Exception
@@ -44,7 +45,7 @@ Partial Public Class CargaBase
                 cn.Close()
                 Return False
             End Try
-            ' A zero id means the MAX query found nothing, so no link is written.
+            ' A zero id means the read-back found nothing, so no link is written.
             If IdIndicador > 0 Then
                 Try
                     cmd.CommandText = _
@@ -86,6 +87,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             regsOAH = cmd.ExecuteNonQuery()
+            IdOAH = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al ingresar Objetivo de Aprendizaje " & nombre_excel & ControlChars.NewLine & _
@@ -95,7 +97,9 @@ Partial Public Class CargaBase
         End Try
         If regsOAH > 0 Then
             Try
-                cmd.CommandText = "SELECT MAX(IdOAH) FROM OAH"
+                cmd.CommandText = "SELECT IdOAH FROM OAH WHERE IdOAH = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", IdOAH)
                 cn.Open()
                 IdOAH = cmd.ExecuteScalar()
                 cn.Close()
@@ -155,6 +159,7 @@ Partial Public Class CargaBase
                     cmd.Parameters.AddWithValue("@asig", asig)
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    idrel = CInt(cmd.LastInsertedId)
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al crear relacion Grado Asignatura." & ControlChars.NewLine & _
@@ -162,13 +167,14 @@ Partial Public Class CargaBase
                     cn.Close()
                     Return idrel
                 End Try
-                ' The two parameters added below are not referenced by this query. The new IdRel
-                ' is taken as the table-wide maximum.
-                cmd.CommandText = "SELECT MAX(Idrel) FROM RelAsigGrad"
+                ' The @grado and @asig parameters added below are not referenced by this query. The
+                ' new IdRel comes from the insert and is read back.
+                cmd.CommandText = "SELECT Idrel FROM RelAsigGrad WHERE Idrel = @nuevo"
                 Try
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@grado", grado)
                     cmd.Parameters.AddWithValue("@asig", asig)
+                    cmd.Parameters.AddWithValue("@nuevo", idrel)
                     cn.Open()
                     idrel = cmd.ExecuteScalar()
                     cn.Close()
@@ -238,12 +244,15 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             regsAreas = cmd.ExecuteNonQuery()
+            idarea = CInt(cmd.LastInsertedId)
             cn.Close()
             ' The id is read and linked only when the insert reports at least one affected row.
             ' Otherwise 0 is returned.
             If regsAreas > 0 Then
                 Try
-                    cmd.CommandText = "SELECT MAX(IdArea) FROM Areas"
+                    cmd.CommandText = "SELECT IdArea FROM Areas WHERE IdArea = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", idarea)
                     cn.Open()
                     idarea = cmd.ExecuteScalar
                     cn.Close()
@@ -320,10 +329,13 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             regsEjes = cmd.ExecuteNonQuery()
+            ideje = CInt(cmd.LastInsertedId)
             cn.Close()
             If regsEjes > 0 Then
                 Try
-                    cmd.CommandText = "SELECT MAX(IdEje) FROM Ejes"
+                    cmd.CommandText = "SELECT IdEje FROM Ejes WHERE IdEje = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", ideje)
                     cn.Open()
                     ideje = cmd.ExecuteScalar
                     cn.Close()
@@ -441,7 +453,7 @@ Partial Public Class CargaBase
     End Function
     ''' <summary>
     ''' A new unit is always given default links to OAE 1, skill 1 and OAH 1. Each link is attempted
-    ''' even if a previous one failed. The returned id is 0 only if the insert or the MAX lookup
+    ''' even if a previous one failed. The returned id is 0 only if the insert or the read-back
     ''' fails.
     ''' </summary>
     Private Shared Function insert_unidad(ByVal nombre As String, _
@@ -463,10 +475,13 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             regsUnidades = cmd.ExecuteNonQuery()
+            idunidad = CInt(cmd.LastInsertedId)
             cn.Close()
             If regsUnidades > 0 Then
                 Try
-                    cmd.CommandText = "SELECT MAX(IdUnidad) FROM Unidades"
+                    cmd.CommandText = "SELECT IdUnidad FROM Unidades WHERE IdUnidad = @nuevo"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@nuevo", idunidad)
                     cn.Open()
                     idunidad = cmd.ExecuteScalar
                     cn.Close()

@@ -483,13 +483,16 @@ Partial Public Class ConexionDB
 
             cn.Open()
             cmd.ExecuteNonQuery()
+            id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
         End Try
-        ' The id returned is the highest IdTema after the insert. If the insert failed, this is
-        ' the existing maximum, or 0 when Temas is empty.
-        cmd.CommandText = "SELECT MAX(IdTema) FROM Temas"
+        ' The id returned comes from the insert and is read back by that id. If the insert
+        ' failed, no row is found and 0 is returned.
+        cmd.CommandText = "SELECT IdTema FROM Temas WHERE IdTema = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", id)
         Try
 
             cn.Open()

@@ -27,12 +27,15 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            idPreg = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
         End Try
         'Se obtiene el codigo de la pregunta
-        cmd.CommandText = "SELECT MAX(IdPregunta) FROM PreguntasEncuestaBase"
+        cmd.CommandText = "SELECT IdPregunta FROM PreguntasEncuestaBase WHERE IdPregunta = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", idPreg)
         Try
             cn.Open()
             idPreg = cmd.ExecuteScalar()
@@ -243,8 +246,11 @@ Partial Public Class ConexionDB
             cmd.Parameters.AddWithValue("@nombre", nombre)
             If cn.State = ConnectionState.Closed Then cn.Open()
             cmd.ExecuteNonQuery()
+            ide = cmd.LastInsertedId
             If cn.State = ConnectionState.Open Then cn.Close()
-            cmd.CommandText = "SELECT MAX(IdEje) FROM Ejes"
+            cmd.CommandText = "SELECT IdEje FROM Ejes WHERE IdEje = @nuevo"
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@nuevo", ide)
             Try
                 cn.Open()
                 ide = cmd.ExecuteScalar
@@ -316,8 +322,11 @@ Partial Public Class ConexionDB
             cmd.Parameters.AddWithValue("@nombre", nombre)
             If cn.State = ConnectionState.Closed Then cn.Open()
             cmd.ExecuteNonQuery()
+            ide = cmd.LastInsertedId
             If cn.State = ConnectionState.Open Then cn.Close()
-            cmd.CommandText = "SELECT MAX(IdHabilidad) FROM Habilidades"
+            cmd.CommandText = "SELECT IdHabilidad FROM Habilidades WHERE IdHabilidad = @nuevo"
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@nuevo", ide)
             Try
                 cn.Open()
                 ide = cmd.ExecuteScalar
@@ -362,11 +371,14 @@ Partial Public Class ConexionDB
             Try
                 cn.Open()
                 cmd.ExecuteNonQuery()
+                ida = cmd.LastInsertedId
                 cn.Close()
             Catch ex As Exception
                 cn.Close()
             End Try
-            cmd.CommandText = "SELECT MAX(IdArea) FROM Areas"
+            cmd.CommandText = "SELECT IdArea FROM Areas WHERE IdArea = @nuevo"
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@nuevo", ida)
             Try
                 cn.Open()
                 ida = CInt(cmd.ExecuteScalar)

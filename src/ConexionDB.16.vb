@@ -474,6 +474,7 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            idAlumno = cmd.LastInsertedId
             cn.Close()
         Catch ex As Exception
             cn.Close()
@@ -486,7 +487,9 @@ Partial Public Class ConexionDB
             Return result
         End Try
 
-        cmd.CommandText = "SELECT MAX(IdAlumno) FROM Alumnos"
+        cmd.CommandText = "SELECT IdAlumno FROM Alumnos WHERE IdAlumno = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", idAlumno)
         Try
             cn.Open()
             idAlumno = CInt(cmd.ExecuteScalar)

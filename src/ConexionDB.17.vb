@@ -183,9 +183,11 @@ Partial Public Class ConexionDB
         cmd.Parameters.AddWithValue("@nombre", nombre)
         cmd.Parameters.AddWithValue("@Tipo", idTipo)
 
+        Dim idasig As Integer ' Variable para almacenar el id de la asignatura creada
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            idasig = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -194,11 +196,10 @@ Partial Public Class ConexionDB
         End Try
 
         ' Obtener el id de la asignatura creada:
-        Dim idasig As Integer ' Variable para almacenar el id de la asignatura creada
-        ' Relies on the new subject having the highest id. Another insert between the two
-        ' statements would return that row's id instead. The @nombre and @Tipo parameters left on
-        ' cmd are ignored by this query.
-        cmd.CommandText = "SELECT MAX(IdAsignatura) FROM Asignaturas"
+        ' The new subject's id comes from the insert above and is read back by that id.
+        cmd.CommandText = "SELECT IdAsignatura FROM Asignaturas WHERE IdAsignatura = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", idasig)
         Try
             cn.Open()
             idasig = cmd.ExecuteScalar
@@ -216,9 +217,11 @@ Partial Public Class ConexionDB
             cmd.Parameters.AddWithValue("@asignatura", idasig)
             cmd.Parameters.AddWithValue("@grado", disp.Item(1))
 
+            Dim idasigrad As Long = 0
             Try
                 cn.Open()
                 cmd.ExecuteNonQuery()
+                idasigrad = cmd.LastInsertedId
                 cn.Close()
             Catch ex As Exception
                 MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -227,10 +230,10 @@ Partial Public Class ConexionDB
             End Try
 
             ' Obtener el id de la asignación recién creada
-            Dim idasigrad As Long = 0
-            ' Same rule as the subject id: the newest RelAsigGrad row must be the one just
-            ' inserted.
-            cmd.CommandText = "SELECT MAX(IdRel) FROM RelAsigGrad"
+            ' As with the subject id, it comes from the insert above and is read back by that id.
+            cmd.CommandText = "SELECT IdRel FROM RelAsigGrad WHERE IdRel = @nuevo"
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@nuevo", idasigrad)
             Try
                 cn.Open()
                 idasigrad = cmd.ExecuteScalar

@@ -315,19 +315,21 @@ Partial Public Class ConexionDB
         cmd.Parameters.AddWithValue("@nombre", nombre)
         cmd.Parameters.AddWithValue("@c1", c1)
         cmd.Parameters.AddWithValue("@c2", c2)
+        Dim id As Integer
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al crear el ensayo en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
             Exit Sub
         End Try
-        ' The new ensayo's id is taken as the table's highest IdEnsayo. This holds only if no
-        ' other insert into the table happens between the two statements.
-        cmd.CommandText = "SELECT MAX(IdEnsayo) FROM Ensayos" & tipo
-        Dim id As Integer
+        ' The new ensayo's id comes from the insert above and is read back by that id.
+        cmd.CommandText = "SELECT IdEnsayo FROM Ensayos" & tipo & " WHERE IdEnsayo = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", id)
 
         Try
             cn.Open()
@@ -425,13 +427,16 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             idPrueba = cmd.ExecuteNonQuery()
+            idPrueba = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return idPrueba
         End Try
-        ' As with ensayos, the new id is assumed to be the highest IdEjes in EjesPTU.
-        cmd.CommandText = "SELECT MAX(IdEjes) FROM EjesPTU"
+        ' As with ensayos, the new id comes from the insert above and is read back by that id.
+        cmd.CommandText = "SELECT IdEjes FROM EjesPTU WHERE IdEjes = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", idPrueba)
         Try
             cn.Open()
             idPrueba = cmd.ExecuteScalar

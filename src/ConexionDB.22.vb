@@ -41,6 +41,7 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             result = cmd.ExecuteNonQuery()
+            result = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
@@ -48,11 +49,12 @@ Partial Public Class ConexionDB
             GoTo A
         End Try
 
-        cmd.CommandText = "SELECT MAX(IdHabilidades) FROM HabilidadesPTU"
+        cmd.CommandText = "SELECT IdHabilidades FROM HabilidadesPTU WHERE IdHabilidades = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", result)
         Try
             cn.Open()
-            ' If the insert worked but this read fails, result is set back to 0. The insert's
-            ' parameters are still attached, but this query has no placeholders that use them.
+            ' If the insert worked but this read fails, result is set back to 0.
             result = cmd.ExecuteScalar()
 
             cn.Close()
@@ -114,7 +116,6 @@ A:
                 GoTo A
             End Try
             ' The new id is taken from the insert itself and then read back by that id.
-            ' addHabilidadPTU reads its id as the highest id in its table.
             cmd.CommandText = "SELECT IdEnsayo FROM Ensayos" & tipo & " WHERE IdEnsayo = " & result
             Try
                 cn.Open()

@@ -334,9 +334,11 @@ Partial Public Class ConexionDB
         cmd.Parameters.AddWithValue("@nombre", nombre)
         cmd.Parameters.AddWithValue("@pme", True)
 
+        Dim respuesta As Integer = 0
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            respuesta = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             MsgBox("Se produjo un error al crear el eje en la base de datos. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -344,12 +346,13 @@ Partial Public Class ConexionDB
             Exit Sub
         End Try
 
-        Dim respuesta As Integer = 0
         If tipo = 1 Then
-            cmd.CommandText = "SELECT MAX(IdEje) FROM Ejes"
+            cmd.CommandText = "SELECT IdEje FROM Ejes WHERE IdEje = @nuevo"
         Else
-            cmd.CommandText = "SELECT MAX(IdHabilidad) FROM Habilidades"
+            cmd.CommandText = "SELECT IdHabilidad FROM Habilidades WHERE IdHabilidad = @nuevo"
         End If
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", respuesta)
         Try
             cn.Open()
             respuesta = cmd.ExecuteScalar

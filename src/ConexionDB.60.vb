@@ -16,15 +16,17 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' The new id is read in a second round trip as the largest IDTP_Esp. That relies on keys
-        ' growing with each insert and on no other insert landing in between. On an empty table
-        ' MAX gives NULL, the conversion to Integer throws and is caught, and 0 is returned.
-        cmd.CommandText = "SELECT MAX(IDTP_Esp) FROM TP_Especialidad"
+        ' The new id is taken from the insert above and confirmed in a second round trip by
+        ' reading its row back. If the row is not found the read gives Nothing and 0 is returned.
+        cmd.CommandText = "SELECT IDTP_Esp FROM TP_Especialidad WHERE IDTP_Esp = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -46,14 +48,17 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' As in InsertaEspecialidad, the id is the largest IDTP_Men after the insert, or 0 if none
+        ' As in InsertaEspecialidad, the id comes from the insert and is read back, or 0 if none
         ' can be read.
-        cmd.CommandText = "SELECT MAX(IDTP_Men) FROM TP_Mención"
+        cmd.CommandText = "SELECT IDTP_Men FROM TP_Mención WHERE IDTP_Men = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -79,13 +84,16 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' The id is the largest IDTP_Mod after the insert, or 0 if none can be read.
-        cmd.CommandText = "SELECT MAX(IDTP_Mod) FROM TP_Modulo"
+        ' The id comes from the insert and is read back, or 0 if none can be read.
+        cmd.CommandText = "SELECT IDTP_Mod FROM TP_Modulo WHERE IDTP_Mod = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -445,13 +453,16 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' The id is the largest TP_IDAE in the whole table, not only within IDTP_Mod.
-        cmd.CommandText = "SELECT MAX(TP_IDAE) FROM TP_AprendizajeEsperado"
+        ' The id comes from the insert and is read back by that TP_IDAE.
+        cmd.CommandText = "SELECT TP_IDAE FROM TP_AprendizajeEsperado WHERE TP_IDAE = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
 
         Try
             cn.Open()
@@ -501,13 +512,16 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' The id is the largest TP_IDCE in the whole table, not only within TP_IDAE.
-        cmd.CommandText = "SELECT MAX(TP_IDCE) FROM TP_CriteriosEvaluación"
+        ' The id comes from the insert and is read back by that TP_IDCE.
+        cmd.CommandText = "SELECT TP_IDCE FROM TP_CriteriosEvaluación WHERE TP_IDCE = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -678,13 +692,16 @@ Partial Public Class ConexionDB
         Try
             cn.Open()
             cmd.ExecuteNonQuery()
+            Id = CInt(cmd.LastInsertedId)
             cn.Close()
         Catch ex As Exception
             cn.Close()
             Return Id
         End Try
-        ' The id is the largest IDTP_OA in the whole table, regardless of Tipo or module.
-        cmd.CommandText = "SELECT MAX(IDTP_OA) FROM TP_OA"
+        ' The id comes from the insert and is read back by that IDTP_OA.
+        cmd.CommandText = "SELECT IDTP_OA FROM TP_OA WHERE IDTP_OA = @nuevo"
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@nuevo", Id)
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()

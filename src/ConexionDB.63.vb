@@ -166,6 +166,7 @@ Partial Public Class ConexionDB
                         ' left open.
                         cn1.Open()
                         cmd1.ExecuteNonQuery()
+                        idA = CInt(cmd1.LastInsertedId)
                         cn1.Close()
                     Catch ex As Exception
                         MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -173,10 +174,11 @@ Partial Public Class ConexionDB
                         Exit For
                     End Try
 
-                    ' MAX(IdAsignatura) is taken as the id of the row just inserted, so this
-                    ' relies on no other session adding a subject between the insert and this
-                    ' read.
-                    cmd1.CommandText = "SELECT MAX(IdAsignatura) FROM Asignaturas"
+                    ' The new subject's id comes from the insert above and is read back by that
+                    ' id.
+                    cmd1.CommandText = "SELECT IdAsignatura FROM Asignaturas WHERE IdAsignatura = @nuevo"
+                    cmd1.Parameters.Clear()
+                    cmd1.Parameters.AddWithValue("@nuevo", idA)
 
 
                     Try
@@ -220,6 +222,7 @@ Partial Public Class ConexionDB
                     Try
                         cn1.Open()
                         cmd1.ExecuteNonQuery()
+                        idrel = CInt(cmd1.LastInsertedId)
                         cn1.Close()
                     Catch ex As Exception
                         MsgBox("Se produjo un error al crear la asignatura en la base de datos. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
@@ -227,9 +230,11 @@ Partial Public Class ConexionDB
                         Exit For
                     End Try
 
-                    ' The same rule applies here: the newest IdRel is assumed to be the relation
-                    ' inserted just above.
-                    cmd1.CommandText = "SELECT MAX(IdRel) FROM RelAsigGrad"
+                    ' The same applies here: the relation's id comes from the insert just above
+                    ' and is read back by that id.
+                    cmd1.CommandText = "SELECT IdRel FROM RelAsigGrad WHERE IdRel = @nuevo"
+                    cmd1.Parameters.Clear()
+                    cmd1.Parameters.AddWithValue("@nuevo", idrel)
 
 
                     Try

@@ -39,7 +39,7 @@ Public Class ConexionProf
     ''' </summary>
     Public Shared k As Integer
     ''' <summary>
-    ''' Id of the row last inserted into base, read back with MAX. importaPregEnGrupo also uses it
+    ''' Id of the row last inserted into base, taken from the insert. importaPregEnGrupo also uses it
     ''' as a scratch value.
     ''' </summary>
     Public Shared id As Long
@@ -1191,16 +1191,18 @@ Public Class ConexionProf
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    id = cmd.LastInsertedId
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar las preguntas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
                     cn.Close()
                 End Try
 
-                ' The new id is taken as MAX(IdPregunta). That matches this row's id only if no
-                ' other session inserts in between. A failed insert above does not skip this read,
-                ' the file copies or the link row.
-                cmd.CommandText = "SELECT MAX(IdPregunta) FROM PreguntasBase"
+                ' The new id is taken from the insert above and read back by that IdPregunta. A
+                ' failed insert above does not skip this read, the file copies or the link row.
+                cmd.CommandText = "SELECT IdPregunta FROM PreguntasBase WHERE IdPregunta = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id)
                 Try
                     cn.Open()
                     id = CInt(cmd.ExecuteScalar)
@@ -1312,8 +1314,8 @@ Public Class ConexionProf
     End Sub
 
     ''' <summary>
-    ''' Same flow as importaPregBase, for groups: insert with EnColegio True, read the new id with
-    ''' MAX, copy the statement file under it, then record the id pair. Here a failed group insert
+    ''' Same flow as importaPregBase, for groups: insert with EnColegio True, take the new id from
+    ''' the insert, copy the statement file under it, then record the id pair. Here a failed group insert
     ''' ends the whole import.
     ''' </summary>
     Public Shared Sub importaGrupos(ByVal base As String, ByVal baseprof As String, ByVal rtf As String, ByVal rutadata As String)
@@ -1365,6 +1367,7 @@ Public Class ConexionProf
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    id = cmd.LastInsertedId
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar los grupos de preguntas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
@@ -1372,7 +1375,9 @@ Public Class ConexionProf
                     Exit Sub
                 End Try
 
-                cmd.CommandText = "SELECT MAX(IdGrupo) FROM Grupos"
+                cmd.CommandText = "SELECT IdGrupo FROM Grupos WHERE IdGrupo = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id)
                 Try
                     cn.Open()
                     id = CInt(cmd.ExecuteScalar)
@@ -1456,6 +1461,7 @@ Public Class ConexionProf
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    id = cmd.LastInsertedId
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar las pruebas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
@@ -1463,9 +1469,10 @@ Public Class ConexionProf
                     Exit Sub
                 End Try
 
-                ' Same MAX read as the question import. It returns this test's id only if no other
-                ' session inserts in between.
-                cmd.CommandText = "SELECT MAX(IdPruebaBase) FROM PruebasCurrBase"
+                ' As in the question import, the id comes from the insert and is read back.
+                cmd.CommandText = "SELECT IdPruebaBase FROM PruebasCurrBase WHERE IdPruebaBase = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id)
                 Try
                     cn.Open()
                     id = CLng(cmd.ExecuteScalar)
@@ -1476,8 +1483,8 @@ Public Class ConexionProf
                 End Try
 
                 System.IO.File.Copy(rutadata & row("IdPruebaBase").ToString & "_EnunciadoPrueba.rtf", rtf & id.ToString & "_EnunciadoPrueba.rtf", True)
-                ' Forms and distribution need the new id, so they run after the insert and the MAX
-                ' read. Both calls leave cn pointed at base and overwrite cmd's text and
+                ' Forms and distribution need the new id, so they run after the insert and the
+                ' read-back. Both calls leave cn pointed at base and overwrite cmd's text and
                 ' parameters. The next iteration sets both again before using them.
                 importaFormas(base, baseprof, "Curr", CLng(row("IdPruebaBase")), id)
                 importaDistPr(base, baseprof, "Curr", CLng(row("IdPruebaBase")), id)
@@ -1535,6 +1542,7 @@ Public Class ConexionProf
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    id = cmd.LastInsertedId
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar las pruebas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
@@ -1542,7 +1550,9 @@ Public Class ConexionProf
                     Exit Sub
                 End Try
 
-                cmd.CommandText = "SELECT MAX(IdPruebaBase) FROM PruebasPSUBase"
+                cmd.CommandText = "SELECT IdPruebaBase FROM PruebasPSUBase WHERE IdPruebaBase = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id)
                 Try
                     cn.Open()
                     id = CLng(cmd.ExecuteScalar)
@@ -1609,6 +1619,7 @@ Public Class ConexionProf
                 Try
                     cn.Open()
                     cmd.ExecuteNonQuery()
+                    id = cmd.LastInsertedId
                     cn.Close()
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar las pruebas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
@@ -1616,7 +1627,9 @@ Public Class ConexionProf
                     Exit Sub
                 End Try
 
-                cmd.CommandText = "SELECT MAX(IdPruebaBase) FROM PruebasSIMCEBase"
+                cmd.CommandText = "SELECT IdPruebaBase FROM PruebasSIMCEBase WHERE IdPruebaBase = @nuevo"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@nuevo", id)
                 Try
                     cn.Open()
                     id = CLng(cmd.ExecuteScalar)
