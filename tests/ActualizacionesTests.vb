@@ -16,7 +16,7 @@ Public Class ActualizacionesTests
             "ALTER TABLE Alumnos DROP COLUMN ApellidoP, DROP COLUMN ApellidoM, DROP COLUMN Nombres, DROP COLUMN Mail, DROP COLUMN Activo;" &
             "ALTER TABLE PruebasCurr DROP COLUMN Activo; ALTER TABLE PruebasLibre DROP COLUMN Activo; ALTER TABLE PruebasSIMCE DROP COLUMN Activo; ALTER TABLE PruebasPSU DROP COLUMN Activo;" &
             "ALTER TABLE Cursos DROP COLUMN Activo; ALTER TABLE Asignaturas DROP COLUMN Activo;" &
-            "INSERT INTO Asignaturas(Nombre) VALUES ('Decisión vocacional y proyecto de vida');" &
+            "INSERT INTO Asignaturas(Nombre) VALUES ('Decisión vocacional y proyecto de vida'); INSERT INTO Grados(Nombre) VALUES ('1° Enseñanza Superior');" &
             "INSERT INTO RelAsigGrad(IdAsignatura, IdGrado) VALUES (1, 1), (1, 2), (13, 11); INSERT INTO PLAN_CantidadHorasSemanales(IdRel, Horas) VALUES (1, 3);")
         Dim rtf = Path.Combine(Path.GetTempPath(), "t_i15_upd") & "/"
         If Directory.Exists(rtf) Then Directory.Delete(rtf, True)
@@ -54,7 +54,7 @@ Public Class ActualizacionesTests
         Assert.Equal(1, N(rutacn, "SELECT COUNT(*) FROM RelEjesAreas R JOIN Ejes E ON E.IdEje = R.IdEje JOIN Areas A ON A.IdArea = R.IdArea WHERE E.Nombre = 'Argumentación' AND A.Nombre = 'Evalúa y argumenta la respuesta'"))
         Assert.Equal("45,46,47,48,49,50,51,52", BaseDatos.Valor(rutacn, "SELECT GROUP_CONCAT(R.IdRel ORDER BY R.IdRel) FROM Habilidades H JOIN HabsEnRel R ON R.IdHabilidad = H.IdHabilidad WHERE H.Nombre = 'Reflexión sobre el texto' AND H.PME = 1"))
         Assert.Equal(1, N(rutacn, "SELECT COUNT(*) FROM Ejes WHERE Nombre = 'Lectura de Variedad deTextos'"))
-        ' updateDB: seven more grades and the statement copies; its SQL Server part stops it at the PME reset.
+        ' updateDB: the six grades still missing and the statement copies; its SQL Server part stops it at the PME reset.
         Assert.Equal(19, N(rutacn, "SELECT COUNT(*) FROM Grados"))
         Assert.Equal("7° Enseñanza Superior", BaseDatos.Valor(rutacn, "SELECT Nombre FROM Grados ORDER BY IdGrado DESC LIMIT 1"))
         Assert.False(File.Exists(rtf & "7_EnunciadoPrueba.rtf"))

@@ -38,7 +38,8 @@ Public Class BancoPreguntasTests
         Dim cuentas As Integer(), nombre As String, diag As Boolean, base, preg, ejes, habs, unid, pregsBase As DataTable, grupo As Long, orden As String(), modelo As Integer
         Dim vistos = Dialogos.Cerrar(Sub()
                                          cuentas = {ConexionDB.nPregsPrueba(False, 2, 5, "Curr", r, unidades), ConexionDB.nPregsPrueba(True, 2, 4, "Diag", r),
-                                                    ConexionDB.nPruebas(2, "Curr", r), ConexionDB.nPruebas(2, "Curr", r, unidades), ConexionDB.totalPruebasOnline(7, "Curr", r)}
+                                                    ConexionDB.nPruebas(2, "Curr", r), ConexionDB.nPruebas(2, "Curr", r, unidades), ConexionDB.totalPruebasOnline(7, "Curr", r),
+                                                    ConexionDB.nPregsPrueba(False, 2, 5, "Curr", r, unidades.Clone()), ConexionDB.nPruebas(2, "Curr", r, unidades.Clone())}
                                          unid = ConexionDB.unidadesPruebaCurr(7, r)
                                          nombre = ConexionDB.nombre_pregunta(2, r)
                                          diag = ConexionDB.diag_pregunta(2, r)
@@ -53,7 +54,8 @@ Public Class BancoPreguntasTests
                                          ConexionDB.updateDifPreg(r, p, Nothing)
                                      End Sub)
         Assert.Empty(vistos)
-        Assert.Equal({1, 1, 1, 1, 2}, cuentas)
+        ' an empty list of units counts nothing
+        Assert.Equal({1, 1, 1, 1, 2, 0, 0}, cuentas)
         Assert.Equal("1", Filas(unid))
         Assert.Equal(("Restar", True, 4L, 5), (nombre, diag, grupo, modelo))
         Assert.Equal("1 1 0 0.00|2 2 0 0.00", Filas(base))

@@ -89,6 +89,11 @@ Public Class CargaBaseTests
         Assert.Equal(2L, BaseDatos.Valor(cn, "SELECT IdGrado FROM Cursos WHERE Nombre='2B'"))
         Assert.Equal({"1A", "Primero", "1", "Curso ya ingresado"}, Hoja(ruta, "Advertencias").Single())
         Assert.Equal({"", "Tercero", "3", "Curso en blanco"}, Hoja(ruta, "Errores").Single())
+        ' a second run on the same workbook makes both sheets again with only its own rows
+        vistos = Dialogos.Cerrar(Sub() CargaBase.importarCursos(cn, ruta, New ProgressBar))
+        Assert.Equal({": Cursos ingresados correctamente: 0" & vbLf & "Mal ingresados al Excel : 3" & vbLf & "Otros Problemas: 0"}, vistos)
+        Assert.Equal(2, Hoja(ruta, "Advertencias").Count)
+        Assert.Single(Hoja(ruta, "Errores"))
     End Sub
 
     Private Shared ReadOnly CabeceraUnidad As Object()() = {
@@ -220,9 +225,10 @@ Public Class CargaBaseTests
             New Object() {Rut(14140014), "Sin Curso", "9Z", "y@correo.example"},
             New Object() {Rut(14140015), "Sin Mail", "1A", Nothing},
             New Object() {Rut(14140016), "Otro Rut", "1A", "ana@correo.example"},
-            New Object() {Rut(14140017), "Sin Curso Dos", "9Z", "z@correo.example"}})
+            New Object() {Rut(14140017), "Sin Curso Dos", "9Z", "z@correo.example"},
+            New Object() {Nothing, "Sin Rut", "1A", "w@correo.example"}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnos53(cn, ruta, New ProgressBar, New Form, Cliente, True))
-        Assert.Equal({": Alumnos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 3" & vbLf & "Otros Problemas: 2"}, vistos)
+        Assert.Equal({": Alumnos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 3" & vbLf & "Otros Problemas: 3"}, vistos)
         Assert.Equal("Ana 1 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdRel, N.IdRel FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno JOIN NivelAlumno N ON N.IdAlumno=A.IdAlumno WHERE A.Mail='ana@correo.example'").Rows(0).ItemArray))
         Assert.Equal("Beto 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdCurso FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno WHERE A.Rut='" & Rut(14140012) & "'").Rows(0).ItemArray))
         Assert.Equal(2, Cuenta(Central, "SELECT COUNT(*) FROM Alumnos A JOIN RelAlumClien R ON R.IdAlumno=A.IdAlumno WHERE R.IdCliente=" & Cliente & " AND A.Correo IN ('ana@correo.example','beto@correo.example')"))
@@ -232,6 +238,7 @@ Public Class CargaBaseTests
         Assert.Equal("3 Correo ya utilizado en base de datos. (ana@correo.example)", Nota(ruta, "A7", "E7"))
         ' The row after it looks up its own course on the school connection.
         Assert.Equal("6 Curso mal escrito o no ingresado a la Base.", Nota(ruta, "A8", "E8"))
+        Assert.Equal("3 RUT no válido.", Nota(ruta, "A9", "E9"))
         Assert.Equal(0, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos WHERE Rut IN ('" & Rut(14140016) & "','" & Rut(14140017) & "')"))
     End Sub
 
@@ -242,15 +249,17 @@ Public Class CargaBaseTests
             New Object() {"Cod Tipo Enseñanza", "Cod Grado", "Desc Grado", "Letra Curso", "Run", "Dígito Ver.", "Nombres", "Apellido Paterno", "Apellido Materno", "Email"},
             New Object() {110, 2, "2° Básico", "A", 14140021, Rut(14140021).Substring(8), "Ana María", "Pérez", "Soto", Nothing},
             New Object() {110, 2, "2° Básico", "A", 14140022, "x", "Mal", "Rut", "Uno", Nothing},
-            New Object() {999, 2, "2° Básico", "A", 14140023, "1", "Otro", "Tipo", "Uno", Nothing}})
+            New Object() {999, 2, "2° Básico", "A", 14140023, "1", "Otro", "Tipo", "Uno", Nothing},
+            New Object() {110, 2, "2° Básico", "A", 14140024, Nothing, "Sin", "Digito", "Uno", Nothing}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnosSIGE(cn, ruta, New ProgressBar, New Form, Cliente, False))
-        Assert.Equal({": Alumnos ingresados correctamente: 1" & vbLf & "Retirados : 1" & vbLf & "Otros Problemas: 1"}, vistos)
+        Assert.Equal({": Alumnos ingresados correctamente: 1" & vbLf & "Retirados : 1" & vbLf & "Otros Problemas: 2"}, vistos)
         Dim ana = Rut(14140021)
         Assert.Equal("Pérez Soto Ana María|Ana María|Pérez|Soto|" & ana & "@alumnos.example|2° Básico A|2|2",
                      String.Join("|", BaseDatos.Tabla(cn, "SELECT A.Nombre, A.Nombres, A.ApellidoP, A.ApellidoM, A.Mail, C.Nombre, C.IdGrado, R.IdRel FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno JOIN Cursos C ON C.IdCurso=R.IdCurso WHERE A.Rut='" & ana & "'").Rows(0).ItemArray))
         Assert.Equal(1, Cuenta(cn, "SELECT COUNT(*) FROM NivelAlumno WHERE IdRel=2"))
         Assert.Equal({"4", "4 " & ana & "@alumnos.example", "3 RUT no válido.", "6 Codigo de grado no reconocido."},
                      {Nota(ruta, "Y2"), Nota(ruta, "J2"), Nota(ruta, "A3", "Z3"), Nota(ruta, "A4", "Z4")})
+        Assert.Equal("3 RUT no válido.", Nota(ruta, "A5", "Z5"))
     End Sub
 
     <Fact>
@@ -264,16 +273,19 @@ Public Class CargaBaseTests
     <Fact>
     Public Sub ImportarMailsActualizaPorRut()
         Dim cn = Colegio("t_i14_mails")
-        BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(Rut,Nombre,Mail) VALUES ('" & Rut(14140031) & "','Ana','viejo@correo.example')")
+        BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(Rut,Nombre,Mail) VALUES ('" & Rut(14140031) & "','Ana','viejo@correo.example'),('" & Rut(14140034) & "','Bea','bea@correo.example')")
         Dim ruta = Libro("mails", "Hoja1", New Object()() {
             New Object() {"RUT", "Nombre", "Curso", "Mail"},
             New Object() {Rut(14140031), "Ana", "1A", "nuevo@correo.example"},
             New Object() {Rut(14140032), "Nadie", "1A", "otro@correo.example"},
-            New Object() {"141400331", "Mal", "1A", "mal@correo.example"}})
+            New Object() {"141400331", "Mal", "1A", "mal@correo.example"},
+            New Object() {Rut(14140034), "Bea", "1A", Nothing}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarMails(cn, ruta, New ProgressBar))
-        Assert.Equal({": Correos ingresados correctamente: 1" & vbLf & "Mal ingresados al Excel : 1" & vbLf & "Otros Problemas: 1"}, vistos)
+        Assert.Equal({": Correos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 1" & vbLf & "Otros Problemas: 1"}, vistos)
         Assert.Equal("nuevo@correo.example", BaseDatos.Valor(cn, "SELECT Mail FROM Alumnos WHERE Rut='" & Rut(14140031) & "'"))
-        Assert.Equal(1, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos"))
+        ' an empty mail cell is stored as an empty mail
+        Assert.Equal("", BaseDatos.Valor(cn, "SELECT Mail FROM Alumnos WHERE Rut='" & Rut(14140034) & "'"))
+        Assert.Equal(2, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos"))
         Assert.Equal({"4 nuevo@correo.example", "6 Alumno no existente en la base de datos", "3 RUT no válido."},
                      {Nota(ruta, "D2"), Nota(ruta, "A3", "E3"), Nota(ruta, "A4", "E4")})
     End Sub

@@ -76,6 +76,8 @@ Public Class EncuestasTests
         Assert.Equal(8, ConexionDB.getTipos(rutacn, 1).Columns.Count)
         Assert.Equal({"3", "3", "5", "5", "5"}, Col(Enc.loadOpciones(rutacn), "Opciones"))
         Assert.Equal({"No Sabe/No Responde", "Nula", "Nunca", "A veces", "Siempre", "", "", "", "", "", "", "Otra"}, ConexionDB.GetOpcionesEncuesta(rutacn, "1"))
+        ' a type that is not there gives only the two fixed options
+        Assert.Equal({"No Sabe/No Responde", "Nula", "", "", "", "", "", "", "", "", "", ""}, ConexionDB.GetOpcionesEncuesta(rutacn, "99"))
         Assert.Equal(5, ConexionDB.GetCantidadOpcionesEncuesta(rutacn, "2"))
         Dim idp = ConexionDB.CargarPregEncuesta(rutacn, "¿Te sientes seguro?")
         Assert.Equal(1, idp)

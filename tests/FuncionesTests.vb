@@ -14,6 +14,9 @@ Public Class FuncionesTests
         Assert.Equal(2.5D, Funciones.Nota(30, 60, 100, 1))
         Assert.Equal(5.5D, Funciones.Nota(80, 60, 100, 1))
         Assert.Equal(7D, Funciones.Nota(100, 60, 100, 1))
+        ' with a minimum above 4 the line rises to 7 at p4 and stays there up to p7
+        Assert.Equal(6D, Funciones.Nota(40, 80, 100, 5))
+        Assert.Equal(7D, Funciones.Nota(90, 80, 100, 5))
     End Sub
 
     <Fact>
@@ -114,6 +117,7 @@ Public Class FuncionesTests
         Assert.Equal(3.4D, ConexionDB.NotaEdu(44, 50, 100, 1))
         Assert.Equal(5.8D, ConexionDB.NotaEdu(80, 50, 100, 1))
         Assert.Equal(6D, ConexionDB.NotaEdu(40, 80, 100, 5))
+        Assert.Equal(7D, ConexionDB.NotaEdu(90, 80, 100, 5))
     End Sub
 
     <Fact>

@@ -47,6 +47,7 @@ Public Class ReportesTests
             INSERT INTO PruebasSIMCE (IdPrueba, Nombre, IdEnsayo, Fecha, Institucional) VALUES (1, 'Simce 1', 1, '2024-07-01', 0);
             INSERT INTO ResultadosSIMCE (IdPrueba, IdAlumno, Forma, Respuesta, B, M, O, Nota, P, Fecha) VALUES
               (1, 1, 1, 'abcd', 4, 0, 0, 7, 364, '2024-07-01'), (1, 2, 1, 'abaa', 2, 2, 0, 3.5, 256, '2024-07-01');
+            INSERT INTO ResultadosTP (IdPrueba, IdAlumno, Forma, Respuesta, B, M, O, Nota, Fecha) VALUES (1, 3, 1, 'ab', 2, 0, 0, 6.5, '2024-07-01');
             INSERT INTO EjesUniversitario (IdEjes, Nombre, IdRel) VALUES (2, 'Álgebra U', 5);
             INSERT INTO AreasUniversitario (IdArea, Nombre, IdEjes) VALUES (2, 'Matrices', 2);
             INSERT INTO RespuestasUniversitario (IdPrueba, Forma, Pregunta, A) VALUES (1, 1, 1, 1);
@@ -88,10 +89,11 @@ Public Class ReportesTests
     Public Sub ResultadosDeUnaPruebaPorAlumno()
         Dim p = Curr(1)
         Dim t As DataTable = Nothing, simce As DataTable = Nothing, base As DataTable = Nothing, alc As DataTable = Nothing
-        Dim res As DataTable = Nothing, niv As DataTable = Nothing
+        Dim res As DataTable = Nothing, niv As DataTable = Nothing, tp As DataTable = Nothing
         Assert.Empty(Dialogos.Cerrar(Sub()
                                          res = ConexionDB.loadRes(Ruta, p)
                                          simce = ConexionDB.loadResAlcalde(Ruta, "SIMCE", 1)
+                                         tp = ConexionDB.loadResAlcalde(Ruta, "TP", 1)
                                          t = p.getResultados(Ruta)
                                          niv = p.getResultados(Ruta, 1)
                                          base = New Estructuras.Prueba With {.Tipo = "Base", .Id = 1}.getResultadosBasico(Ruta)
@@ -100,6 +102,8 @@ Public Class ReportesTests
         Assert.Equal({"Ana", "Beto", "Carla"}, Textos(res, 0))
         Assert.Equal({7.0, 3.5, 2.0}, Col(res, 1).Select(Function(v) CDbl(v)))
         Assert.Equal({364, 256}, Col(simce, 1).Select(Function(v) CInt(v)))
+        ' a TP test gives its grades
+        Assert.Equal({6.5}, Col(tp, 1).Select(Function(v) CDbl(v)))
         Assert.Equal({"abcd", "abaa", "a---"}, Textos(t, "Respuesta"))
         t(0)("Puntaje") = 4
         Assert.Equal(4D, t(0)("Puntaje"))
@@ -172,6 +176,23 @@ Public Class ReportesTests
         Assert.Equal({"0|1|1", "1|0|0"}, {Fila(cur, 0, "Bajo", "Medio", "Alto"), Fila(cur, 1, "Bajo", "Medio", "Alto")})
         Assert.Equal({"0|50|50", "100|0|0"}, {Fila(curP, 0, "Bajo", "Medio", "Alto"), Fila(curP, 1, "Bajo", "Medio", "Alto")})
         Assert.Equal("Colegio", col(0)("Curso"))
+        Assert.Equal("1|1|0|1", Fila(col, 0, "N1", "N2", "N3", "N4"))
+        Assert.Equal("33.33|33.33|33.33", Fila(colP, 0, "Bajo", "Medio", "Alto"))
+        ' cut-offs with decimals go into the SQL with a point also where the culture writes a comma
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Assert.Empty(Dialogos.Cerrar(Sub()
+                                             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-CL")
+                                             cur = ConexionDB.getNivelesResultadosCurso(Ruta, "1", "7", "Curr", False, "", "", "", 3, 40.5D, 75.5D, 0, "Bajo", "Medio", "Alto")
+                                             curP = ConexionDB.getNivelesResultadosCursoPorcentaje(Ruta, "1", "7", "Curr", False, "", "", "", 3, 40.5D, 75.5D, 0, "Bajo", "Medio", "Alto")
+                                             col = ConexionDB.getNivelesResultadoColegio("Colegio", Ruta, "1", "7", "Curr", False, "", "", "", 4, 30.5D, 60.5D, 90.5D, "N1", "N2", "N3", "N4")
+                                             colP = ConexionDB.getNivelesResultadoColegioPorcentaje("Colegio", Ruta, "1", "7", "Curr", False, "", "", "", 3, 40.5D, 75.5D, 0, "Bajo", "Medio", "Alto")
+                                         End Sub))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Equal({"0|1|1", "1|0|0"}, {Fila(cur, 0, "Bajo", "Medio", "Alto"), Fila(cur, 1, "Bajo", "Medio", "Alto")})
+        Assert.Equal({"0|50|50", "100|0|0"}, {Fila(curP, 0, "Bajo", "Medio", "Alto"), Fila(curP, 1, "Bajo", "Medio", "Alto")})
         Assert.Equal("1|1|0|1", Fila(col, 0, "N1", "N2", "N3", "N4"))
         Assert.Equal("33.33|33.33|33.33", Fila(colP, 0, "Bajo", "Medio", "Alto"))
     End Sub
