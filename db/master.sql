@@ -29,7 +29,7 @@ CREATE TABLE IF NOT EXISTS `Clientes` (
   `JaldaviaEduca` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.7.vb:23 (SELECT * + positional Rows.Add of 4 values at 7.vb:178: IdProfesor, Rut, Correo, Pass), ConexionDB.11.vb:310, ConexionDB.17.vb:117, ConexionDB.22.vb:320 (login by Correo)
+-- CargaBase.ImportarProfesoresWebYConv.vb:23 (SELECT * + positional Rows.Add of 4 values at line 178: IdProfesor, Rut, Correo, Pass), ConexionDB.11.vb:310, ConexionDB.17.vb:117, ConexionDB.22.vb:320 (login by Correo)
 CREATE TABLE IF NOT EXISTS `Profesores` (
   `IdProfesor` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -37,14 +37,14 @@ CREATE TABLE IF NOT EXISTS `Profesores` (
   `Pass` VARCHAR(100) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.7.vb:29, ConexionDB.50.vb:160 (INSERT INTO RelProfClien VALUES (id, id) without a column list: exactly these two columns, in this order)
+-- CargaBase.ImportarProfesoresWebYConv.vb:29, ConexionDB.50.vb:160 (INSERT INTO RelProfClien VALUES (id, id) without a column list: exactly these two columns, in this order)
 CREATE TABLE IF NOT EXISTS `RelProfClien` (
   `IdProfesor` BIGINT NOT NULL,
   `IdCliente` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.4.vb:65 (SELECT * + positional Rows.Add of 5 values at 4.vb:312: IdAlumno, Rut, Correo, Pass, <5th>), CargaBase.12.vb:232,268, ConexionDB.25.vb:235
--- Correo is unique: ConexionDB.16.vb:399 and CargaBase.5.vb:128 find an existing account by the failed INSERT, CargaBase.4.vb:263 loads it as unique.
+-- CargaBase.ImportarAlumnos.vb:65 (SELECT * + positional Rows.Add of 5 values at line 312: IdAlumno, Rut, Correo, Pass, <5th>), CargaBase.ImportarAlumnosSIGE.vb:232,268, ConexionDB.25.vb:235
+-- Correo is unique: ConexionDB.16.vb:399 and CargaBase.ImportarAlumnos53.vb:128 find an existing account by the failed INSERT, CargaBase.ImportarAlumnos.vb:263 loads it as unique.
 CREATE TABLE IF NOT EXISTS `Alumnos` (
   `IdAlumno` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -54,7 +54,7 @@ CREATE TABLE IF NOT EXISTS `Alumnos` (
   UNIQUE KEY `Correo` (`Correo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.4.vb:71, CargaBase.12.vb:300
+-- CargaBase.ImportarAlumnos.vb:71, CargaBase.ImportarAlumnosSIGE.vb:300
 CREATE TABLE IF NOT EXISTS `RelAlumClien` (
   `IdAlumno` BIGINT NOT NULL,
   `IdCliente` BIGINT NOT NULL

@@ -5,7 +5,7 @@
 SET NAMES utf8mb4;
 
 
--- ConexionDB.23.vb:157, CargaBase.12.vb:826
+-- ConexionDB.23.vb:157, CargaBase.ImportarAlumnosSIGE.vb:826
 CREATE TABLE IF NOT EXISTS `Grados` (
   `IdGrado` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL
@@ -25,14 +25,14 @@ CREATE TABLE IF NOT EXISTS `TipoAsignatura` (
   `Nombre` VARCHAR(255) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.12.vb:790, ConexionDB.23.vb:157
+-- CargaBase.ImportarAlumnosSIGE.vb:790, ConexionDB.23.vb:157
 CREATE TABLE IF NOT EXISTS `RelAsigGrad` (
   `IdRel` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdAsignatura` BIGINT NOT NULL,
   `IdGrado` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.3.vb:26 (SELECT * + positional Rows.Add of 4 values at 3.vb:129: IdCurso, Nombre, IdGrado, Activo)
+-- CargaBase.ImportarCursos.vb:26 (SELECT * + positional Rows.Add of 4 values at line 129: IdCurso, Nombre, IdGrado, Activo)
 CREATE TABLE IF NOT EXISTS `Cursos` (
   `IdCurso` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -40,7 +40,7 @@ CREATE TABLE IF NOT EXISTS `Cursos` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.4.vb:40 (SELECT * + positional Rows.Add of 5 values at 4.vb:346: IdAlumno, Rut, Nombre, Mail, Activo), ConexionDB.62.vb:186 adds ApellidoP/ApellidoM/Nombres AFTER Activo
+-- CargaBase.ImportarAlumnos.vb:40 (SELECT * + positional Rows.Add of 5 values at line 346: IdAlumno, Rut, Nombre, Mail, Activo), ConexionDB.62.vb:186 adds ApellidoP/ApellidoM/Nombres AFTER Activo
 CREATE TABLE IF NOT EXISTS `Alumnos` (
   `IdAlumno` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -53,7 +53,7 @@ CREATE TABLE IF NOT EXISTS `Alumnos` (
   UNIQUE KEY `UQ_Alumnos_Rut` (`Rut`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.4.vb:48 (SELECT * + positional Rows.Add at 4.vb:369: IdAlumno, IdCurso, IdRel, IdNivel)
+-- CargaBase.ImportarAlumnos.vb:48 (SELECT * + positional Rows.Add at line 369: IdAlumno, IdCurso, IdRel, IdNivel)
 CREATE TABLE IF NOT EXISTS `RelAlumCur` (
   `IdAlumno` BIGINT NOT NULL,
   `IdCurso` BIGINT NOT NULL,
@@ -63,7 +63,7 @@ CREATE TABLE IF NOT EXISTS `RelAlumCur` (
   KEY `IX_RelAlumCur_Curso` (`IdCurso`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.4.vb:59 (SELECT * + positional Rows.Add at 4.vb:372 puts IdRel 4th: IdAlumno, Niv, Fecha, IdRel, Prom), insert CargaBase.4.vb:61 uses CURDATE()
+-- CargaBase.ImportarAlumnos.vb:59 (SELECT * + positional Rows.Add at line 372 puts IdRel 4th: IdAlumno, Niv, Fecha, IdRel, Prom), insert CargaBase.ImportarAlumnos.vb:61 uses CURDATE()
 CREATE TABLE IF NOT EXISTS `NivelAlumno` (
   `IdAlumno` BIGINT NOT NULL,
   `Niv` INT NOT NULL DEFAULT 1,
@@ -73,7 +73,7 @@ CREATE TABLE IF NOT EXISTS `NivelAlumno` (
   KEY `IX_NivelAlumno_Alumno` (`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.6.vb:100 (SELECT * + positional Rows.Add of 5 values at 6.vb:180: IdProfesor, Nombre, Rut, Pass, Admin), ConexionProf.vb:753
+-- CargaBase.ImportarMailsYProfesoresLocal.vb:100 (SELECT * + positional Rows.Add of 5 values at line 180: IdProfesor, Nombre, Rut, Pass, Admin), ConexionProf.vb:753
 CREATE TABLE IF NOT EXISTS `Profesores` (
   `IdProfesor` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL DEFAULT '',
@@ -127,14 +127,14 @@ CREATE TABLE IF NOT EXISTS `Ejes` (
   `Visible` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:403
+-- CargaBase.RelacionesCurriculo.vb:403
 CREATE TABLE IF NOT EXISTS `EjesEnRel` (
   `IdEje` BIGINT NOT NULL,
   `IdRel` BIGINT NOT NULL,
   KEY `IX_EjesEnRel` (`IdRel`,`IdEje`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.23.vb:450, CargaBase.9.vb:235, ConexionDB.7.vb:300
+-- ConexionDB.23.vb:450, CargaBase.InsertaCurriculo.vb:235, ConexionDB.7.vb:300
 CREATE TABLE IF NOT EXISTS `Areas` (
   `IdArea` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -144,7 +144,7 @@ CREATE TABLE IF NOT EXISTS `Areas` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:439
+-- CargaBase.RelacionesCurriculo.vb:439
 CREATE TABLE IF NOT EXISTS `RelEjesAreas` (
   `IdEje` BIGINT NOT NULL,
   `IdArea` BIGINT NOT NULL
@@ -164,7 +164,7 @@ CREATE TABLE IF NOT EXISTS `RelEjesSubejes` (
   `IdSubeje` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:181, ConexionDB.12.vb:314, ConexionDB.24.vb:182
+-- CargaBase.RelacionesCurriculo.vb:181, ConexionDB.12.vb:314, ConexionDB.24.vb:182
 CREATE TABLE IF NOT EXISTS `Habilidades` (
   `IdHabilidad` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -174,14 +174,14 @@ CREATE TABLE IF NOT EXISTS `Habilidades` (
   `Visible` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:197
+-- CargaBase.RelacionesCurriculo.vb:197
 CREATE TABLE IF NOT EXISTS `HabsEnRel` (
   `IdHabilidad` BIGINT NOT NULL,
   `IdRel` BIGINT NOT NULL,
   KEY `IX_HabsEnRel` (`IdRel`,`IdHabilidad`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:14, ConexionDB.8.vb:52
+-- CargaBase.RelacionesCurriculo.vb:14, ConexionDB.8.vb:52
 CREATE TABLE IF NOT EXISTS `OAE` (
   `IdOAE` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -191,7 +191,7 @@ CREATE TABLE IF NOT EXISTS `OAE` (
   `OAT` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.9.vb:18, ConexionDB.8.vb:303
+-- CargaBase.InsertaCurriculo.vb:18, ConexionDB.8.vb:303
 CREATE TABLE IF NOT EXISTS `IndicadoresEvaluacion` (
   `IdIndicador` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -200,25 +200,25 @@ CREATE TABLE IF NOT EXISTS `IndicadoresEvaluacion` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:46
+-- CargaBase.RelacionesCurriculo.vb:46
 CREATE TABLE IF NOT EXISTS `RelOAEIndicador` (
   `IdOAE` BIGINT NOT NULL,
   `IdIndicador` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:60
+-- CargaBase.RelacionesCurriculo.vb:60
 CREATE TABLE IF NOT EXISTS `RelEjesOAE` (
   `IdEje` BIGINT NOT NULL,
   `IdOAE` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:72
+-- CargaBase.RelacionesCurriculo.vb:72
 CREATE TABLE IF NOT EXISTS `RelAreasOAE` (
   `IdArea` BIGINT NOT NULL,
   `IdOAE` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.9.vb:82, ConexionDB.5.vb:16
+-- CargaBase.InsertaCurriculo.vb:82, ConexionDB.5.vb:16
 CREATE TABLE IF NOT EXISTS `OAH` (
   `IdOAH` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -228,13 +228,13 @@ CREATE TABLE IF NOT EXISTS `OAH` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:209
+-- CargaBase.RelacionesCurriculo.vb:209
 CREATE TABLE IF NOT EXISTS `RelHabsOAH` (
   `IdHabilidad` BIGINT NOT NULL,
   `IdOAH` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.11.vb:134, ConexionDB.9.vb:181
+-- CargaBase.IndicadoresOAH.vb:134, ConexionDB.9.vb:181
 CREATE TABLE IF NOT EXISTS `IndicadorOAH` (
   `IdIndicador` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -243,13 +243,13 @@ CREATE TABLE IF NOT EXISTS `IndicadorOAH` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.11.vb:169
+-- CargaBase.IndicadoresOAH.vb:169
 CREATE TABLE IF NOT EXISTS `RelOAHIndicador` (
   `IdOAH` BIGINT NOT NULL,
   `IdIndicador` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.9.vb:456, CargaBase.10.vb:319, ConexionDB.7.vb:513
+-- CargaBase.InsertaCurriculo.vb:456, CargaBase.RelacionesCurriculo.vb:319, ConexionDB.7.vb:513
 CREATE TABLE IF NOT EXISTS `Unidades` (
   `IdUnidad` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdRel` BIGINT NULL,
@@ -263,19 +263,19 @@ CREATE TABLE IF NOT EXISTS `Unidades` (
   `Proposito` TEXT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:34
+-- CargaBase.RelacionesCurriculo.vb:34
 CREATE TABLE IF NOT EXISTS `RelUnidadOAE` (
   `IdUnidad` BIGINT NOT NULL,
   `IdOAE` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.11.vb:67
+-- CargaBase.IndicadoresOAH.vb:67
 CREATE TABLE IF NOT EXISTS `RelUnidadOAH` (
   `IdUnidad` BIGINT NOT NULL,
   `IdOAH` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.10.vb:374
+-- CargaBase.RelacionesCurriculo.vb:374
 CREATE TABLE IF NOT EXISTS `RelUnidadHabs` (
   `IdUnidad` BIGINT NOT NULL,
   `IdHabilidad` BIGINT NOT NULL
@@ -558,7 +558,7 @@ CREATE TABLE IF NOT EXISTS `DistEnsayosPTU` (
   `IdRel` bigint(20) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.7.vb:278, ConexionDB.27.vb:20
+-- CargaBase.ImportarProfesoresWebYConv.vb:278, ConexionDB.27.vb:20
 CREATE TABLE IF NOT EXISTS `AnnoPSU` (
   `IdEnsayo` BIGINT NOT NULL,
   `Anno` INT NOT NULL,
@@ -2110,7 +2110,7 @@ INSERT IGNORE INTO `IndicadorOAH` (`IdIndicador`, `Nombre`) VALUES (1, 'Transver
 INSERT IGNORE INTO `Unidades` (`IdUnidad`, `Nombre`) VALUES (1, 'Transversal');
 
 -- TipoAsignatura: loadAsignaturas (ConexionDB.16.vb:158) inner-joins TipoAsignatura on Asignaturas.Tipo, and
--- CargaBase.8.vb:240 / ConexionDB.63.vb:155 insert Asignaturas without Tipo (default 1 here). Row 3 is the one
+-- CargaBase.ImportarConvPTUYAsignaturas.vb:240 / ConexionDB.63.vb:155 insert Asignaturas without Tipo (default 1 here). Row 3 is the one
 -- updateDB2 inserts (ConexionDB.62.vb:163) but cannot reach once the tables exist. The name of row 1 is a guess.
 
 INSERT IGNORE INTO `TipoAsignatura` (`IdTipo`, `Nombre`) VALUES (1, 'General'), (3, 'Universitaria');
