@@ -1,12 +1,12 @@
 -- Talnevio master database: ConexionDB.rutamaster (main_db, ConexionDB.vb:11), CargaBase cn_main
--- (central_db, CargaBase.vb:14), ConexionDB.46.vb:33 galrilor_main, and the rutacn2 / caller-supplied
--- master connections (tryLogin ConexionDB.vb:74, checkLogin ConexionDB.22.vb:313-362, ConexionDB.50.vb).
+-- (central_db, CargaBase.vb:14), ConexionDB.Alcalde.vb:33 galrilor_main, and the rutacn2 / caller-supplied
+-- master connections (tryLogin ConexionDB.vb:74, checkLogin ConexionDB.EnsayosPTUYLogin.vb:313-362, ConexionDB.PermisosYResultadosColegio.vb).
 -- No CREATE DATABASE / USE.
 SET NAMES utf8mb4;
 
--- ConexionDB.22.vb:313,320, ConexionDB.vb:74 (MaxUser), ConexionDB.46.vb:33,255, ConexionDB.64.vb:443 (JaldaviaEduca)
--- No Rut/IdManager/lower-case nombre clash: ConexionDB.22.vb:362 selects an unqualified Rut from Clientes C, Manager,
--- and ConexionDB.46.vb:59 an unqualified nombre/IdManager from RelManSubCliente R, Clientes C.
+-- ConexionDB.EnsayosPTUYLogin.vb:313,320, ConexionDB.vb:74 (MaxUser), ConexionDB.Alcalde.vb:33,255, ConexionDB.CantidadPreguntas.vb:443 (JaldaviaEduca)
+-- No Rut/IdManager/lower-case nombre clash: ConexionDB.EnsayosPTUYLogin.vb:362 selects an unqualified Rut from Clientes C, Manager,
+-- and ConexionDB.Alcalde.vb:59 an unqualified nombre/IdManager from RelManSubCliente R, Clientes C.
 CREATE TABLE IF NOT EXISTS `Clientes` (
   `IdCliente` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
@@ -29,7 +29,7 @@ CREATE TABLE IF NOT EXISTS `Clientes` (
   `JaldaviaEduca` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarProfesoresWebYConv.vb:23 (SELECT * + positional Rows.Add of 4 values at line 178: IdProfesor, Rut, Correo, Pass), ConexionDB.11.vb:310, ConexionDB.17.vb:117, ConexionDB.22.vb:320 (login by Correo)
+-- CargaBase.ImportarProfesoresWebYConv.vb:23 (SELECT * + positional Rows.Add of 4 values at line 178: IdProfesor, Rut, Correo, Pass), ConexionDB.ConfigYEncuestaBase.vb:310, ConexionDB.AgregaAsignaturasYProfesores.vb:117, ConexionDB.EnsayosPTUYLogin.vb:320 (login by Correo)
 CREATE TABLE IF NOT EXISTS `Profesores` (
   `IdProfesor` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -37,14 +37,14 @@ CREATE TABLE IF NOT EXISTS `Profesores` (
   `Pass` VARCHAR(100) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarProfesoresWebYConv.vb:29, ConexionDB.50.vb:160 (INSERT INTO RelProfClien VALUES (id, id) without a column list: exactly these two columns, in this order)
+-- CargaBase.ImportarProfesoresWebYConv.vb:29, ConexionDB.PermisosYResultadosColegio.vb:160 (INSERT INTO RelProfClien VALUES (id, id) without a column list: exactly these two columns, in this order)
 CREATE TABLE IF NOT EXISTS `RelProfClien` (
   `IdProfesor` BIGINT NOT NULL,
   `IdCliente` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarAlumnos.vb:65 (SELECT * + positional Rows.Add of 5 values at line 312: IdAlumno, Rut, Correo, Pass, <5th>), CargaBase.ImportarAlumnosSIGE.vb:232,268, ConexionDB.25.vb:235
--- Correo is unique: ConexionDB.16.vb:399 and CargaBase.ImportarAlumnos53.vb:128 find an existing account by the failed INSERT, CargaBase.ImportarAlumnos.vb:263 loads it as unique.
+-- CargaBase.ImportarAlumnos.vb:65 (SELECT * + positional Rows.Add of 5 values at line 312: IdAlumno, Rut, Correo, Pass, <5th>), CargaBase.ImportarAlumnosSIGE.vb:232,268, ConexionDB.AlumnosYEjesTP.vb:235
+-- Correo is unique: ConexionDB.AlumnosCursosYProfesores.vb:399 and CargaBase.ImportarAlumnos53.vb:128 find an existing account by the failed INSERT, CargaBase.ImportarAlumnos.vb:263 loads it as unique.
 CREATE TABLE IF NOT EXISTS `Alumnos` (
   `IdAlumno` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -68,7 +68,7 @@ CREATE TABLE IF NOT EXISTS `Conteo` (
   `Cola` INT NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.45.vb:378, ConexionDB.50.vb:17,32,91
+-- ConexionDB.ManagerYRespuestas.vb:378, ConexionDB.PermisosYResultadosColegio.vb:17,32,91
 CREATE TABLE IF NOT EXISTS `Manager` (
   `IdManager` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NULL,
@@ -78,13 +78,13 @@ CREATE TABLE IF NOT EXISTS `Manager` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.45.vb:396, ConexionDB.46.vb:137,159,179, ConexionDB.22.vb:362
+-- ConexionDB.ManagerYRespuestas.vb:396, ConexionDB.Alcalde.vb:137,159,179, ConexionDB.EnsayosPTUYLogin.vb:362
 CREATE TABLE IF NOT EXISTS `RelManagerCliente` (
   `IdManager` BIGINT NOT NULL,
   `IdCliente` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.46.vb:59,74,137, ConexionDB.22.vb:362, ConexionDB.50.vb:91
+-- ConexionDB.Alcalde.vb:59,74,137, ConexionDB.EnsayosPTUYLogin.vb:362, ConexionDB.PermisosYResultadosColegio.vb:91
 CREATE TABLE IF NOT EXISTS `RelManSubCliente` (
   `IdManager` BIGINT NOT NULL,
   `IdCliente` BIGINT NOT NULL

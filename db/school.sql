@@ -1,17 +1,17 @@
 -- Talnevio school database (one per client).
--- Imported by ConexionDB.crearDB (ConexionDB.42.vb:323) into a freshly created database.
+-- Imported by ConexionDB.crearDB (ConexionDB.BaseDeDatosYTipos.vb:323) into a freshly created database.
 -- No CREATE DATABASE / USE, every statement ends with , for MySqlBackups splitter.
 -- Tables are spelled as the code spells them, the server runs lower_case_table_names=1.
 SET NAMES utf8mb4;
 
 
--- ConexionDB.23.vb:157, CargaBase.ImportarAlumnosSIGE.vb:826
+-- ConexionDB.Ejes.vb:157, CargaBase.ImportarAlumnosSIGE.vb:826
 CREATE TABLE IF NOT EXISTS `Grados` (
   `IdGrado` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.23.vb:127, ConexionDB.45.vb:160 (ALTER adds Activo)
+-- ConexionDB.Ejes.vb:127, ConexionDB.ManagerYRespuestas.vb:160 (ALTER adds Activo)
 CREATE TABLE IF NOT EXISTS `Asignaturas` (
   `IdAsignatura` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
@@ -19,13 +19,13 @@ CREATE TABLE IF NOT EXISTS `Asignaturas` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.16.vb:158, ConexionDB.62.vb:160 (INSERT IdTipo 3)
+-- ConexionDB.AlumnosCursosYProfesores.vb:158, ConexionDB.UpdateDB2.vb:160 (INSERT IdTipo 3)
 CREATE TABLE IF NOT EXISTS `TipoAsignatura` (
   `IdTipo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarAlumnosSIGE.vb:790, ConexionDB.23.vb:157
+-- CargaBase.ImportarAlumnosSIGE.vb:790, ConexionDB.Ejes.vb:157
 CREATE TABLE IF NOT EXISTS `RelAsigGrad` (
   `IdRel` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdAsignatura` BIGINT NOT NULL,
@@ -40,7 +40,7 @@ CREATE TABLE IF NOT EXISTS `Cursos` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarAlumnos.vb:40 (SELECT * + positional Rows.Add of 5 values at line 346: IdAlumno, Rut, Nombre, Mail, Activo), ConexionDB.62.vb:186 adds ApellidoP/ApellidoM/Nombres AFTER Activo
+-- CargaBase.ImportarAlumnos.vb:40 (SELECT * + positional Rows.Add of 5 values at line 346: IdAlumno, Rut, Nombre, Mail, Activo), ConexionDB.UpdateDB2.vb:186 adds ApellidoP/ApellidoM/Nombres AFTER Activo
 CREATE TABLE IF NOT EXISTS `Alumnos` (
   `IdAlumno` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Rut` VARCHAR(12) NOT NULL,
@@ -82,7 +82,7 @@ CREATE TABLE IF NOT EXISTS `Profesores` (
   `Admin` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.11.vb:125-277 (UPDATE without WHERE), ConexionDB.64.vb:507
+-- ConexionDB.ConfigYEncuestaBase.vb:125-277 (UPDATE without WHERE), ConexionDB.CantidadPreguntas.vb:507
 CREATE TABLE IF NOT EXISTS `Config` (
   `ClasActivo` TINYINT(1) NOT NULL DEFAULT 0,
   `C1Clas` DECIMAL(10,2) NULL DEFAULT 0,
@@ -113,11 +113,11 @@ CREATE TABLE IF NOT EXISTS `Config` (
   `Texto8` TEXT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- the single Config row that the UPDATEs without WHERE write (ConexionDB.11.vb:125, ConexionDB.64.vb:507)
+-- the single Config row that the UPDATEs without WHERE write (ConexionDB.ConfigYEncuestaBase.vb:125, ConexionDB.CantidadPreguntas.vb:507)
 INSERT INTO `Config` (`ClasActivo`) SELECT 0 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM `Config`);
 
 
--- ConexionDB.23.vb:247, ConexionDB.12.vb:241, ConexionDB.22.vb:434
+-- ConexionDB.Ejes.vb:247, ConexionDB.EncuestasYPME.vb:241, ConexionDB.EnsayosPTUYLogin.vb:434
 CREATE TABLE IF NOT EXISTS `Ejes` (
   `IdEje` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -134,7 +134,7 @@ CREATE TABLE IF NOT EXISTS `EjesEnRel` (
   KEY `IX_EjesEnRel` (`IdRel`,`IdEje`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.23.vb:450, CargaBase.InsertaCurriculo.vb:235, ConexionDB.7.vb:300
+-- ConexionDB.Ejes.vb:450, CargaBase.InsertaCurriculo.vb:235, ConexionDB.CargaAreasYEjes.vb:300
 CREATE TABLE IF NOT EXISTS `Areas` (
   `IdArea` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -150,7 +150,7 @@ CREATE TABLE IF NOT EXISTS `RelEjesAreas` (
   `IdArea` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.23.vb:100, ConexionProf.vb:1081
+-- ConexionDB.Ejes.vb:100, ConexionProf.vb:1081
 CREATE TABLE IF NOT EXISTS `Subejes` (
   `IdSubeje` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Clave` VARCHAR(50) NULL,
@@ -158,13 +158,13 @@ CREATE TABLE IF NOT EXISTS `Subejes` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.23.vb:100, ConexionProf.vb:1044
+-- ConexionDB.Ejes.vb:100, ConexionProf.vb:1044
 CREATE TABLE IF NOT EXISTS `RelEjesSubejes` (
   `IdEje` BIGINT NOT NULL,
   `IdSubeje` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.RelacionesCurriculo.vb:181, ConexionDB.12.vb:314, ConexionDB.24.vb:182
+-- CargaBase.RelacionesCurriculo.vb:181, ConexionDB.EncuestasYPME.vb:314, ConexionDB.Habilidades.vb:182
 CREATE TABLE IF NOT EXISTS `Habilidades` (
   `IdHabilidad` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -181,7 +181,7 @@ CREATE TABLE IF NOT EXISTS `HabsEnRel` (
   KEY `IX_HabsEnRel` (`IdRel`,`IdHabilidad`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.RelacionesCurriculo.vb:14, ConexionDB.8.vb:52
+-- CargaBase.RelacionesCurriculo.vb:14, ConexionDB.CargaIndicadoresYOAE.vb:52
 CREATE TABLE IF NOT EXISTS `OAE` (
   `IdOAE` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -191,7 +191,7 @@ CREATE TABLE IF NOT EXISTS `OAE` (
   `OAT` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.InsertaCurriculo.vb:18, ConexionDB.8.vb:303
+-- CargaBase.InsertaCurriculo.vb:18, ConexionDB.CargaIndicadoresYOAE.vb:303
 CREATE TABLE IF NOT EXISTS `IndicadoresEvaluacion` (
   `IdIndicador` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -218,7 +218,7 @@ CREATE TABLE IF NOT EXISTS `RelAreasOAE` (
   `IdOAE` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.InsertaCurriculo.vb:82, ConexionDB.5.vb:16
+-- CargaBase.InsertaCurriculo.vb:82, ConexionDB.NombresAsignaturasYOAH.vb:16
 CREATE TABLE IF NOT EXISTS `OAH` (
   `IdOAH` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -234,7 +234,7 @@ CREATE TABLE IF NOT EXISTS `RelHabsOAH` (
   `IdOAH` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.IndicadoresOAH.vb:134, ConexionDB.9.vb:181
+-- CargaBase.IndicadoresOAH.vb:134, ConexionDB.OAHUnidadesYCorrecciones.vb:181
 CREATE TABLE IF NOT EXISTS `IndicadorOAH` (
   `IdIndicador` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -249,7 +249,7 @@ CREATE TABLE IF NOT EXISTS `RelOAHIndicador` (
   `IdIndicador` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.InsertaCurriculo.vb:456, CargaBase.RelacionesCurriculo.vb:319, ConexionDB.7.vb:513
+-- CargaBase.InsertaCurriculo.vb:456, CargaBase.RelacionesCurriculo.vb:319, ConexionDB.CargaAreasYEjes.vb:513
 CREATE TABLE IF NOT EXISTS `Unidades` (
   `IdUnidad` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdRel` BIGINT NULL,
@@ -281,19 +281,19 @@ CREATE TABLE IF NOT EXISTS `RelUnidadHabs` (
   `IdHabilidad` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.8.vb:273
+-- ConexionDB.CargaIndicadoresYOAE.vb:273
 CREATE TABLE IF NOT EXISTS `RelEjesUnidades` (
   `IdEje` BIGINT NOT NULL,
   `IdUnidad` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.57.vb:80
+-- ConexionDB.OpcionesEncuestaYPME.vb:80
 CREATE TABLE IF NOT EXISTS `RelUnidadEje` (
   `IdUnidad` BIGINT NOT NULL,
   `IdEje` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.57.vb:552
+-- ConexionDB.OpcionesEncuestaYPME.vb:552
 CREATE TABLE IF NOT EXISTS `RelGuiaOAE` (
   `IdGuia` BIGINT NOT NULL,
   `IdOAE` BIGINT NOT NULL
@@ -329,33 +329,33 @@ CREATE TABLE IF NOT EXISTS `PLAN_ConocimientosPrevios` (
   `Conocimiento` TEXT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.64.vb:601
+-- ConexionDB.CantidadPreguntas.vb:601
 CREATE TABLE IF NOT EXISTS `PLAN_CantidadHorasSemanales` (
   `IdRel` BIGINT NOT NULL,
   `Horas` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.21.vb:107
+-- ConexionDB.Ensayos.vb:107
 CREATE TABLE IF NOT EXISTS `TipoTexto` (
   `IdTipoTexto` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.21.vb:130
+-- ConexionDB.Ensayos.vb:130
 CREATE TABLE IF NOT EXISTS `HabilidadCognitiva` (
   `IDHabilidadCognitiva` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
   `IdAsignatura` BIGINT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.59.vb:321
+-- ConexionDB.TecnicoProfesional.vb:321
 CREATE TABLE IF NOT EXISTS `TP_SectorEconomico` (
   `IDTP_SE` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.59.vb:339
+-- ConexionDB.TecnicoProfesional.vb:339
 CREATE TABLE IF NOT EXISTS `TP_Especialidad` (
   `IDTP_Esp` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
@@ -363,7 +363,7 @@ CREATE TABLE IF NOT EXISTS `TP_Especialidad` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.59.vb:356
+-- ConexionDB.TecnicoProfesional.vb:356
 CREATE TABLE IF NOT EXISTS `TP_Mención` (
   `IDTP_Men` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
@@ -371,7 +371,7 @@ CREATE TABLE IF NOT EXISTS `TP_Mención` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.15.vb:77, ConexionDB.59.vb
+-- ConexionDB.Cursos.vb:77, ConexionDB.TecnicoProfesional.vb
 CREATE TABLE IF NOT EXISTS `TP_Modulo` (
   `IDTP_Mod` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(255) NOT NULL,
@@ -382,7 +382,7 @@ CREATE TABLE IF NOT EXISTS `TP_Modulo` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.60.vb:668
+-- ConexionDB.TecnicoProfesionalEdicion.vb:668
 CREATE TABLE IF NOT EXISTS `TP_OA` (
   `IDTP_OA` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Clave` VARCHAR(100) NULL,
@@ -392,7 +392,7 @@ CREATE TABLE IF NOT EXISTS `TP_OA` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.60.vb:438, ConexionDB.61.vb:37
+-- ConexionDB.TecnicoProfesionalEdicion.vb:438, ConexionDB.PSUYEjesPME.vb:37
 CREATE TABLE IF NOT EXISTS `TP_AprendizajeEsperado` (
   `TP_IDAE` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Clave` VARCHAR(100) NULL,
@@ -401,7 +401,7 @@ CREATE TABLE IF NOT EXISTS `TP_AprendizajeEsperado` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.60.vb:492, ConexionDB.61.vb:93
+-- ConexionDB.TecnicoProfesionalEdicion.vb:492, ConexionDB.PSUYEjesPME.vb:93
 CREATE TABLE IF NOT EXISTS `TP_CriteriosEvaluación` (
   `TP_IDCE` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Clave` VARCHAR(100) NULL,
@@ -410,7 +410,7 @@ CREATE TABLE IF NOT EXISTS `TP_CriteriosEvaluación` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:99
+-- ConexionDB.UpdateDB2.vb:99
 CREATE TABLE IF NOT EXISTS `EjesUniversitario` (
   `IdEjes` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -419,7 +419,7 @@ CREATE TABLE IF NOT EXISTS `EjesUniversitario` (
   PRIMARY KEY (`IdEjes`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:106
+-- ConexionDB.UpdateDB2.vb:106
 CREATE TABLE IF NOT EXISTS `AreasUniversitario` (
   `IdArea` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -428,7 +428,7 @@ CREATE TABLE IF NOT EXISTS `AreasUniversitario` (
   PRIMARY KEY (`IdArea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:113
+-- ConexionDB.UpdateDB2.vb:113
 CREATE TABLE IF NOT EXISTS `HabilidadesUniversitario` (
   `IdHabilidades` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -437,7 +437,7 @@ CREATE TABLE IF NOT EXISTS `HabilidadesUniversitario` (
   PRIMARY KEY (`IdHabilidades`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:119
+-- ConexionDB.UpdateDB2.vb:119
 CREATE TABLE IF NOT EXISTS `OAHUniversitario` (
   `IdOAH` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -447,7 +447,7 @@ CREATE TABLE IF NOT EXISTS `OAHUniversitario` (
   PRIMARY KEY (`IdOAH`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:242 (+ ALTER 62.vb:248 IdEnsayo AFTER Visible)
+-- ConexionDB.UpdateDB2.vb:242 (+ ALTER at line 248 IdEnsayo AFTER Visible)
 CREATE TABLE IF NOT EXISTS `EjesPTU` (
   `IdEjes` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -456,7 +456,7 @@ CREATE TABLE IF NOT EXISTS `EjesPTU` (
   PRIMARY KEY (`IdEjes`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:221
+-- ConexionDB.UpdateDB2.vb:221
 CREATE TABLE IF NOT EXISTS `AreasPTU` (
   `IdArea` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -465,7 +465,7 @@ CREATE TABLE IF NOT EXISTS `AreasPTU` (
   PRIMARY KEY (`IdArea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:262 (+ ALTER 62.vb:268 IdEnsayo AFTER Visible)
+-- ConexionDB.UpdateDB2.vb:262 (+ ALTER at line 268 IdEnsayo AFTER Visible)
 CREATE TABLE IF NOT EXISTS `HabilidadesPTU` (
   `IdHabilidades` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -474,7 +474,7 @@ CREATE TABLE IF NOT EXISTS `HabilidadesPTU` (
   PRIMARY KEY (`IdHabilidades`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:255 (Detalle NOT NULL without default there, addOAHPTU inserts only Nombre, IdHabilidad, so a default is given here)
+-- ConexionDB.UpdateDB2.vb:255 (Detalle NOT NULL without default there, addOAHPTU inserts only Nombre, IdHabilidad, so a default is given here)
 CREATE TABLE IF NOT EXISTS `OAHPTU` (
   `IdOAH` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -484,7 +484,7 @@ CREATE TABLE IF NOT EXISTS `OAHPTU` (
   PRIMARY KEY (`IdOAH`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:235
+-- ConexionDB.UpdateDB2.vb:235
 CREATE TABLE IF NOT EXISTS `DistEjesPTU` (
   `IdEnsayo` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -493,7 +493,7 @@ CREATE TABLE IF NOT EXISTS `DistEjesPTU` (
   PRIMARY KEY (`IdEnsayo`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.21.vb:153, ConexionDB.25.vb:109
+-- ConexionDB.Ensayos.vb:153, ConexionDB.AlumnosYEjesTP.vb:109
 CREATE TABLE IF NOT EXISTS `DistEjesPSU` (
   `IdEnsayo` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -502,7 +502,7 @@ CREATE TABLE IF NOT EXISTS `DistEjesPSU` (
   PRIMARY KEY (`IdEnsayo`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.13.vb:53, ConexionProf.vb:374
+-- ConexionDB.LoadPruebas.vb:53, ConexionProf.vb:374
 CREATE TABLE IF NOT EXISTS `EnsayosSIMCE` (
   `IdEnsayo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -510,14 +510,14 @@ CREATE TABLE IF NOT EXISTS `EnsayosSIMCE` (
   `C2` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.13.vb:68, ConexionProf.vb:323
+-- ConexionDB.LoadPruebas.vb:68, ConexionProf.vb:323
 CREATE TABLE IF NOT EXISTS `EnsayosPSU` (
   `IdEnsayo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
   `NumPreg` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:249
+-- ConexionDB.UpdateDB2.vb:249
 CREATE TABLE IF NOT EXISTS `EnsayosPTU` (
   `IdEnsayo` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -525,7 +525,7 @@ CREATE TABLE IF NOT EXISTS `EnsayosPTU` (
   PRIMARY KEY (`IdEnsayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:526 (SQL Server DDL), ConexionDB.13.vb:44
+-- ConexionDB.UpdateDB.vb:526 (SQL Server DDL), ConexionDB.LoadPruebas.vb:44
 CREATE TABLE IF NOT EXISTS `EnsayosPME` (
   `IdEnsayo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(1000) NOT NULL,
@@ -534,31 +534,31 @@ CREATE TABLE IF NOT EXISTS `EnsayosPME` (
   `corte3` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.10.vb:15x, ConexionDB.14.vb:123 (DistEnsayos & tipo)
+-- ConexionDB.Corregidos.vb:15x, ConexionDB.Catalogos.vb:123 (DistEnsayos & tipo)
 CREATE TABLE IF NOT EXISTS `DistEnsayosSIMCE` (
   `IdEnsayo` BIGINT NOT NULL,
   `IdRel` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.10.vb:15x, ConexionDB.14.vb:123 (DistEnsayos & tipo)
+-- ConexionDB.Corregidos.vb:15x, ConexionDB.Catalogos.vb:123 (DistEnsayos & tipo)
 CREATE TABLE IF NOT EXISTS `DistEnsayosPSU` (
   `IdEnsayo` BIGINT NOT NULL,
   `IdRel` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.10.vb:15x, ConexionDB.14.vb:123 (DistEnsayos & tipo)
+-- ConexionDB.Corregidos.vb:15x, ConexionDB.Catalogos.vb:123 (DistEnsayos & tipo)
 CREATE TABLE IF NOT EXISTS `DistEnsayosPME` (
   `IdEnsayo` BIGINT NOT NULL,
   `IdRel` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:321
+-- ConexionDB.UpdateDB2.vb:321
 CREATE TABLE IF NOT EXISTS `DistEnsayosPTU` (
   `IdEnsayo` bigint(20) NOT NULL,
   `IdRel` bigint(20) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- CargaBase.ImportarProfesoresWebYConv.vb:278, ConexionDB.27.vb:20
+-- CargaBase.ImportarProfesoresWebYConv.vb:278, ConexionDB.Resultados.vb:20
 CREATE TABLE IF NOT EXISTS `AnnoPSU` (
   `IdEnsayo` BIGINT NOT NULL,
   `Anno` INT NOT NULL,
@@ -567,7 +567,7 @@ CREATE TABLE IF NOT EXISTS `AnnoPSU` (
   `P` INT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:214
+-- ConexionDB.UpdateDB2.vb:214
 CREATE TABLE IF NOT EXISTS `AnnoPTU` (
   `IdEnsayo` bigint(20) NOT NULL,
   `Anno` int(11) NOT NULL,
@@ -576,7 +576,7 @@ CREATE TABLE IF NOT EXISTS `AnnoPTU` (
   `P` int(11) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:26, ConexionDB.10.vb:148
+-- ConexionDB.AddPruebasAlcalde.vb:26, ConexionDB.Corregidos.vb:148
 CREATE TABLE IF NOT EXISTS `PruebasCurr` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -603,7 +603,7 @@ CREATE TABLE IF NOT EXISTS `PruebasCurr` (
   UNIQUE KEY `UQ_PruebasCurr_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:28
+-- ConexionDB.AddPruebasAlcalde.vb:28
 CREATE TABLE IF NOT EXISTS `PruebasDiag` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -630,7 +630,7 @@ CREATE TABLE IF NOT EXISTS `PruebasDiag` (
   UNIQUE KEY `UQ_PruebasDiag_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:34
+-- ConexionDB.AddPruebasAlcalde.vb:34
 CREATE TABLE IF NOT EXISTS `PruebasLibre` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -657,7 +657,7 @@ CREATE TABLE IF NOT EXISTS `PruebasLibre` (
   UNIQUE KEY `UQ_PruebasLibre_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:37 (IdEnsayo instead of IdRel)
+-- ConexionDB.AddPruebasAlcalde.vb:37 (IdEnsayo instead of IdRel)
 CREATE TABLE IF NOT EXISTS `PruebasSIMCE` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -684,7 +684,7 @@ CREATE TABLE IF NOT EXISTS `PruebasSIMCE` (
   UNIQUE KEY `UQ_PruebasSIMCE_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:30, ConexionDB.55.vb:470 (SQL Server DDL)
+-- ConexionDB.AddPruebasAlcalde.vb:30, ConexionDB.UpdateDB.vb:470 (SQL Server DDL)
 CREATE TABLE IF NOT EXISTS `PruebasPME` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -713,7 +713,7 @@ CREATE TABLE IF NOT EXISTS `PruebasPME` (
   UNIQUE KEY `UQ_PruebasPME_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:32, ConexionDB.55.vb:112 (SQL Server DDL), no IdRel/IdProfesor in the inserts
+-- ConexionDB.AddPruebasAlcalde.vb:32, ConexionDB.UpdateDB.vb:112 (SQL Server DDL), no IdRel/IdProfesor in the inserts
 CREATE TABLE IF NOT EXISTS `PruebasTest` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -739,7 +739,7 @@ CREATE TABLE IF NOT EXISTS `PruebasTest` (
   UNIQUE KEY `UQ_PruebasTest_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:76, ConexionDB.59.vb:410
+-- ConexionDB.AddPruebas.vb:76, ConexionDB.TecnicoProfesional.vb:410
 CREATE TABLE IF NOT EXISTS `PruebasTP` (
   `IdPrueba` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -766,7 +766,7 @@ CREATE TABLE IF NOT EXISTS `PruebasTP` (
   UNIQUE KEY `UQ_PruebasTP_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.18.vb:39 (same shape as the PruebasPTU DDL, ConexionDB.45.vb:145 ALTER adds Activo)
+-- ConexionDB.AddPruebasAlcalde.vb:39 (same shape as the PruebasPTU DDL, ConexionDB.ManagerYRespuestas.vb:145 ALTER adds Activo)
 CREATE TABLE IF NOT EXISTS `PruebasPSU` (
   `IdPrueba` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -792,7 +792,7 @@ CREATE TABLE IF NOT EXISTS `PruebasPSU` (
   PRIMARY KEY (`IdPrueba`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:270
+-- ConexionDB.UpdateDB2.vb:270
 CREATE TABLE IF NOT EXISTS `PruebasPTU` (
   `IdPrueba` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -818,7 +818,7 @@ CREATE TABLE IF NOT EXISTS `PruebasPTU` (
   PRIMARY KEY (`IdPrueba`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:127
+-- ConexionDB.UpdateDB2.vb:127
 CREATE TABLE IF NOT EXISTS `PruebasUniversitario` (
   `IdPrueba` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -846,7 +846,7 @@ CREATE TABLE IF NOT EXISTS `PruebasUniversitario` (
   UNIQUE KEY `UQ__PruebasDiag__00000000000000AB` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:27
+-- ConexionDB.UpdateDB2.vb:27
 CREATE TABLE IF NOT EXISTS `PruebasBase` (
   `IdPrueba` bigint(20) NOT NULL AUTO_INCREMENT,
   `Nombre` varchar(200) NOT NULL,
@@ -862,7 +862,7 @@ CREATE TABLE IF NOT EXISTS `PruebasBase` (
   UNIQUE KEY `UQ__PruebasDiag__00000000000000AB` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasCurr` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -875,7 +875,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasCurr` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasDiag` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -888,7 +888,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasDiag` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasLibre` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -904,7 +904,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasLibre` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasSIMCE` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -917,7 +917,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasSIMCE` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasPSU` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -930,7 +930,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasPSU` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:294
+-- ConexionDB.UpdateDB2.vb:294
 CREATE TABLE IF NOT EXISTS `RespuestasPTU` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -943,7 +943,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasPTU` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:484 (SQL Server DDL), ConexionDB.35.vb:49
+-- ConexionDB.UpdateDB.vb:484 (SQL Server DDL), ConexionDB.RepAlumInit.vb:49
 CREATE TABLE IF NOT EXISTS `RespuestasPME` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -956,7 +956,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasPME` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:140 (SQL Server DDL), ConexionDB.12.vb:417
+-- ConexionDB.UpdateDB.vb:140 (SQL Server DDL), ConexionDB.EncuestasYPME.vb:417
 CREATE TABLE IF NOT EXISTS `RespuestasTest` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -969,7 +969,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasTest` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.35.vb:49, ConexionDB.21.vb (INSERT INTO Respuestas & tipo)
+-- ConexionDB.RepAlumInit.vb:49, ConexionDB.Ensayos.vb (INSERT INTO Respuestas & tipo)
 CREATE TABLE IF NOT EXISTS `RespuestasTP` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -982,7 +982,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasTP` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:153
+-- ConexionDB.UpdateDB2.vb:153
 CREATE TABLE IF NOT EXISTS `RespuestasUniversitario` (
   `IdPrueba` bigint(20) NOT NULL,
   `Forma` int(11) NOT NULL,
@@ -995,7 +995,7 @@ CREATE TABLE IF NOT EXISTS `RespuestasUniversitario` (
   KEY `IX_Resp` (`IdPrueba`,`Forma`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:308, ConexionDB.9.vb:206, ConexionDB.21.vb:107 (IdTipoTexto, IDHabilidadCognitiva)
+-- ConexionDB.AddPruebas.vb:308, ConexionDB.OAHUnidadesYCorrecciones.vb:206, ConexionDB.Ensayos.vb:107 (IdTipoTexto, IDHabilidadCognitiva)
 CREATE TABLE IF NOT EXISTS `EjesHabsCurr` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1015,7 +1015,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsCurr` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:308, ConexionDB.25.vb:57,137, ConexionDB.9.vb:206
+-- ConexionDB.AddPruebas.vb:308, ConexionDB.AlumnosYEjesTP.vb:57,137, ConexionDB.OAHUnidadesYCorrecciones.vb:206
 CREATE TABLE IF NOT EXISTS `EjesHabsDiag` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1033,7 +1033,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsDiag` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:308, ConexionDB.25.vb:57,137, ConexionDB.9.vb:206
+-- ConexionDB.AddPruebas.vb:308, ConexionDB.AlumnosYEjesTP.vb:57,137, ConexionDB.OAHUnidadesYCorrecciones.vb:206
 CREATE TABLE IF NOT EXISTS `EjesHabsLibre` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1051,7 +1051,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsLibre` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:308, ConexionDB.25.vb:57,137, ConexionDB.9.vb:206
+-- ConexionDB.AddPruebas.vb:308, ConexionDB.AlumnosYEjesTP.vb:57,137, ConexionDB.OAHUnidadesYCorrecciones.vb:206
 CREATE TABLE IF NOT EXISTS `EjesHabsSIMCE` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1069,7 +1069,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsSIMCE` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:308, ConexionDB.25.vb:57,137, ConexionDB.9.vb:206
+-- ConexionDB.AddPruebas.vb:308, ConexionDB.AlumnosYEjesTP.vb:57,137, ConexionDB.OAHUnidadesYCorrecciones.vb:206
 CREATE TABLE IF NOT EXISTS `EjesHabsPSU` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1087,7 +1087,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsPSU` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:614 (SQL Server DDL), ConexionDB.21.vb:25 reads IdArea
+-- ConexionDB.UpdateDB.vb:614 (SQL Server DDL), ConexionDB.Ensayos.vb:25 reads IdArea
 CREATE TABLE IF NOT EXISTS `EjesHabsPME` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1105,7 +1105,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsPME` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:155 (SQL Server DDL: IdEje, IdSubeje, IdHabilidad), ConexionDB.12.vb:434, ConexionDB.21.vb:25 reads IdArea
+-- ConexionDB.UpdateDB.vb:155 (SQL Server DDL: IdEje, IdSubeje, IdHabilidad), ConexionDB.EncuestasYPME.vb:434, ConexionDB.Ensayos.vb:25 reads IdArea
 CREATE TABLE IF NOT EXISTS `EjesHabsTest` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1123,7 +1123,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsTest` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.25.vb:82,135 (IDTP_OA, IDTP_AE, IDTP_CE)
+-- ConexionDB.AlumnosYEjesTP.vb:82,135 (IDTP_OA, IDTP_AE, IDTP_CE)
 CREATE TABLE IF NOT EXISTS `EjesHabsTP` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1141,7 +1141,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsTP` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:325
+-- ConexionDB.UpdateDB2.vb:325
 CREATE TABLE IF NOT EXISTS `EjesHabsPTU` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1153,7 +1153,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsPTU` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:89
+-- ConexionDB.UpdateDB2.vb:89
 CREATE TABLE IF NOT EXISTS `EjesHabsUniversitario` (
   `IdPrueba` bigint(20) NOT NULL,
   `Pregunta` int(11) NOT NULL,
@@ -1165,7 +1165,7 @@ CREATE TABLE IF NOT EXISTS `EjesHabsUniversitario` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosCurr` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1185,7 +1185,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosCurr` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosDiag` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1205,7 +1205,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosDiag` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosLibre` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1225,7 +1225,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosLibre` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosSIMCE` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1245,7 +1245,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosSIMCE` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosPSU` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1265,7 +1265,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosPSU` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:304
+-- ConexionDB.UpdateDB2.vb:304
 CREATE TABLE IF NOT EXISTS `ResultadosPTU` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1284,7 +1284,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosPTU` (
   `Fecha` datetime NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:498 (SQL Server DDL with PB), ConexionDB.26.vb:163
+-- ConexionDB.UpdateDB.vb:498 (SQL Server DDL with PB), ConexionDB.AddCorr.vb:163
 CREATE TABLE IF NOT EXISTS `ResultadosPME` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1305,7 +1305,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosPME` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:126 (SQL Server DDL with PB), ConexionDB.26.vb:163
+-- ConexionDB.UpdateDB.vb:126 (SQL Server DDL with PB), ConexionDB.AddCorr.vb:163
 CREATE TABLE IF NOT EXISTS `ResultadosTest` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1326,7 +1326,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosTest` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosTP` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1346,7 +1346,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosTP` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.26.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
+-- ConexionDB.AddCorr.vb:163,195,237 (INSERT INTO Resultados & prueba.Tipo, same shape as the ResultadosPTU DDL, PC/PS/P defaulted because only the PSU/PTU branch writes them)
 CREATE TABLE IF NOT EXISTS `ResultadosUniversitario` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1366,7 +1366,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosUniversitario` (
   KEY `IX_Res` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:64
+-- ConexionDB.UpdateDB2.vb:64
 CREATE TABLE IF NOT EXISTS `ResultadosBase` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1374,7 +1374,7 @@ CREATE TABLE IF NOT EXISTS `ResultadosBase` (
   `Fecha` datetime NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoCurr` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1385,7 +1385,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoCurr` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoDiag` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1396,7 +1396,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoDiag` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoLibre` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1407,7 +1407,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoLibre` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoSIMCE` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1418,7 +1418,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoSIMCE` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoPSU` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1429,7 +1429,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoPSU` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.62.vb:227
+-- ConexionDB.UpdateDB2.vb:227
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoPTU` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1440,7 +1440,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoPTU` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoPME` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1451,7 +1451,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoPME` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoTest` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1462,7 +1462,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoTest` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoTP` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1473,7 +1473,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoTP` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.44.vb:152, ConexionDB.26.vb:288 (same shape as the DetalleAlumnoPTU DDL)
+-- ConexionDB.UpdateDetalle.vb:152, ConexionDB.AddCorr.vb:288 (same shape as the DetalleAlumnoPTU DDL)
 CREATE TABLE IF NOT EXISTS `DetalleAlumnoUniversitario` (
   `IdPrueba` bigint(20) NOT NULL,
   `IdAlumno` bigint(20) NOT NULL,
@@ -1484,7 +1484,7 @@ CREATE TABLE IF NOT EXISTS `DetalleAlumnoUniversitario` (
   KEY `IX_Det` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
+-- ConexionDB.AddPruebas.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
 CREATE TABLE IF NOT EXISTS `PregAbtasCurr` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
@@ -1495,7 +1495,7 @@ CREATE TABLE IF NOT EXISTS `PregAbtasCurr` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:91
+-- ConexionDB.PreguntasAbiertas.vb:91
 CREATE TABLE IF NOT EXISTS `CorrAbtasCurr` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1504,7 +1504,7 @@ CREATE TABLE IF NOT EXISTS `CorrAbtasCurr` (
   KEY `IX_Corr` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
+-- ConexionDB.PreguntasAbiertas.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
 CREATE TABLE IF NOT EXISTS `HojasAbtasCurr` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1513,7 +1513,7 @@ CREATE TABLE IF NOT EXISTS `HojasAbtasCurr` (
   KEY `IX_Hojas` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB2.vb:53, ConexionDB.9.vb:374
+-- ConexionDB2.vb:53, ConexionDB.OAHUnidadesYCorrecciones.vb:374
 CREATE TABLE IF NOT EXISTS `ComentariosCurr` (
   `IdPrueba` BIGINT NOT NULL,
   `IdAlumno` BIGINT NOT NULL,
@@ -1527,7 +1527,7 @@ CREATE TABLE IF NOT EXISTS `ComentariosCurr` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
+-- ConexionDB.AddPruebas.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
 CREATE TABLE IF NOT EXISTS `PregAbtasDiag` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
@@ -1538,7 +1538,7 @@ CREATE TABLE IF NOT EXISTS `PregAbtasDiag` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:91
+-- ConexionDB.PreguntasAbiertas.vb:91
 CREATE TABLE IF NOT EXISTS `CorrAbtasDiag` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1547,7 +1547,7 @@ CREATE TABLE IF NOT EXISTS `CorrAbtasDiag` (
   KEY `IX_Corr` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
+-- ConexionDB.PreguntasAbiertas.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
 CREATE TABLE IF NOT EXISTS `HojasAbtasDiag` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1556,7 +1556,7 @@ CREATE TABLE IF NOT EXISTS `HojasAbtasDiag` (
   KEY `IX_Hojas` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB2.vb:53, ConexionDB.9.vb:374
+-- ConexionDB2.vb:53, ConexionDB.OAHUnidadesYCorrecciones.vb:374
 CREATE TABLE IF NOT EXISTS `ComentariosDiag` (
   `IdPrueba` BIGINT NOT NULL,
   `IdAlumno` BIGINT NOT NULL,
@@ -1570,7 +1570,7 @@ CREATE TABLE IF NOT EXISTS `ComentariosDiag` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
+-- ConexionDB.AddPruebas.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
 CREATE TABLE IF NOT EXISTS `PregAbtasLibre` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
@@ -1581,7 +1581,7 @@ CREATE TABLE IF NOT EXISTS `PregAbtasLibre` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:91
+-- ConexionDB.PreguntasAbiertas.vb:91
 CREATE TABLE IF NOT EXISTS `CorrAbtasLibre` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1590,7 +1590,7 @@ CREATE TABLE IF NOT EXISTS `CorrAbtasLibre` (
   KEY `IX_Corr` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
+-- ConexionDB.PreguntasAbiertas.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
 CREATE TABLE IF NOT EXISTS `HojasAbtasLibre` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1599,7 +1599,7 @@ CREATE TABLE IF NOT EXISTS `HojasAbtasLibre` (
   KEY `IX_Hojas` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB2.vb:53, ConexionDB.9.vb:374
+-- ConexionDB2.vb:53, ConexionDB.OAHUnidadesYCorrecciones.vb:374
 CREATE TABLE IF NOT EXISTS `ComentariosLibre` (
   `IdPrueba` BIGINT NOT NULL,
   `IdAlumno` BIGINT NOT NULL,
@@ -1613,7 +1613,7 @@ CREATE TABLE IF NOT EXISTS `ComentariosLibre` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
+-- ConexionDB.AddPruebas.vb:389 (Curr/Libre/SIMCE/Diag only), ConexionDB.vb:256 SELECT * expects IdPrueba, Pregunta, Enunciado, PMax, Salto, Anulada; Salto is a Decimal step (ConexionDB.vb:196)
 CREATE TABLE IF NOT EXISTS `PregAbtasSIMCE` (
   `IdPrueba` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
@@ -1624,7 +1624,7 @@ CREATE TABLE IF NOT EXISTS `PregAbtasSIMCE` (
   PRIMARY KEY (`IdPrueba`,`Pregunta`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:91
+-- ConexionDB.PreguntasAbiertas.vb:91
 CREATE TABLE IF NOT EXISTS `CorrAbtasSIMCE` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1633,7 +1633,7 @@ CREATE TABLE IF NOT EXISTS `CorrAbtasSIMCE` (
   KEY `IX_Corr` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.2.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
+-- ConexionDB.PreguntasAbiertas.vb:60, ConexionDB2.vb:30 (Hoja read as Byte())
 CREATE TABLE IF NOT EXISTS `HojasAbtasSIMCE` (
   `IdAlumno` BIGINT NOT NULL,
   `IdPrueba` BIGINT NOT NULL,
@@ -1642,7 +1642,7 @@ CREATE TABLE IF NOT EXISTS `HojasAbtasSIMCE` (
   KEY `IX_Hojas` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB2.vb:53, ConexionDB.9.vb:374
+-- ConexionDB2.vb:53, ConexionDB.OAHUnidadesYCorrecciones.vb:374
 CREATE TABLE IF NOT EXISTS `ComentariosSIMCE` (
   `IdPrueba` BIGINT NOT NULL,
   `IdAlumno` BIGINT NOT NULL,
@@ -1656,33 +1656,33 @@ CREATE TABLE IF NOT EXISTS `ComentariosSIMCE` (
   KEY `IX_Com` (`IdPrueba`,`IdAlumno`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.19.vb:181
+-- ConexionDB.AddPruebas.vb:181
 CREATE TABLE IF NOT EXISTS `UnidadesPruebasCurr` (
   `IdPrueba` BIGINT NOT NULL,
   `IdUnidad` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:282, ConexionDB.11.vb:358
+-- ConexionDB.UpdateDB.vb:282, ConexionDB.ConfigYEncuestaBase.vb:358
 CREATE TABLE IF NOT EXISTS `RelTest` (
   `IdPrueba` BIGINT NULL,
   `IdTipoTest` BIGINT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.55.vb:183, ConexionDB.11.vb:398
+-- ConexionDB.UpdateDB.vb:183, ConexionDB.ConfigYEncuestaBase.vb:398
 CREATE TABLE IF NOT EXISTS `TipoTest` (
   `IdTipoTest` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NULL,
   UNIQUE KEY `UQ_TipoTest_Nombre` (`Nombre`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.14.vb:76, ConexionDB.9.vb:425
+-- ConexionDB.Catalogos.vb:76, ConexionDB.OAHUnidadesYCorrecciones.vb:425
 CREATE TABLE IF NOT EXISTS `PruebaOnline` (
   `IdPruebaOnline` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdPrueba` BIGINT NOT NULL,
   `TipoPrueba` VARCHAR(50) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.14.vb:76 (keyed per course: DataTable.Load takes the reader's key as the table's)
+-- ConexionDB.Catalogos.vb:76 (keyed per course: DataTable.Load takes the reader's key as the table's)
 CREATE TABLE IF NOT EXISTS `CursoPruebaOnline` (
   `IdPruebaOnline` BIGINT NOT NULL,
   `IdCurso` BIGINT NOT NULL,
@@ -1698,13 +1698,13 @@ CREATE TABLE IF NOT EXISTS `CursoPruebaOnline` (
   PRIMARY KEY (`IdPruebaOnline`, `IdCurso`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.9.vb:394
+-- ConexionDB.OAHUnidadesYCorrecciones.vb:394
 CREATE TABLE IF NOT EXISTS `AlumnoPruebaOnline` (
   `IdPruebaOnline` BIGINT NOT NULL,
   `IdAlumno` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.3.vb:32, ConexionProf.vb:695,1170; DificultadM gets 2 decimals (ConexionDB.37.vb:266)
+-- ConexionDB.AsignaturasYConteos.vb:32, ConexionProf.vb:695,1170; DificultadM gets 2 decimals (ConexionDB.CursosYPreguntasBase.vb:266)
 CREATE TABLE IF NOT EXISTS `PreguntasBase` (
   `IdPregunta` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NULL,
@@ -1721,7 +1721,7 @@ CREATE TABLE IF NOT EXISTS `PreguntasBase` (
   `Diag` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.3.vb:32
+-- ConexionDB.AsignaturasYConteos.vb:32
 CREATE TABLE IF NOT EXISTS `PreguntaBaseEnTipo` (
   `IdPregunta` BIGINT NOT NULL,
   `Curr` TINYINT(1) NOT NULL DEFAULT 0,
@@ -1729,7 +1729,7 @@ CREATE TABLE IF NOT EXISTS `PreguntaBaseEnTipo` (
   `PME` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.56.vb / ConexionDB.3.vb:32
+-- ConexionDB.PreguntasPorTipo.vb / ConexionDB.AsignaturasYConteos.vb:32
 CREATE TABLE IF NOT EXISTS `RelPreguntaCurr` (
   `IdPregunta` BIGINT NOT NULL,
   `IdUnidad` BIGINT NULL DEFAULT 1,
@@ -1740,7 +1740,7 @@ CREATE TABLE IF NOT EXISTS `RelPreguntaCurr` (
   `IndicadorOAH` BIGINT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.3.vb:49
+-- ConexionDB.AsignaturasYConteos.vb:49
 CREATE TABLE IF NOT EXISTS `RelPreguntaDiag` (
   `IdPregunta` BIGINT NOT NULL,
   `IdEje` BIGINT NULL DEFAULT 1,
@@ -1750,7 +1750,7 @@ CREATE TABLE IF NOT EXISTS `RelPreguntaDiag` (
   `IndicadorOAH` BIGINT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.56.vb:232
+-- ConexionDB.PreguntasPorTipo.vb:232
 CREATE TABLE IF NOT EXISTS `RelPreguntaPME` (
   `IdPregunta` BIGINT NOT NULL,
   `IdEje` BIGINT NULL DEFAULT 1,
@@ -1758,20 +1758,20 @@ CREATE TABLE IF NOT EXISTS `RelPreguntaPME` (
   `IdHabilidad` BIGINT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:87, ConexionProf.vb:1338
+-- ConexionDB.BaseDeDatosYTipos.vb:87, ConexionProf.vb:1338
 CREATE TABLE IF NOT EXISTS `Grupos` (
   `IdGrupo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
   `EnColegio` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:43, ConexionProf.vb:656
+-- ConexionDB.CursosYPreguntasBase.vb:43, ConexionProf.vb:656
 CREATE TABLE IF NOT EXISTS `PreguntaEnGrupo` (
   `IdGrupo` BIGINT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:27-62, ConexionProf.vb (PruebasCurrBase)
+-- ConexionDB.BaseDeDatosYTipos.vb:27-62, ConexionProf.vb (PruebasCurrBase)
 CREATE TABLE IF NOT EXISTS `PruebasCurrBase` (
   `IdPruebaBase` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -1789,7 +1789,7 @@ CREATE TABLE IF NOT EXISTS `PruebasCurrBase` (
   `EnColegio` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:27-62, ConexionProf.vb (PruebasSIMCEBase)
+-- ConexionDB.BaseDeDatosYTipos.vb:27-62, ConexionProf.vb (PruebasSIMCEBase)
 CREATE TABLE IF NOT EXISTS `PruebasSIMCEBase` (
   `IdPruebaBase` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -1806,7 +1806,7 @@ CREATE TABLE IF NOT EXISTS `PruebasSIMCEBase` (
   `EnColegio` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:27-62, ConexionProf.vb (PruebasPSUBase)
+-- ConexionDB.BaseDeDatosYTipos.vb:27-62, ConexionProf.vb (PruebasPSUBase)
 CREATE TABLE IF NOT EXISTS `PruebasPSUBase` (
   `IdPruebaBase` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -1823,14 +1823,14 @@ CREATE TABLE IF NOT EXISTS `PruebasPSUBase` (
   `EnColegio` TINYINT(1) NOT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionProf.vb:1675
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionProf.vb:1675
 CREATE TABLE IF NOT EXISTS `DistribucionPruebaCurr` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:67, ConexionProf.vb:1630
+-- ConexionDB.CursosYPreguntasBase.vb:67, ConexionProf.vb:1630
 CREATE TABLE IF NOT EXISTS `FormasPruebaCurr` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Forma` INT NOT NULL,
@@ -1842,20 +1842,20 @@ CREATE TABLE IF NOT EXISTS `FormasPruebaCurr` (
   `E` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionDB.46.vb:218
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionDB.Alcalde.vb:218
 CREATE TABLE IF NOT EXISTS `PruebaCurrDesdeBase` (
   `IdPrueba` BIGINT NOT NULL,
   `IdPruebaBase` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionProf.vb:1675
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionProf.vb:1675
 CREATE TABLE IF NOT EXISTS `DistribucionPruebaDiag` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:67, ConexionProf.vb:1630
+-- ConexionDB.CursosYPreguntasBase.vb:67, ConexionProf.vb:1630
 CREATE TABLE IF NOT EXISTS `FormasPruebaDiag` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Forma` INT NOT NULL,
@@ -1867,20 +1867,20 @@ CREATE TABLE IF NOT EXISTS `FormasPruebaDiag` (
   `E` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionDB.46.vb:218
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionDB.Alcalde.vb:218
 CREATE TABLE IF NOT EXISTS `PruebaDiagDesdeBase` (
   `IdPrueba` BIGINT NOT NULL,
   `IdPruebaBase` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionProf.vb:1675
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionProf.vb:1675
 CREATE TABLE IF NOT EXISTS `DistribucionPruebaSIMCE` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:67, ConexionProf.vb:1630
+-- ConexionDB.CursosYPreguntasBase.vb:67, ConexionProf.vb:1630
 CREATE TABLE IF NOT EXISTS `FormasPruebaSIMCE` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Forma` INT NOT NULL,
@@ -1892,20 +1892,20 @@ CREATE TABLE IF NOT EXISTS `FormasPruebaSIMCE` (
   `E` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionDB.46.vb:218
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionDB.Alcalde.vb:218
 CREATE TABLE IF NOT EXISTS `PruebaSIMCEDesdeBase` (
   `IdPrueba` BIGINT NOT NULL,
   `IdPruebaBase` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionProf.vb:1675
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionProf.vb:1675
 CREATE TABLE IF NOT EXISTS `DistribucionPruebaPSU` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:67, ConexionProf.vb:1630
+-- ConexionDB.CursosYPreguntasBase.vb:67, ConexionProf.vb:1630
 CREATE TABLE IF NOT EXISTS `FormasPruebaPSU` (
   `IdPruebaBase` BIGINT NOT NULL,
   `Forma` INT NOT NULL,
@@ -1917,7 +1917,7 @@ CREATE TABLE IF NOT EXISTS `FormasPruebaPSU` (
   `E` INT NULL DEFAULT 0
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.37.vb:22,170, ConexionDB.46.vb:218
+-- ConexionDB.CursosYPreguntasBase.vb:22,170, ConexionDB.Alcalde.vb:218
 CREATE TABLE IF NOT EXISTS `PruebaPSUDesdeBase` (
   `IdPrueba` BIGINT NOT NULL,
   `IdPruebaBase` BIGINT NOT NULL
@@ -1994,7 +1994,7 @@ CREATE TABLE IF NOT EXISTS `PruebasPSUProfesor` (
   `IdPruebaBase` BIGINT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:384, ConexionDB.11.vb:443
+-- ConexionDB.BaseDeDatosYTipos.vb:384, ConexionDB.ConfigYEncuestaBase.vb:443
 CREATE TABLE IF NOT EXISTS `Encuestas` (
   `IdEncuesta` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
@@ -2006,13 +2006,13 @@ CREATE TABLE IF NOT EXISTS `Encuestas` (
   `Activo` TINYINT(1) NOT NULL DEFAULT 1
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.11.vb:454
+-- ConexionDB.ConfigYEncuestaBase.vb:454
 CREATE TABLE IF NOT EXISTS `EncuestasBase` (
   `IdEncuestaBase` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `IdEncuesta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.42.vb:408, ConexionDB.12.vb:74
+-- ConexionDB.BaseDeDatosYTipos.vb:408, ConexionDB.EncuestasYPME.vb:74
 CREATE TABLE IF NOT EXISTS `Tipos` (
   `IdTipo` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(200) NOT NULL,
@@ -2029,26 +2029,26 @@ CREATE TABLE IF NOT EXISTS `Tipos` (
   `J` VARCHAR(200) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.11.vb:474, ConexionDB.5.vb:298
+-- ConexionDB.ConfigYEncuestaBase.vb:474, ConexionDB.NombresAsignaturasYOAH.vb:298
 CREATE TABLE IF NOT EXISTS `Temas` (
   `IdTema` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL,
   `IdTipo` BIGINT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.12.vb:23
+-- ConexionDB.EncuestasYPME.vb:23
 CREATE TABLE IF NOT EXISTS `PreguntasEncuestaBase` (
   `IdPregunta` BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `Nombre` VARCHAR(500) NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.12.vb:55
+-- ConexionDB.EncuestasYPME.vb:55
 CREATE TABLE IF NOT EXISTS `PreguntaEnTema` (
   `IdTema` BIGINT NOT NULL,
   `IdPregunta` BIGINT NOT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.43.vb:58, ConexionDB.45.vb:44
+-- ConexionDB.AddEncuesta.vb:58, ConexionDB.ManagerYRespuestas.vb:44
 CREATE TABLE IF NOT EXISTS `DistribucionEncuesta` (
   `IdEncuesta` BIGINT NOT NULL,
   `Pregunta` INT NOT NULL,
@@ -2056,7 +2056,7 @@ CREATE TABLE IF NOT EXISTS `DistribucionEncuesta` (
   `IdTipo` BIGINT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.43.vb:87
+-- ConexionDB.AddEncuesta.vb:87
 CREATE TABLE IF NOT EXISTS `TemasEncPers` (
   `IdEncuesta` BIGINT NOT NULL,
   `Tema` BIGINT NULL,
@@ -2078,7 +2078,7 @@ CREATE TABLE IF NOT EXISTS `DataEncPers` (
   `Institucion` TEXT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- ConexionDB.43.vb:118, ConexionDB.45.vb:124
+-- ConexionDB.AddEncuesta.vb:118, ConexionDB.ManagerYRespuestas.vb:124
 CREATE TABLE IF NOT EXISTS `ResultadosEncuesta` (
   `IdEncuesta` BIGINT NOT NULL,
   `Respuesta` VARCHAR(1000) NULL,
@@ -2087,11 +2087,11 @@ CREATE TABLE IF NOT EXISTS `ResultadosEncuesta` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- Id-1 rows the code links new rows to and lists fall back to.
--- OAE 1: ConexionDB.8.vb:69 (O.IdOAE = 1), EjesHabs.IdOAE DEFAULT 1, lists filter IdOAE > 1.
+-- OAE 1: ConexionDB.CargaIndicadoresYOAE.vb:69 (O.IdOAE = 1), EjesHabs.IdOAE DEFAULT 1, lists filter IdOAE > 1.
 -- Areas 1: A.IdArea=1 fallbacks, EjesHabs.IdArea DEFAULT 1.  Habilidades 1: H.IdHabilidad = 1.
--- OAH 1 / IndicadorOAH 1 / IndicadoresEvaluacion 1: ConexionDB.9.vb:181 (I.IdIndicador = 1), O.IdOAH = 1.
--- Unidades 1: U.IdUnidad=1.  TP_OA / TP_AprendizajeEsperado / TP_CriteriosEvaluación 1: ConexionDB.60.vb:595, ConexionDB.61.vb:37,93.
--- Ejes 1: ConexionDB.7.vb:161,197,228 (E.IdEje = 1 fallback) and EjesHabs.IdEje DEFAULT 1.
+-- OAH 1 / IndicadorOAH 1 / IndicadoresEvaluacion 1: ConexionDB.OAHUnidadesYCorrecciones.vb:181 (I.IdIndicador = 1), O.IdOAH = 1.
+-- Unidades 1: U.IdUnidad=1.  TP_OA / TP_AprendizajeEsperado / TP_CriteriosEvaluación 1: ConexionDB.TecnicoProfesionalEdicion.vb:595, ConexionDB.PSUYEjesPME.vb:37,93.
+-- Ejes 1: ConexionDB.CargaAreasYEjes.vb:161,197,228 (E.IdEje = 1 fallback) and EjesHabs.IdEje DEFAULT 1.
 
 INSERT IGNORE INTO `Ejes` (`IdEje`, `Nombre`) VALUES (1, 'Transversal');
 
@@ -2109,9 +2109,9 @@ INSERT IGNORE INTO `IndicadorOAH` (`IdIndicador`, `Nombre`) VALUES (1, 'Transver
 
 INSERT IGNORE INTO `Unidades` (`IdUnidad`, `Nombre`) VALUES (1, 'Transversal');
 
--- TipoAsignatura: loadAsignaturas (ConexionDB.16.vb:158) inner-joins TipoAsignatura on Asignaturas.Tipo, and
--- CargaBase.ImportarConvPTUYAsignaturas.vb:240 / ConexionDB.63.vb:155 insert Asignaturas without Tipo (default 1 here). Row 3 is the one
--- updateDB2 inserts (ConexionDB.62.vb:163) but cannot reach once the tables exist. The name of row 1 is a guess.
+-- TipoAsignatura: loadAsignaturas (ConexionDB.AlumnosCursosYProfesores.vb:158) inner-joins TipoAsignatura on Asignaturas.Tipo, and
+-- CargaBase.ImportarConvPTUYAsignaturas.vb:240 / ConexionDB.UpdateDB33333YColegios.vb:155 insert Asignaturas without Tipo (default 1 here). Row 3 is the one
+-- updateDB2 inserts (ConexionDB.UpdateDB2.vb:163) but cannot reach once the tables exist. The name of row 1 is a guess.
 
 INSERT IGNORE INTO `TipoAsignatura` (`IdTipo`, `Nombre`) VALUES (1, 'General'), (3, 'Universitaria');
 
@@ -2122,8 +2122,8 @@ INSERT IGNORE INTO `TP_AprendizajeEsperado` (`TP_IDAE`, `Clave`, `Detalle`) VALU
 INSERT IGNORE INTO `TP_CriteriosEvaluación` (`TP_IDCE`, `Clave`, `Detalle`, `TP_IDAE`) VALUES (1, 'Transversal', 'Transversal', 1);
 
 -- The grade catalogue: nothing inserts Grados; ids 1 to 8 are basic grades and 9 to 12 the
--- secondary ones (ConexionDB.15.vb:67 picks 9 to 12, ConexionDB.14.vb:190 sets 1 to 12 apart).
--- Names and the subjects below are the ones isDBGradosOK and isDBAsigOK check (ConexionDB.2.vb:193,271);
+-- secondary ones (ConexionDB.Cursos.vb:67 picks 9 to 12, ConexionDB.Catalogos.vb:190 sets 1 to 12 apart).
+-- Names and the subjects below are the ones isDBGradosOK and isDBAsigOK check (ConexionDB.PreguntasAbiertas.vb:193,271);
 -- subject 1 is not checked, its name is a guess after the other id 1 rows.
 INSERT IGNORE INTO `Grados` (`IdGrado`, `Nombre`) VALUES (1, 'Primero Básico'), (2, 'Segundo Básico'), (3, 'Tercero Básico'),
   (4, 'Cuarto Básico'), (5, 'Quinto Básico'), (6, 'Sexto Básico'), (7, 'Séptimo Básico'), (8, 'Octavo Básico'),
