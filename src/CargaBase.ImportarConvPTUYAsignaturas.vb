@@ -238,9 +238,9 @@ Partial Public Class CargaBase
 
     'Inserta la nueva Asignatura y entrega su último Id creado
     Private Shared Function insert_asig(asig As String, con As String) As Integer
-        Dim afec, id_asig_max As Integer
+        Dim afec, id_asig As Integer
         afec = 0
-        id_asig_max = 0
+        id_asig = 0
         Try
             cn.ConnectionString = con
             cmd.Connection = cn
@@ -249,30 +249,30 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@asig", asig)
             cn.Open()
             afec = cmd.ExecuteNonQuery
-            id_asig_max = CInt(cmd.LastInsertedId)
+            id_asig = CInt(cmd.LastInsertedId)
             cn.Close()
             ' The new Id comes from the insert and is read back by that Id. When nothing is
             ' inserted, 0 is returned.
             If afec > 0 Then
                 cmd.CommandText = "SELECT IdAsignatura FROM Asignaturas WHERE IdAsignatura = @nuevo"
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@nuevo", id_asig_max)
+                cmd.Parameters.AddWithValue("@nuevo", id_asig)
                 Try
                     cn.Open()
-                    id_asig_max = cmd.ExecuteScalar
+                    id_asig = cmd.ExecuteScalar
                     cn.Close()
-                    Return id_asig_max
+                    Return id_asig
                 Catch ex As Exception
                     MsgBox("Se produjo un error al ingresar Asignatura. Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
                     cn.Close()
-                    Return id_asig_max
+                    Return id_asig
                 End Try
             End If
-            Return id_asig_max
+            Return id_asig
         Catch ex As Exception
             MsgBox("Error al Ingresar Asignatura." + Chr(13) + Chr(10) + "Error: " + ErrorToString(), MsgBoxStyle.Critical, "Error")
             cn.Close()
-            Return id_asig_max
+            Return id_asig
         End Try
     End Function
 
@@ -379,7 +379,7 @@ Partial Public Class CargaBase
                                        idrel As Integer,
                                        con As String) As Integer
         Dim afec As Integer = 0
-        Dim oah_max_id As Integer = 0
+        Dim oah_id As Integer = 0
         Try
             cn.ConnectionString = con
             cmd.Connection = cn
@@ -392,7 +392,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
             cn.Open()
             afec = cmd.ExecuteNonQuery
-            oah_max_id = CInt(cmd.LastInsertedId)
+            oah_id = CInt(cmd.LastInsertedId)
             cn.Close()
             If afec > 0 Then
                 'Se debe buscar el OAH ingresado, asociarlo al Indicador por defecto
@@ -400,18 +400,18 @@ Partial Public Class CargaBase
                 Try
                     cmd.CommandText = "SELECT IdOAH FROM OAH WHERE IdOAH = @nuevo"
                     cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("@nuevo", oah_max_id)
+                    cmd.Parameters.AddWithValue("@nuevo", oah_id)
                     cn.Open()
-                    oah_max_id = cmd.ExecuteScalar
+                    oah_id = cmd.ExecuteScalar
                     cn.Close()
-                    If oah_max_id > 0 Then
+                    If oah_id > 0 Then
                         ' The two link inserts sit in separate Try blocks, so a failure in one
                         ' still lets the other run.
                         Try
                             'Ingresarlo primero valiéndose de que existe un Indicador por defecto con Id=1
                             cmd.CommandText = "INSERT INTO RelOAHIndicador(IdOAH,IdIndicador) VALUES(@oah,@ind)"
                             cmd.Parameters.Clear()
-                            cmd.Parameters.AddWithValue("@oah", oah_max_id)
+                            cmd.Parameters.AddWithValue("@oah", oah_id)
                             cmd.Parameters.AddWithValue("@ind", 1.ToString)
                             cn.Open()
                             cmd.ExecuteNonQuery()
@@ -424,7 +424,7 @@ Partial Public Class CargaBase
                             cmd.CommandText = "INSERT INTO RelHabsOAH(IdHabilidad,IdOAH) VALUES(@hab,@oah)"
                             cmd.Parameters.Clear()
                             cmd.Parameters.AddWithValue("@hab", idhab)
-                            cmd.Parameters.AddWithValue("@oah", oah_max_id)
+                            cmd.Parameters.AddWithValue("@oah", oah_id)
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -444,16 +444,16 @@ Partial Public Class CargaBase
         End Try
         ' The new OAH Id is returned even if a link insert failed. It is 0 only when the OAH
         ' insert or the read-back fails.
-        Return oah_max_id
+        Return oah_id
     End Function
 
 
     'Inserta una habilidad
     Private Shared Function insert_hab(id_asig As Integer, hab As String, grado As Integer,
                                        con As String) As Integer
-        Dim afec, hab_max_id, id_rel As Integer
+        Dim afec, hab_id, id_rel As Integer
         afec = 0
-        hab_max_id = 0
+        hab_id = 0
         id_rel = 0
 
         Try
@@ -464,7 +464,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@hab", hab)
             cn.Open()
             afec = cmd.ExecuteNonQuery
-            hab_max_id = CInt(cmd.LastInsertedId)
+            hab_id = CInt(cmd.LastInsertedId)
             cn.Close()
             If afec > 0 Then
                 'Se debe buscar la Habilidad ingresada, inseretela en la relación con la asignatura y el grado (de existir)
@@ -472,9 +472,9 @@ Partial Public Class CargaBase
                 Try
                     cmd.CommandText = "SELECT IdHabilidad FROM Habilidades WHERE IdHabilidad = @nuevo"
                     cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("@nuevo", hab_max_id)
+                    cmd.Parameters.AddWithValue("@nuevo", hab_id)
                     cn.Open()
-                    hab_max_id = cmd.ExecuteScalar
+                    hab_id = cmd.ExecuteScalar
                     cn.Close()
                     cmd.CommandText = "SELECT IdRel FROM RelAsigGrad WHERE IdAsignatura=@id_asig AND IdGrado=@grado"
                     cmd.Parameters.Clear()
@@ -515,7 +515,7 @@ Partial Public Class CargaBase
                             'Ingresar habilidades ingresadas a la relacion asignatura-grado
                             cmd.CommandText = "INSERT INTO HabsEnRel(IdHabilidad ,IdRel) VALUES(@hab,@rel)"
                             cmd.Parameters.Clear()
-                            cmd.Parameters.AddWithValue("@hab", hab_max_id)
+                            cmd.Parameters.AddWithValue("@hab", hab_id)
                             cmd.Parameters.AddWithValue("@rel", id_rel)
                             cn.Open()
                             cmd.ExecuteNonQuery()
@@ -536,7 +536,7 @@ Partial Public Class CargaBase
         End Try
         ' The new habilidad Id is returned even when the relation steps fail. It is 0 only when
         ' the habilidad insert fails.
-        Return hab_max_id
+        Return hab_id
     End Function
 
 End Class

@@ -129,7 +129,7 @@ Partial Public Class CargaBase
     ''' </summary>
     Private Shared Function insert_indicador_oah(ByVal idoah As Integer, ByVal nombre_excel As String, ByVal desc_excel As String, ByVal con As String) As Boolean
         Dim cont As Integer = 0                 ' inicializamos contador en 0 (cero)
-        Dim maximo As Integer = 0
+        Dim idindicador As Integer = 0
         Try
             ' This method never sets the connection string or cmd.Connection; it relies on an
             ' earlier call such as ver_ind_oah having set them.
@@ -141,7 +141,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
             cn.Open()
             cont = cmd.ExecuteNonQuery           ' ejecutamos comando cmd y capturamos en cont
-            maximo = CInt(cmd.LastInsertedId)
+            idindicador = CInt(cmd.LastInsertedId)
             cn.Close()                      ' cerramos conexion
         Catch ex As Exception
             MsgBox("Se produjo un error al ingresar Indicador " + nombre_excel + vbCrLf + ". Error: " + ErrorToString, vbCritical, "Error")
@@ -152,28 +152,28 @@ Partial Public Class CargaBase
         ' attempted.
         If cont > 0 Then
             ' se ingresó el Indicador de Evaluación
-            ' Buscamos el máximo indicador
+            ' Buscamos el indicador ingresado
             Try
                 ' The id of the row just inserted comes from the insert and is read back here.
                 cmd.CommandText = "SELECT IdIndicador FROM IndicadorOAH WHERE IdIndicador = @nuevo"
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@nuevo", maximo)
+                cmd.Parameters.AddWithValue("@nuevo", idindicador)
                 cn.Open()
-                maximo = cmd.ExecuteScalar
+                idindicador = cmd.ExecuteScalar
                 cn.Close()
             Catch ex As Exception
                 MsgBox("Se produjo un error al buscar Indicador ingresado. Error: " + ErrorToString, vbCritical, "Error")
                 cn.Close()
                 Return False
             End Try
-            ' Si existe maximo, es porque lo ingresó
-            If maximo > 0 Then
+            ' Si existe idindicador, es porque lo ingresó
+            If idindicador > 0 Then
                 ' entonces ingresamos relacion
                 Try
                     cmd.CommandText = "INSERT INTO RelOAHIndicador(IdOAH,IdIndicador) VALUES (@oah,@ind)"
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@oah", idoah)
-                    cmd.Parameters.AddWithValue("@ind", maximo)
+                    cmd.Parameters.AddWithValue("@ind", idindicador)
                     cn.Open()
                     cmd.ExecuteNonQuery()
                     cn.Close()
