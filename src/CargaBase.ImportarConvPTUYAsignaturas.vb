@@ -389,7 +389,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@detalle", detalle)
             cmd.Parameters.AddWithValue("@idrel", idrel)
             ' Every OAH inserted here is marked with Mineduc = 1.
-            cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
+            cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             afec = cmd.ExecuteNonQuery
             oah_id = CInt(cmd.LastInsertedId)
@@ -412,7 +412,7 @@ Partial Public Class CargaBase
                             cmd.CommandText = "INSERT INTO RelOAHIndicador(IdOAH,IdIndicador) VALUES(@oah,@ind)"
                             cmd.Parameters.Clear()
                             cmd.Parameters.AddWithValue("@oah", oah_id)
-                            cmd.Parameters.AddWithValue("@ind", 1.ToString)
+                            cmd.Parameters.AddWithValue("@ind", "1")
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()

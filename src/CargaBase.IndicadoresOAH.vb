@@ -138,7 +138,7 @@ Partial Public Class CargaBase
             cmd.Parameters.AddWithValue("@nombre", nombre_excel)
             cmd.Parameters.AddWithValue("@detalle", desc_excel)
             ' Every indicator added by this loader is stored with Mineduc set to 1.
-            cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
+            cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             cont = cmd.ExecuteNonQuery           ' ejecutamos comando cmd y capturamos en cont
             idindicador = CInt(cmd.LastInsertedId)

@@ -15,7 +15,7 @@ Partial Public Class CargaBase
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@nombre", nombre)
             cmd.Parameters.AddWithValue("@detalle", detalle)
-            cmd.Parameters.AddWithValue("@mineduc", 1.ToString)
+            cmd.Parameters.AddWithValue("@mineduc", "1")
             cn.Open()
             resultado = cmd.ExecuteNonQuery()
             id_oae = CInt(cmd.LastInsertedId)
@@ -51,7 +51,7 @@ Partial Public Class CargaBase
                             cmd.Parameters.AddWithValue("@idoae", id_oae)
                             ' Every new OAE is linked to indicator 1. The id is sent as the string
                             ' "1".
-                            cmd.Parameters.AddWithValue("@ind", 1.ToString)
+                            cmd.Parameters.AddWithValue("@ind", "1")
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()
@@ -216,7 +216,7 @@ Partial Public Class CargaBase
                             cmd.Parameters.Clear()
                             cmd.Parameters.AddWithValue("@hab", id_hab)
                             ' Every new skill is linked to OAH 1, sent as the string "1".
-                            cmd.Parameters.AddWithValue("@oah", 1.ToString)
+                            cmd.Parameters.AddWithValue("@oah", "1")
                             cn.Open()
                             cmd.ExecuteNonQuery()
                             cn.Close()

@@ -271,7 +271,7 @@ Partial Public Class ConexionDB
             Try
                 ' A newly created axis is always linked to area 1. Existing axes get no area link
                 ' here.
-                cmd.CommandText = "INSERT INTO RelEjesAreas(IdEje, IdArea) VALUES ('" & ide.ToString & "', '" & 1.ToString & "')"
+                cmd.CommandText = "INSERT INTO RelEjesAreas(IdEje, IdArea) VALUES ('" & ide.ToString & "', '1')"
                 cn.Open()
                 cmd.ExecuteNonQuery()
                 cn.Close()

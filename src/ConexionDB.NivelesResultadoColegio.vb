@@ -26,51 +26,51 @@ Partial Public Class ConexionDB
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 ElseIf tipo = "SIMCE" Then
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '1'," & _
+                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel=P.IdRel group by IdNivel, cliente, IdCurso"
                 End If
             Else
                 If tipo = "PSU" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 ElseIf tipo = "SIMCE" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "', " & _
-                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (P)<" & txtCorte1 & " then 1 else null END ) as '1' ," & _
+                    "count( CASE WHEN (P)<" & txtCorte2 & " and (P)>=" & txtCorte1 & " then 1 else null END) as '2', " & _
+                    "count( CASE WHEN (P)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 End If
             End If
-            sqlquery = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A." & 1.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & ") as '" & nombre1 & "' , " & _
-                 "(A." & 2.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & ") as '" & nombre2 & "' ," & _
-                 "(A." & 3.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & ") as '" & nombre3 & "'" & _
+            sqlquery = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3) as '" & nombre1 & "' , " & _
+                 "(A.2*100)/(A.1+A.2+A.3) as '" & nombre2 & "' ," & _
+                 "(A.3*100)/(A.1+A.2+A.3) as '" & nombre3 & "'" & _
                  " from (" & sqlsecundaria & ") AS A"
         ElseIf cantidad = 4 Then
             If ClasActivo Then
@@ -78,42 +78,42 @@ Partial Public Class ConexionDB
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel in (select IdRel from DistEnsayos" & tipo & " where IdEnsayo=P.IdEnsayo) group by IdNivel, cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT RA.IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre, " & _
                     "CASE RA.IdNivel WHEN '1' THEN CAST(@niv1 AS CHAR(100)) " & _
                     "WHEN '2' THEN CAST(@niv2 AS CHAR(100)) WHEN '3' THEN CAST(@niv3 AS CHAR(100)) END) AS Curso , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4' " & _
                     " FROM Resultados" & tipo & " R INNER JOIN RelAlumCur RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba and RA.IdRel=P.IdRel group by IdNivel, cliente, IdCurso"
                 End If
             Else
                 If tipo = "PSU" Then
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4' " & _
                     "FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 Else
                     sqlsecundaria = "SELECT 1 as IdNivel , " & cliente & " as cliente, C.IdCurso, CONCAT( @nombrecliente, @gui,C.Nombre) AS Curso  , " & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '" & 1.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '" & 2.ToString & "' ," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '" & 3.ToString & "'," & _
-                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '" & 4.ToString & "' " & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2' ," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3'," & _
+                    "count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4' " & _
                     "FROM Resultados" & tipo & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join Pruebas" & tipo & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba group by cliente, IdCurso"
                 End If
             End If
-            sqlquery = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A." & 1.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & "+A." & 4.ToString & ") as '" & nombre1 & "' , " & _
-                 "(A." & 2.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & "+A." & 4.ToString & ") as '" & nombre2 & "' ," & _
-                 "(A." & 3.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & "+A." & 4.ToString & ") as '" & nombre3 & "' ," & _
-                 "(A." & 4.ToString & "*100)/(A." & 1.ToString & "+A." & 2.ToString & "+A." & 3.ToString & "+A." & 4.ToString & ") as '" & nombre4 & "'" & _
+            sqlquery = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3+A.4) as '" & nombre1 & "' , " & _
+                 "(A.2*100)/(A.1+A.2+A.3+A.4) as '" & nombre2 & "' ," & _
+                 "(A.3*100)/(A.1+A.2+A.3+A.4) as '" & nombre3 & "' ," & _
+                 "(A.4*100)/(A.1+A.2+A.3+A.4) as '" & nombre4 & "'" & _
                  " from (" & sqlsecundaria & ") AS A"
         End If
 

@@ -760,7 +760,7 @@ Partial Public Class ConexionDB
         ' exception and the success message is not shown. Only IdEje 1 and IdHabilidad 1 are
         ' flagged TRUE. Id 1 is also the default IdEje and IdHabilidad in EjesHabsTest and
         ' EjesHabsPME.
-        cmd.CommandText = "UPDATE Ejes SET PME = 'TRUE' WHERE IdEje = '" + 1.ToString + "' "
+        cmd.CommandText = "UPDATE Ejes SET PME = 'TRUE' WHERE IdEje = '1' "
         If cn.State = ConnectionState.Closed Then
             cn.Open()
         End If
@@ -768,7 +768,7 @@ Partial Public Class ConexionDB
         If cn.State = ConnectionState.Open Then
             cn.Close()
         End If
-        cmd.CommandText = "UPDATE Habilidades SET PME = 'TRUE' WHERE IdHabilidad = '" + 1.ToString + "' "
+        cmd.CommandText = "UPDATE Habilidades SET PME = 'TRUE' WHERE IdHabilidad = '1' "
         If cn.State = ConnectionState.Closed Then
             cn.Open()
         End If
