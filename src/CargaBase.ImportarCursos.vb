@@ -57,12 +57,8 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            Dim crear As String = cmd_ole.CommandText
             Try
-                cmd_ole.CommandText = "DROP TABLE [Errores]"       ' Borra todos los errores que pudiese haber en el Excel
-                cmd_ole.ExecuteNonQuery()
-                cmd_ole.CommandText = crear
-                cmd_ole.ExecuteNonQuery()
+                rehacerHoja("Errores")       ' Borra todos los errores que pudiese haber en el Excel
                 cn_ole.Close()
             Catch exx As Exception
                 MsgBox("Se produjo un error al leer el Excel entregado. Error: " + ErrorToString() + " (" + exx.GetType.ToString + ")", MsgBoxStyle.Critical, "Error")           ' vbCritical
@@ -83,12 +79,8 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            Dim crear As String = cmd_ole.CommandText
             Try
-                cmd_ole.CommandText = "DROP TABLE [Advertencias]"       ' Borra todos las advertencias que pudiese haber en el Excel
-                cmd_ole.ExecuteNonQuery()
-                cmd_ole.CommandText = crear
-                cmd_ole.ExecuteNonQuery()
+                rehacerHoja("Advertencias")       ' Borra todos las advertencias que pudiese haber en el Excel
                 cn_ole.Close()
             Catch exx As Exception
                 MsgBox("Se produjo un error al leer el Excel entregado. Error: " + ErrorToString() + " (" + exx.GetType.ToString + ")", MsgBoxStyle.Critical, "Error")           ' vbCritical

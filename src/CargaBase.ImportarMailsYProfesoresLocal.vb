@@ -123,9 +123,7 @@ Partial Public Class CargaBase
         ' instead, so each run starts with no earlier rows.
         Try : cmd_ole.ExecuteNonQuery() : cn_ole.Close() : Catch ex As Exception
             Try
-                cmd_ole.CommandText = "DROP TABLE [Errores]" : cmd_ole.ExecuteNonQuery()
-                cmd_ole.CommandText = "CREATE TABLE [Errores]([Nombre] Char(200),[Rut] Char(10),[Correo] Char(100),[Descripción] Char(255))"
-                cmd_ole.ExecuteNonQuery() : cn_ole.Close()
+                rehacerHoja("Errores") : cn_ole.Close()
             Catch ex2 As Exception
                 MsgBox("Se produjo un error al leer el Excel entregado. Error: " & ErrorToString() & " (" & ex2.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")
                 cn_ole.Close() : Return
@@ -138,9 +136,7 @@ Partial Public Class CargaBase
             Return
         End Try
         Try : cmd_ole.ExecuteNonQuery() : cn_ole.Close() : Catch ex As Exception
-            Dim crear As String = cmd_ole.CommandText
-            cmd_ole.CommandText = "DROP TABLE [Advertencias]" : cmd_ole.ExecuteNonQuery()
-            cmd_ole.CommandText = crear : cmd_ole.ExecuteNonQuery() : cn_ole.Close()
+            rehacerHoja("Advertencias") : cn_ole.Close()
         End Try
         Try : da.Fill(data) : Catch ex As Exception
             MsgBox("Se produjo un Error al obtener los registros de profesores almacenados en la base de datos asociada a su licencia. Error: " & ErrorToString() & " (" & ex.GetType.ToString & ")", MsgBoxStyle.Critical, "Error")

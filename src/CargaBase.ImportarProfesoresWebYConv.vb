@@ -50,11 +50,7 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            Dim crear As String = cmd_ole.CommandText
-            cmd_ole.CommandText = "DROP TABLE [Errores]"
-            cmd_ole.ExecuteNonQuery()
-            cmd_ole.CommandText = crear
-            cmd_ole.ExecuteNonQuery()
+            rehacerHoja("Errores")
             cn_ole.Close()
         End Try
 
@@ -70,11 +66,7 @@ Partial Public Class CargaBase
             cmd_ole.ExecuteNonQuery()
             cn_ole.Close()
         Catch ex As Exception
-            Dim crear As String = cmd_ole.CommandText
-            cmd_ole.CommandText = "DROP TABLE [Advertencias]"
-            cmd_ole.ExecuteNonQuery()
-            cmd_ole.CommandText = crear
-            cmd_ole.ExecuteNonQuery()
+            rehacerHoja("Advertencias")
             cn_ole.Close()
         End Try
 

@@ -439,4 +439,16 @@ Partial Public Class CargaBase
         End Try
     End Function
 
+    ''' <summary>
+    ''' Drops a sheet left by an earlier run and makes it again with the CREATE TABLE in cmd_ole,
+    ''' since the Excel provider deletes no rows. cn_ole must be open and stays open.
+    ''' </summary>
+    Private Shared Sub rehacerHoja(ByVal hoja As String)
+        Dim crear As String = cmd_ole.CommandText
+        cmd_ole.CommandText = "DROP TABLE [" & hoja & "]"
+        cmd_ole.ExecuteNonQuery()
+        cmd_ole.CommandText = crear
+        cmd_ole.ExecuteNonQuery()
+    End Sub
+
 End Class
