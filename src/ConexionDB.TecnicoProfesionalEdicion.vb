@@ -113,7 +113,7 @@ Partial Public Class ConexionDB
         ' is escaped so it matches literally. Only the first matching id is returned.
         cmd.CommandText = "SELECT IDTP_Mod FROM TP_Modulo where Nombre like @Nombre and IDTP_Esp = " & IDTP_Esp.ToString & " and IDTP_Men = " & IDTP_Men.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Nombre", texto.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Nombre", sinComodines(texto.ToString))
         Try
             cn.Open()
             ' When no row matches, ExecuteScalar gives Nothing, which converts to 0. So 0 means
@@ -484,8 +484,8 @@ Partial Public Class ConexionDB
         ' so it matches literally, and 0 is returned when nothing matches.
         cmd.CommandText = "SELECT TP_IDAE FROM TP_AprendizajeEsperado where Clave like @Clave and Detalle like @Detalle and IDTP_Mod = " & IDTP_Mod.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
-        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Clave", sinComodines(clave.ToString))
+        cmd.Parameters.AddWithValue("@Detalle", sinComodines(detalle.ToString))
         Try
             cn.Open()
             Id = cmd.ExecuteScalar
@@ -540,8 +540,8 @@ Partial Public Class ConexionDB
         ' or an error.
         cmd.CommandText = "SELECT TP_IDCE FROM TP_CriteriosEvaluación where Clave like @Clave and Detalle like @Detalle and TP_IDAE = " & TP_IDAE.ToString
         cmd.Parameters.Clear()
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
-        cmd.Parameters.AddWithValue("@Detalle", detalle.ToString.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Clave", sinComodines(clave.ToString))
+        cmd.Parameters.AddWithValue("@Detalle", sinComodines(detalle.ToString))
         Try
             cn.Open()
             Id = cmd.ExecuteScalar()
@@ -724,7 +724,7 @@ Partial Public Class ConexionDB
         cmd.Parameters.Clear()
         ' Only this lookup trims the key. Insert and edit store clave as given, so a stored value
         ' with surrounding spaces will not match here.
-        cmd.Parameters.AddWithValue("@Clave", clave.ToString.Trim.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_"))
+        cmd.Parameters.AddWithValue("@Clave", sinComodines(clave.ToString.Trim))
         ' For Tipo 1 the module is not part of the match, so a Clave of that type counts as taken
         ' across all modules. Any other Tipo is checked only within IDTP_Mod.
         If Tipo <> 1 Then cmd.CommandText &= " and IDTP_Mod = " & IDTP_Mod.ToString
@@ -760,6 +760,13 @@ Partial Public Class ConexionDB
 
         Return estado
 
+    End Function
+
+    ''' <summary>
+    ''' The text with \, % and _ escaped, so LIKE matches it literally.
+    ''' </summary>
+    Private Shared Function sinComodines(ByVal texto As String) As String
+        Return texto.Replace("\", "\\").Replace("%", "\%").Replace("_", "\_")
     End Function
 
 End Class
