@@ -295,6 +295,7 @@ Partial Public Class CargaBase
                         barracarga.Value += 1
                     Else
                         'Ingreso de Alumno a Base Principal
+                        Falla_main = 0
                         Try
                             ' A mail is replaced by the RUT plus "@correo.example" when it is
                             ' missing or has no "@". A mail made only of spaces has no "@", so it
@@ -328,7 +329,7 @@ Partial Public Class CargaBase
                             ' points at the existing student.
                             Falla_main = data_main.Select("Rut = '" & row.Item("Rut").ToString & "'")(0).Item("IdAlumno")
                         Finally
-                            ' Zero means no ID has been set yet, since Falla_main starts at 0.
+                            ' Zero means no ID has been set for this row yet.
                             If Falla_main > 0 Then
                                 If data2_main.Select("IdAlumno = '" & Falla_main.ToString & "' AND IdCliente = '" & IdClien.ToString & "'").Length = 0 Then
                                     data2_main.Rows.Add(New Object() {Falla_main, IdClien})

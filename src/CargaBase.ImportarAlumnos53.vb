@@ -162,6 +162,7 @@ Partial Public Class CargaBase
                                 otros = otros + 1
                                 Continue For
                             End If
+                            cn_main.Close()
                         Finally
                             ' Finally runs on every exit from the Try, including the Continue For
                             ' in the Catch. The client link is made only when existealum holds a
@@ -269,7 +270,8 @@ Partial Public Class CargaBase
                     End Try
                 End Try
                 'Con estas líneas verifico si el alumno ya estaba previamente registrado en otro curso.
-                cmd.CommandText = "Select COUNT(*) FROM RelAlumCur R WHERE R.IdAlumno = @Alumno"
+                ' -1 means the student is already in this course.
+                cmd.CommandText = "Select CASE WHEN SUM(R.IdCurso = @Curso) > 0 THEN -1 ELSE COUNT(*) END FROM RelAlumCur R WHERE R.IdAlumno = @Alumno"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@Alumno", idAlumno)
                 cmd.Parameters.AddWithValue("@Curso", idCurso)
@@ -288,7 +290,7 @@ Partial Public Class CargaBase
                     Exit Sub
                 End Try
 
-                ' A student already linked to any course loses every RelAlumCur and NivelAlumno
+                ' A student linked only to other courses loses every RelAlumCur and NivelAlumno
                 ' row. Resetting existeAlumno to 0 then lets the block below re-enrol the student
                 ' in the spreadsheet's course.
                 If existeAlumno > 0 Then

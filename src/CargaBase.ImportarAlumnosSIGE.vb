@@ -742,7 +742,8 @@ Partial Public Class CargaBase
                 End Try
 
                 'Verificamos si el alumno ya tiene un curso asignado
-                cmd.CommandText = "SELECT COUNT(*) FROM RelAlumCur R WHERE R.IdAlumno = @Alumno"
+                ' -1 means the student is already in this course.
+                cmd.CommandText = "SELECT CASE WHEN SUM(R.IdCurso = @Curso) > 0 THEN -1 ELSE COUNT(*) END FROM RelAlumCur R WHERE R.IdAlumno = @Alumno"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@Alumno", IdAlum)
                 cmd.Parameters.AddWithValue("@Curso", Idcurso)
@@ -759,9 +760,9 @@ Partial Public Class CargaBase
                     Exit Sub
                 End Try
 
-                ' Any existing course assignment and its levels are deleted, and existe is reset
-                ' to 0. A student seen again is therefore reassigned to the course from this row,
-                ' and the note in column Z records it.
+                ' An assignment to other courses is deleted with its levels, and existe is reset
+                ' to 0. The student is therefore reassigned to the course from this row, and the
+                ' note in column Z records it.
                 If existe > 0 Then
                     cmd.CommandText = "DELETE FROM RelAlumCur WHERE IdAlumno =  @alumno"
                     cmd.Parameters.Clear()

@@ -4,9 +4,8 @@ Partial Public Class ConexionDB
 
 
     ''' <summary>
-    ''' Returns -1 for an invalid rut and 0 when a step fails. Otherwise it returns the local id;
-    ''' when web is True, the value after the link step is 0 whether or not the link insert
-    ''' succeeds.
+    ''' Returns -1 for an invalid rut and 0 when a step fails. Otherwise it returns the local id,
+    ''' or the master id when web is True and the teacher was new to the school.
     ''' </summary>
     Public Shared Function addProfesores(ByVal rut As String, ByVal nombre As String, ByVal rutacn As String, ByVal idcl As Long, ByVal correo As String, ByVal web As Boolean) As Integer
         addProfesores = 0
@@ -157,7 +156,6 @@ Partial Public Class ConexionDB
                     cn.Open()
                     cmd.ExecuteNonQuery()
                     cn.Close()
-                    addProfesores = 0
                 Catch ex As Exception
                     MsgBox("Se produjo un error al asociar el registro del profesor a la institución en la base maestra. Error: " & ErrorToString(), MsgBoxStyle.Critical, "Error")
                     cn.Close()

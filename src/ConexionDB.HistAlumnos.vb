@@ -339,7 +339,8 @@ Partial Public Class ConexionDB
             Return al
         End Try
 
-        ' An empty result makes MAX return DBNull, and CSng then throws outside the Try.
+        ' An empty result has no Niv to rescale, and MAX would return DBNull.
+        If al.Rows.Count = 0 Then Return al
         Dim vmax As Single = CSng(al.Compute("MAX(Niv)", ""))
         Dim vmin As Single = CSng(al.Compute("MIN(Niv)", ""))
         'normalizar para que sean todos los valores > 0

@@ -4,6 +4,7 @@ Partial Public Class ConexionDB
 
     'METODOS PARA NIVELES DE RESULTADOS DE COLEGIOS
     Public Shared Function getNivelesResultadoColegioPorcentaje(ByVal nombre As String, ByVal rutacn As String, ByVal ID As String, ByVal cliente As String, ByVal tipo As String, ByVal ClasActivo As Boolean, Optional ByVal niv1 As String = "", Optional ByVal niv2 As String = "", Optional ByVal niv3 As String = "", Optional ByVal cantidad As Integer = 3, Optional ByVal corte1 As Decimal = 0, Optional ByVal corte2 As Decimal = 0, Optional ByVal corte3 As Decimal = 0, Optional ByVal nombre1 As String = "", Optional ByVal nombre2 As String = "", Optional ByVal nombre3 As String = "", Optional ByVal nombre4 As String = "") As DataTable
+        If Not sufijoValido(tipo) Then Return New DataTable
         Dim esInstitucional As String = ConexionDB.EsInstitucional(CLng(ID), tipo, rutacn)
         Dim label As String = ""
         Dim signo As String = ""
@@ -45,8 +46,8 @@ Partial Public Class ConexionDB
 
             ' Each band becomes a percentage of all banded students; counts of 5, 10 and 5 give
             ' 25, 50 and 25. If no student is banded, the divisor is zero and every column comes
-            ' back NULL. Quotes in the band names are doubled so they stay inside the alias.
-            final = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3) as '" & Replace(nombre1, "'", "''") & "' , (A.2*100)/(A.1+A.2+A.3) as '" & Replace(nombre2, "'", "''") & "' ,(A.3*100)/(A.1+A.2+A.3) as '" & Replace(nombre3, "'", "''") & "' from (" & consulta & ") AS A"
+            ' back NULL. Quotes and backslashes in the band names are escaped so they stay inside the alias.
+            final = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3) as '" & MySqlHelper.EscapeString(nombre1) & "' , (A.2*100)/(A.1+A.2+A.3) as '" & MySqlHelper.EscapeString(nombre2) & "' ,(A.3*100)/(A.1+A.2+A.3) as '" & MySqlHelper.EscapeString(nombre3) & "' from (" & consulta & ") AS A"
         ElseIf cantidad = 4 Then
             If tipo = "PSU" Then
                 consulta = "Select 0 As 'IdNivel' , @cliente as cliente, 0 as 'IdCurso',  @nombre AS 'Curso' , count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ,count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2',count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3' ,count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4' FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join " & NombreTabla("Pruebas", tipo) & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
@@ -54,7 +55,7 @@ Partial Public Class ConexionDB
                 consulta = "SELECT 0 as 'IdNivel' , @cliente as cliente, 0 as 'IdCurso',  @nombre AS 'Curso' , count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte1 & " then 1 else null END ) as '1' ,count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte2 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte1 & " then 1 else null END) as '2' ,count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)<" & txtCorte3 & " and (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte2 & " then 1 else null END) as '3',count( CASE WHEN (R.B)*100/(R.B+R.M+R.O)>=" & txtCorte3 & " then 1 else null END) as '4'  FROM " & NombreTabla("Resultados", tipo) & " R INNER JOIN (select distinct IdAlumno, IdCurso from RelAlumCur) RA INNER JOIN Cursos C inner join " & NombreTabla("Pruebas", tipo) & " P WHERE R.IdPrueba = @id and R.IdAlumno = RA.IdAlumno and C.IdCurso=RA.IdCurso and R.IdPrueba=P.IdPrueba"
             End If
 
-            final = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3+A.4) as '" & Replace(nombre1, "'", "''") & "' , (A.2*100)/(A.1+A.2+A.3+A.4) as '" & Replace(nombre2, "'", "''") & "' ,(A.3*100)/(A.1+A.2+A.3+A.4) as '" & Replace(nombre3, "'", "''") & "' ,(A.4*100)/(A.1+A.2+A.3+A.4) as '" & Replace(nombre4, "'", "''") & "' from (" & consulta & ") AS A"
+            final = "select A.IdNivel, A.cliente, A.IdCurso, A.Curso, (A.1*100)/(A.1+A.2+A.3+A.4) as '" & MySqlHelper.EscapeString(nombre1) & "' , (A.2*100)/(A.1+A.2+A.3+A.4) as '" & MySqlHelper.EscapeString(nombre2) & "' ,(A.3*100)/(A.1+A.2+A.3+A.4) as '" & MySqlHelper.EscapeString(nombre3) & "' ,(A.4*100)/(A.1+A.2+A.3+A.4) as '" & MySqlHelper.EscapeString(nombre4) & "' from (" & consulta & ") AS A"
         End If
 
         cmd.CommandText = final

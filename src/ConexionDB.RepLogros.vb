@@ -202,7 +202,7 @@ Partial Public Class ConexionDB
 
     ''' <summary>
     ''' Returns False for the listed test types without querying. Otherwise it returns True when the
-    ''' ensayo links to at least one distinct subject. On a query error it shows a message and
+    ''' ensayo links to more than one distinct subject. On a query error it shows a message and
     ''' returns False.
     ''' </summary>
     Public Shared Function multiAsig(ByVal rutacn As String, ByVal prueba As Estructuras.Prueba) As Boolean
@@ -219,7 +219,7 @@ Partial Public Class ConexionDB
             cmd.Parameters.AddWithValue("@ensayo", prueba.Asig)
             Try
                 cn.Open()
-                If CInt(cmd.ExecuteScalar) >= 1 Then
+                If CInt(cmd.ExecuteScalar) > 1 Then
                     resp = True
                 Else
                     resp = False

@@ -28,9 +28,9 @@ Partial Public Class ConexionDB
                 cn.Open()
                 Dim res = CInt(cmd.ExecuteScalar())
 
-                ' True when at least one distinct subject is linked to the test; a count of zero
-                ' gives False.
-                If res < 1 Then
+                ' True when more than one distinct subject is linked to the test; a count of zero or
+                ' one gives False.
+                If res < 2 Then
                     valor = False
                 Else
                     valor = True

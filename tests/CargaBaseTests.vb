@@ -172,21 +172,24 @@ Public Class CargaBaseTests
     Public Sub ImportarAlumnosCargaLocalYCentralYAnotaErrores()
         LimpiarCentral()
         Dim cn = Colegio("t_i14_alumnos")
-        BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(Rut,Nombre) VALUES ('" & Rut(14140002) & "','Ya Estaba')")
+        BaseDatos.Ejecutar(cn, "INSERT INTO Alumnos(IdAlumno,Rut,Nombre) VALUES (900,'" & Rut(14140002) & "','Ya Estaba')")
         Dim ruta = Libro("alumnos", "Alumnos", HojaAlumnos(
             New Object() {Rut(14140001), "Ana Pérez", "1A", Nothing},
+            New Object() {Rut(14140006), "Otro Rut", "1A", Rut(14140001) & "@correo.example"},
             New Object() {Rut(14140002), "Ya Estaba", "1A", "ya@correo.example"},
             New Object() {"141400031", "Mal Rut", "1A", Nothing},
             New Object() {Rut(14140004), "Sin Curso", "9Z", Nothing}))
         Dim etiqueta As New Label
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnos(cn, ruta, New ProgressBar, Cliente, New Form, etiqueta))
-        Assert.Equal({": Alumnos ingresados correctamente: 1" & vbLf & "Mal ingresados al Excel : 1" & vbLf & "Otros Problemas: 2"}, vistos)
+        Assert.Equal({": Alumnos ingresados correctamente: 1" & vbLf & "Mal ingresados al Excel : 1" & vbLf & "Otros Problemas: 3"}, vistos)
         Assert.Equal("Ingresando Registros, por favor espere. (Paso 2 de 2)", etiqueta.Text)
         Dim ana = Rut(14140001)
         Assert.Equal(ana & "@correo.example", BaseDatos.Valor(cn, "SELECT Mail FROM Alumnos WHERE Rut='" & ana & "'"))
         Assert.Equal("1,1", BaseDatos.Valor(cn, "SELECT CONCAT(GROUP_CONCAT(R.IdRel), ',', COUNT(N.IdRel)) FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno JOIN NivelAlumno N ON N.IdAlumno=A.IdAlumno WHERE A.Rut='" & ana & "'"))
         Assert.Equal(1, Cuenta(Central, "SELECT COUNT(*) FROM Alumnos A JOIN RelAlumClien R ON R.IdAlumno=A.IdAlumno WHERE R.IdCliente=" & Cliente & " AND A.Rut='" & ana & "' AND A.Correo='" & ana & "@correo.example'"))
-        Assert.Equal({"141400031|RUT no válido", Rut(14140004) & "|Curso no existente en la base de datos"}, Hoja(ruta, "Errores").Select(Function(f) f(0) & "|" & f(4)))
+        ' the row refused for another rut's mail links no student to the client
+        Assert.Equal(2, Cuenta(Central, "SELECT COUNT(*) FROM RelAlumClien WHERE IdCliente=" & Cliente))
+        Assert.Equal({Rut(14140006) & "|Correo asociado a otro RUT", "141400031|RUT no válido", Rut(14140004) & "|Curso no existente en la base de datos"}, Hoja(ruta, "Errores").Select(Function(f) f(0) & "|" & f(4)))
         Assert.Equal({Rut(14140002) & "|Alumno previamente ingresado"}, Hoja(ruta, "Advertencias").Select(Function(f) f(0) & "|" & f(4)))
     End Sub
 
@@ -216,7 +219,8 @@ Public Class CargaBaseTests
         LimpiarCentral()
         Dim cn = Colegio("t_i14_alumnos53")
         BaseDatos.Ejecutar(cn, "INSERT INTO Cursos(Nombre,IdGrado) VALUES ('2A',2); INSERT INTO Alumnos(Rut,Nombre) VALUES ('" & Rut(14140012) & "','Antes');" &
-                           "INSERT INTO RelAlumCur VALUES (1,2,2,1)")
+                           "INSERT INTO RelAlumCur VALUES (1,2,2,1); INSERT INTO Alumnos(Rut,Nombre) VALUES ('" & Rut(14140019) & "','Cata');" &
+                           "INSERT INTO RelAlumCur VALUES (2,1,1,1); INSERT INTO NivelAlumno VALUES (2,3,'2024-03-01',1,5.5)")
         Dim ruta = Libro("alumnos53", "Hoja1", New Object()() {
             New Object() {Nothing, "Nombre", "Curso", "Mail"},
             New Object() {Rut(14140011), "Ana", "1A", "ana@correo.example"},
@@ -226,9 +230,11 @@ Public Class CargaBaseTests
             New Object() {Rut(14140015), "Sin Mail", "1A", Nothing},
             New Object() {Rut(14140016), "Otro Rut", "1A", "ana@correo.example"},
             New Object() {Rut(14140017), "Sin Curso Dos", "9Z", "z@correo.example"},
-            New Object() {Nothing, "Sin Rut", "1A", "w@correo.example"}})
+            New Object() {Nothing, "Sin Rut", "1A", "w@correo.example"},
+            New Object() {Rut(14140018), "Dani", "1A", New String("d"c, 120) & "@correo.example"},
+            New Object() {Rut(14140019), "Cata", "1A", "cata@correo.example"}})
         Dim vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnos53(cn, ruta, New ProgressBar, New Form, Cliente, True))
-        Assert.Equal({": Alumnos ingresados correctamente: 2" & vbLf & "Mal ingresados al Excel : 3" & vbLf & "Otros Problemas: 3"}, vistos)
+        Assert.Equal({": Alumnos ingresados correctamente: 3" & vbLf & "Mal ingresados al Excel : 4" & vbLf & "Otros Problemas: 3"}, vistos)
         Assert.Equal("Ana 1 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdRel, N.IdRel FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno JOIN NivelAlumno N ON N.IdAlumno=A.IdAlumno WHERE A.Mail='ana@correo.example'").Rows(0).ItemArray))
         Assert.Equal("Beto 1", String.Join(" ", BaseDatos.Tabla(cn, "SELECT A.Nombre, R.IdCurso FROM Alumnos A JOIN RelAlumCur R ON R.IdAlumno=A.IdAlumno WHERE A.Rut='" & Rut(14140012) & "'").Rows(0).ItemArray))
         Assert.Equal(2, Cuenta(Central, "SELECT COUNT(*) FROM Alumnos A JOIN RelAlumClien R ON R.IdAlumno=A.IdAlumno WHERE R.IdCliente=" & Cliente & " AND A.Correo IN ('ana@correo.example','beto@correo.example')"))
@@ -240,6 +246,11 @@ Public Class CargaBaseTests
         Assert.Equal("6 Curso mal escrito o no ingresado a la Base.", Nota(ruta, "A8", "E8"))
         Assert.Equal("3 RUT no válido.", Nota(ruta, "A9", "E9"))
         Assert.Equal(0, Cuenta(cn, "SELECT COUNT(*) FROM Alumnos WHERE Rut IN ('" & Rut(14140016) & "','" & Rut(14140017) & "')"))
+        ' a mail too long for the master database leaves the row local only, and the next row still reaches the master database
+        Assert.Equal("4 " & Rut(14140018), Nota(ruta, "A10"))
+        ' a student already in this course keeps the course and its levels
+        Assert.Equal({"6 Alumno previamente ingresado", "0"}, {Nota(ruta, "A11", "E11"), Nota(ruta, "F11")})
+        Assert.Equal("1 3 5.50", String.Join(" ", BaseDatos.Tabla(cn, "SELECT COUNT(*), MAX(N.Niv), MAX(N.Prom) FROM NivelAlumno N WHERE N.IdAlumno=2").Rows(0).ItemArray))
     End Sub
 
     <Fact>
@@ -260,6 +271,15 @@ Public Class CargaBaseTests
         Assert.Equal({"4", "4 " & ana & "@alumnos.example", "3 RUT no válido.", "6 Codigo de grado no reconocido."},
                      {Nota(ruta, "Y2"), Nota(ruta, "J2"), Nota(ruta, "A3", "Z3"), Nota(ruta, "A4", "Z4")})
         Assert.Equal("3 RUT no válido.", Nota(ruta, "A5", "Z5"))
+        ' importing a student again into the same course keeps the levels
+        BaseDatos.Ejecutar(cn, "UPDATE NivelAlumno SET Niv = 3")
+        Dim otra = Libro("sige2", "SIGE", New Object()() {
+            New Object() {"Cod Tipo Enseñanza", "Cod Grado", "Desc Grado", "Letra Curso", "Run", "Dígito Ver.", "Nombres", "Apellido Paterno", "Apellido Materno", "Email"},
+            New Object() {110, 2, "2° Básico", "A", 14140021, Rut(14140021).Substring(8), "Ana María", "Pérez", "Soto", Nothing}})
+        vistos = Dialogos.Cerrar(Sub() CargaBase.importarAlumnosSIGE(cn, otra, New ProgressBar, New Form, Cliente, False))
+        Assert.Equal({": Alumnos ingresados correctamente: 0" & vbLf & "Retirados : 1" & vbLf & "Otros Problemas: 0"}, vistos)
+        Assert.Equal("1 3", String.Join(" ", BaseDatos.Tabla(cn, "SELECT COUNT(*), MAX(Niv) FROM NivelAlumno").Rows(0).ItemArray))
+        Assert.Equal("6 Alumno previamente ingresado", Nota(otra, "A2", "Z2"))
     End Sub
 
     <Fact>

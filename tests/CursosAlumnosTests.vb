@@ -167,6 +167,9 @@ Public Class CursosAlumnosTests
         Assert.Equal({"A", "B", "C"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Nombre"))))
         Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.True(CInt(r("Forma")) = 0 AndAlso CStr(r("Respuesta")) = "" AndAlso CSng(r("Niv")) > 0 AndAlso CSng(r("Niv")) <= 1.0001))
         Assert.Equal(1.0F, dt.Rows.Cast(Of DataRow).Max(Function(r) CSng(r("Niv"))), 3)
+        ' a subject with no students gives an empty sheet
+        Assert.Empty(Dialogos.Cerrar(Sub() dt = ConexionDB.loadAlumnos(cn, 9, "Curr")))
+        Assert.Equal(0, dt.Rows.Count)
     End Sub
 
     <Fact>

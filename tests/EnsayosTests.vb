@@ -94,7 +94,10 @@ Public Class EnsayosTests
         Assert.Equal({True, False, True}, largo)
         Assert.Equal({2, 3, 3}, {ConexionDB.CantidadPreguntasPruebaPSU(r, 2), ConexionDB.CantidadPreguntasPruebaPTU(r, 1), ConexionDB.CantidadPreguntasPruebaPTUSegunEnsayo(r, 1)})
         Assert.Equal({2, 0, 3}, {ConexionDB.CantidadPreguntasEnsayoAnno(r, 2023, 1), ConexionDB.CantidadPreguntasEnsayoAnno(r, 2024, 1), ConexionDB.CantidadPreguntasEnsayoAnnoPTU(r, 2024, 1)})
-        Assert.Equal({True, False, False}, multi)
+        Assert.Equal({False, False, False}, multi)
+        ' an ensayo spanning two subjects is multi-subject
+        BaseDatos.Ejecutar(r, "INSERT INTO DistEnsayosPSU VALUES (1,1); INSERT INTO DistEnsayosPTU(IdEnsayo,IdRel) VALUES (1,1),(1,3)")
+        Assert.Equal({True, True}, {ConexionDB.multiAsig(r, 1, "PSU"), ConexionDB.multiAsig(r, p)})
     End Sub
 
     <Fact>

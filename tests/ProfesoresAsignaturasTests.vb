@@ -11,10 +11,11 @@ Public Class ProfesoresAsignaturasTests
     Public Sub ProfesoresSeCreanConCuentaWebSeEditanYSeBorran()
         LimpiarMaster()
         Dim cn = BaseDatos.Nueva("t_i5_profes")
-        Dim idQ As Integer, lista, nombres As DataTable
+        Dim idQ, idWeb, idMaster As Integer, lista, nombres As DataTable
         Assert.Empty(Dialogos.Cerrar(
             Sub()
-                ConexionDB.addProfesores(RutP, "Rosa Díaz", cn, 42, "t_i5_rosa@docentes.example", True)
+                idWeb = ConexionDB.addProfesores(RutP, "Rosa Díaz", cn, 42, "t_i5_rosa@docentes.example", True)
+                idMaster = CInt(BaseDatos.Valor(Master, "SELECT IdProfesor FROM Profesores WHERE Rut = '" & RutP & "'"))
                 idQ = ConexionDB.addProfesores(RutQ, "Juan Paz", cn, 42, "", False)
                 Dim idP = CInt(BaseDatos.Valor(cn, "SELECT IdProfesor FROM Profesores WHERE Rut = '" & RutP & "'"))
                 ConexionDB.updateProfesores("Rosa Díaz Vera", idP, cn, "t_i5_rosa2@docentes.example", Master, True)
@@ -25,6 +26,8 @@ Public Class ProfesoresAsignaturasTests
                 ConexionDB.delProfesores(cn)
             End Sub))
         Assert.Equal(2, idQ)
+        ' a teacher registered with a web account gets the master id back, not the failure value 0
+        Assert.Equal(idMaster, idWeb)
         Assert.Equal({"Juan Paz", "Rosa Díaz Vera"}, lista.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Nombre"))))
         Assert.Equal({RutQ, RutP}, lista.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Rut"))))
         Assert.Equal(2, nombres.Rows.Count)

@@ -195,6 +195,15 @@ Public Class ReportesTests
         Assert.Equal({"0|50|50", "100|0|0"}, {Fila(curP, 0, "Bajo", "Medio", "Alto"), Fila(curP, 1, "Bajo", "Medio", "Alto")})
         Assert.Equal("1|1|0|1", Fila(col, 0, "N1", "N2", "N3", "N4"))
         Assert.Equal("33.33|33.33|33.33", Fila(colP, 0, "Bajo", "Medio", "Alto"))
+        ' level names with a quote or a backslash name their columns as written
+        Assert.Empty(Dialogos.Cerrar(Sub()
+                                         curP = ConexionDB.getNivelesResultadosCursoPorcentaje(Ruta, "1", "7", "Curr", False, "", "", "", 3, 40, 75, 0, "Bajo", "D'Medio \", "Alto")
+                                         col = ConexionDB.getNivelesResultadoColegio("Colegio", Ruta, "1", "7", "Curr", False, "", "", "", 4, 30, 60, 90, "N1", "N'2", "N3", "N4")
+                                         colP = ConexionDB.getNivelesResultadoColegioPorcentaje("Colegio", Ruta, "1", "7", "Curr", False, "", "", "", 3, 40, 75, 0, "Bajo", "D'Medio \", "Alto")
+                                     End Sub))
+        Assert.Equal("0|50|50", Fila(curP, 0, "Bajo", "D'Medio \", "Alto"))
+        Assert.Equal("1|1|0|1", Fila(col, 0, "N1", "N'2", "N3", "N4"))
+        Assert.Equal("33.33|33.33|33.33", Fila(colP, 0, "Bajo", "D'Medio \", "Alto"))
     End Sub
 
     <Fact>
