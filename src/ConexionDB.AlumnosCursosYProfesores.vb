@@ -167,8 +167,8 @@ Partial Public Class ConexionDB
         Return result
     End Function
     ''' <summary>
-    ''' Grado is the fixed text 'a' on every row, so DISTINCT collapses the per-grade rows to one
-    ''' per subject. Inactive subjects are included.
+    ''' Grado is the fixed text 'a' on every row. The grouping collapses the per-grade rows to one
+    ''' per subject, ordered by its lowest grade. Inactive subjects are included.
     ''' </summary>
     Public Shared Function loadAsignaturasV(ByVal rutacn As String) As DataTable
         Dim result = New DataTable
@@ -176,7 +176,7 @@ Partial Public Class ConexionDB
         cmd.Connection = cn
         cmd.CommandTimeout = 999999
 
-        cmd.CommandText = "SELECT distinct A.Nombre AS Nombre, 'a' AS Grado, A.IdAsignatura, A.Activo FROM Asignaturas A INNER JOIN RelAsigGrad R ON A.IdAsignatura = R.IdAsignatura INNER JOIN Grados G ON R.IdGrado = G.IdGrado ORDER BY G.IdGrado ASC, A.Nombre ASC"
+        cmd.CommandText = "SELECT A.Nombre AS Nombre, 'a' AS Grado, A.IdAsignatura, A.Activo FROM Asignaturas A INNER JOIN RelAsigGrad R ON A.IdAsignatura = R.IdAsignatura INNER JOIN Grados G ON R.IdGrado = G.IdGrado GROUP BY A.IdAsignatura, A.Nombre, A.Activo ORDER BY MIN(G.IdGrado) ASC, A.Nombre ASC"
 
         da.SelectCommand = cmd
         Try

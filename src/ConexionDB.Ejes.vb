@@ -444,9 +444,9 @@ Partial Public Class ConexionDB
             End Try
         Next
 
-        ' Areas are created only when indicadores is 2. Otherwise the new row gets no RelEjesAreas
-        ' link at all, not even area 1.
-        If indicadores = 2 Then
+        ' Areas are created only for an axis (tipo 1) when indicadores is 2. Otherwise the new row
+        ' gets no RelEjesAreas link at all, not even area 1, as areas hang only from axes.
+        If indicadores = 2 And tipo = 1 Then
             Dim respuest As Integer = 0
             ' Each ListBox item is cast to String, so the list must hold only strings. The loop
             ' also changes CommandText to a SELECT and a link insert, which is why the area insert

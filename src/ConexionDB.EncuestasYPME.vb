@@ -191,6 +191,7 @@ Partial Public Class ConexionDB
             If restauraBase(cn.ConnectionString, Application.StartupPath & "\Utilidades") = False Then MsgBox("Importación no realizada", MsgBoxStyle.Information, "Listo") : Exit Sub
         Catch ex As Exception
             MsgBox(ErrorToString())
+            cn.Close()
         End Try
 
     End Sub

@@ -283,9 +283,9 @@ Partial Public Class ConexionDB
     End Function
 
     ''' <summary>
-    ''' One row per topic of the survey. Min and Max are the lowest and highest Pregunta numbers in
-    ''' that topic. For example, questions 4 to 9 under a topic give Min = 4 and Max = 9, and Nombre
-    ''' reads "topic: type". On error the table comes back without rows.
+    ''' One row per topic and answer type of the survey. Min and Max are the lowest and highest
+    ''' Pregunta numbers of that pair. For example, questions 4 to 9 under a topic give Min = 4 and
+    ''' Max = 9, and Nombre reads "topic: type". On error the table comes back without rows.
     ''' </summary>
     Public Shared Function grupo_tema(ByVal id As Integer, ByVal rutacn As String) As DataTable
         Dim DTgrupo As New DataTable '  Guardaremos el resultado en este DataTable
@@ -296,7 +296,7 @@ Partial Public Class ConexionDB
         Try
             cmd.CommandText = "SELECT CONCAT (T.Nombre,': ',Tipos.Nombre) AS Nombre,MIN(Pregunta) AS Min,MAX(Pregunta) AS Max " &
             "FROM DistribucionEncuesta D INNER JOIN Temas T ON D.Tema=T.IdTema INNER JOIN Tipos ON Tipos.IdTipo = D.IdTipo " &
-            "WHERE D.IdEncuesta = @id GROUP BY T.Nombre"
+            "WHERE D.IdEncuesta = @id GROUP BY T.Nombre, Tipos.Nombre"
             '  Capturamos el error por si acaso y le damos un valor a las pre-definidas
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@id", id)

@@ -21,10 +21,11 @@ Partial Public Class ConexionDB
 
         Try
             ' Fill opens and closes the connection itself when it is closed. If this load fails,
-            ' tb stays empty and the Select below finds no matching student.
+            ' nothing is saved, as no student could be matched.
             da.Fill(tb)
         Catch ex As Exception
             MsgBox(ErrorToString)
+            Exit Sub
         End Try
 
         Dim ida As Long = 0

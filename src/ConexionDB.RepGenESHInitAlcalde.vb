@@ -308,10 +308,10 @@ Partial Public Class ConexionDB
                                 "GROUP BY ESH.Id" & tiporep & ", ESH.Nombre, D.IdHabilidad, E.Nombre " & _
                                 "ORDER BY Habilidad, ESH.Nombre"
             Else
-                ' These types read OAH from the default database with unqualified names. The
-                ' Habilidad Curr branch, by contrast, qualifies every table by IdDBLocal and
-                ' IdDBInstitucional.
-                If pruebaselect.Tipo = "Curr" Or pruebaselect.Tipo = "Test" Or pruebaselect.Tipo = "Diag" Then
+                ' These types read OAH from the default database with unqualified names. Curr
+                ' goes to the branch below, which qualifies every table by IdDBLocal and
+                ' IdDBInstitucional, as the Habilidad Curr branch does.
+                If pruebaselect.Tipo = "Test" Or pruebaselect.Tipo = "Diag" Then
                     cmd.CommandText = "SELECT ESH.Id" & tiporep & ", ESH.Nombre AS 'Objetivos de Aprendizaje', COUNT(D.Pregunta) AS 'N° Preguntas', " & _
                                     "CAST('0' AS SIGNED) AS 'B', CAST('0' AS DECIMAL(4,2)) AS 'B (%)', CAST('0' AS SIGNED) AS 'M', " & _
                                     "CAST('0' AS DECIMAL(4,2)) AS 'M (%)', CAST('0' AS SIGNED) AS 'O', " & _

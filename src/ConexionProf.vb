@@ -678,9 +678,9 @@ Public Class ConexionProf
             If res.Length = 1 Then
                 colec &= res(0)("IdGrupo").ToString & "&"
                 colec &= res(0)("IdPregunta").ToString & "&"
+                colec = colec.Remove(colec.Length - 1, 1)
+                colec &= "%"
             End If
-            colec = colec.Remove(colec.Length - 1, 1)
-            colec &= "%"
         Next
         colec.Remove(colec.Length - 1, 1)
         colec &= "#"
@@ -847,7 +847,7 @@ Public Class ConexionProf
             dataprof.Tables("Pruebas" & tipo & "Colegio").DefaultView.RowFilter = "IdColegio = " & row("IdPruebaBase").ToString
             If dataprof.Tables("Pruebas" & tipo & "Colegio").DefaultView.ToTable.Rows.Count = 0 Then
                 If dataprof.Tables("Pruebas" & tipo & "Colegio").DefaultView.ToTable.Rows.Count > 1 Then MsgBox("OJO!! Doble registro en el certificado")
-                For i = 0 To data.Columns.Count - 1
+                For i = 0 To row.Table.Columns.Count - 1
                     colec &= row(i).ToString & "&"
                 Next
                 colec = colec.Remove(colec.Length - 1, 1)
@@ -1196,10 +1196,10 @@ Public Class ConexionProf
                 Catch ex As Exception
                     MsgBox("Se produjo un error al importar las preguntas. Error: " & ErrorToString, MsgBoxStyle.Critical, "Error")
                     cn.Close()
+                    Exit Sub
                 End Try
 
-                ' The new id is taken from the insert above and read back by that IdPregunta. A
-                ' failed insert above does not skip this read, the file copies or the link row.
+                ' The new id is taken from the insert above and read back by that IdPregunta.
                 cmd.CommandText = "SELECT IdPregunta FROM PreguntasBase WHERE IdPregunta = @nuevo"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@nuevo", id)

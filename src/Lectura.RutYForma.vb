@@ -377,8 +377,8 @@ Partial Public Class Lectura
                 Exit Sub
             Case 1
                 ' Tilt uses the average X of the first five and the last five marks, so one stray
-                ' mark moves it less. For example, averages of 100 and 106 over a Y span of 1200
-                ' give about 0.005 radians.
+                ' mark moves it less. Rows 3 and 13 are the middle rows of those blocks. For
+                ' example, averages of 100 and 106 over a Y span of 1200 give about 0.005 radians.
                 SumaX1 = 0
                 For i = 1 To 5
                     SumaX1 = SumaX1 + MarcaAlternativasX(i)
@@ -392,7 +392,7 @@ Partial Public Class Lectura
                 SumaX2 = SumaX2 / 5
                 InclinacionY = SumaX2 - SumaX1
 
-                InclinacionY = System.Math.Atan((SumaX2 - SumaX1) / (MarcaAlternativasY(15) - MarcaAlternativasY(1)))
+                InclinacionY = System.Math.Atan((SumaX2 - SumaX1) / (MarcaAlternativasY(13) - MarcaAlternativasY(3)))
             Case 2
                 SumaX1 = 0
                 For i = 1 To 5

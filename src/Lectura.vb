@@ -368,7 +368,7 @@ error1:
 
         ' The second answer column is searched about 1480–1500 px to the right of the first
         ' column's first mark. It is then checked with the same spacing rules as the first column.
-        MarcaAlternativas2Y(1) = EncontrarSuperior200(picture, MarcaAlternativasX(1) - 4 + 1480, (MarcaAlternativasY(1) - 60) * KAjuste, 20) + 8
+        MarcaAlternativas2Y(1) = EncontrarSuperior200(picture, MarcaAlternativasX(1) - 4 + 1480, MarcaAlternativasY(1) - Math.Round(60 * KAjuste), 20) + 8
         MarcaAlternativas2X(1) = EncontrarDerecha200(picture, MarcaAlternativasX(1) + 1500, MarcaAlternativas2Y(1) - 3 - 8, 15)
         For i = 2 To totMarcasAlter
             If Not MarcaAlternativas2X(i - 1) = -1 And Not MarcaAlternativas2Y(i - 1) = -1 Then
@@ -451,9 +451,9 @@ error1:
         XDer = XDer / 5
         InclinacionY = XDer - XIzq
         ' Tilt angle in radians: the X drift between the mean of marks 1–5 and the mean of marks
-        ' 37–41, over the Y distance between marks 10 and 30. A drift of 4 px over 600 px gives
-        ' about 0.0067.
-        InclinacionY = Math.Atan((XDer - XIzq) / (MarcaAlternativasY(30) - MarcaAlternativasY(10)))
+        ' 37–41, over the Y distance between their middle marks 3 and 39. A drift of 4 px over
+        ' 600 px gives about 0.0067.
+        InclinacionY = Math.Atan((XDer - XIzq) / (MarcaAlternativasY(39) - MarcaAlternativasY(3)))
 
         FactorHoja = 1
     End Sub

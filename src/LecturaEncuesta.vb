@@ -349,8 +349,8 @@ ManejoError:
         Next
         ' Tilt angle from the first and last alternatives marks. A sideways drift of 7 px over 700
         ' px down gives Atan(0.01) ≈ 0.01 rad. Every bubble position below is rotated by this
-        ' angle about its row mark.
-        InclinacionY = Math.Atan((MarcaAlternativasX(CantMarcas) - MarcaAlternativasX(1)) / (MarcaAlternativasY(CantMarcas) - MarcaAlternativasY(1)))
+        ' angle about its row mark. A single mark gives 0.
+        InclinacionY = Math.Atan2(MarcaAlternativasX(CantMarcas) - MarcaAlternativasX(1), MarcaAlternativasY(CantMarcas) - MarcaAlternativasY(1))
         FactorHoja = 1
         Exit Sub
 

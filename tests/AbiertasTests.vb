@@ -35,6 +35,8 @@ Public Class AbiertasTests
         puntajes.Columns.Add("4", GetType(Decimal))
         puntajes.Columns.Add("Total", GetType(Decimal))
         puntajes.Rows.Add("11111111-1", 1.5D, 1.5D)
+        ' Without the student table nothing is saved: the error is shown once and the job returns.
+        Assert.Single(Dialogos.Cerrar(Sub() pr.guardarAbiertas(rutacn.Replace("t_i8_abiertas", "t_i8_sin_base"), img, puntajes, carpeta)))
         Assert.Empty(Dialogos.Cerrar(Sub() pr.guardarAbiertas(rutacn, img, puntajes, carpeta)))
 
         ' The sheet comes back Deflate-compressed with its extension.

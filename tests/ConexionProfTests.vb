@@ -39,7 +39,7 @@ Public Class ConexionProfTests
             "INSERT INTO PruebasPSUBase(IdPruebaBase, Nombre, IdEnsayo, IdProfesor, Fecha, Anno) VALUES (1, 'Ensayo PSU', 1, 1, '2024-03-01', 2024);" &
             "INSERT INTO PruebasSIMCEBase(IdPruebaBase, Nombre, IdEnsayo, IdProfesor, Fecha, PregC) VALUES (1, 'Ensayo SIMCE', 1, 1, '2024-03-01', 30);" &
             "INSERT INTO PreguntasBase(IdPregunta, Nombre, IdRel, IdProfesor, Corr) VALUES (1, 'Suma', 3, 1, 'A'), (2, 'Resta', 3, 1, 'B');" &
-            "INSERT INTO PreguntasProfesor(IdColegio, IdProfesor, Serie) VALUES (2, 1, 'S1');" &
+            "INSERT INTO PreguntasProfesor(IdColegio, IdProfesor, Serie) VALUES (9, 1, 'S1'), (2, 1, 'S1');" &
             "INSERT INTO Grupos(IdGrupo, Nombre) VALUES (1, 'Operaciones'); INSERT INTO PreguntaEnGrupo VALUES (1, 1), (1, 2);" &
             "INSERT INTO PruebasCurrBase(IdPruebaBase, Nombre, IdRel, IdProfesor, Fecha, PregC) VALUES (1, 'Prueba central', 3, 1, '2024-03-01', 1);" &
             "INSERT INTO FormasPruebaCurr VALUES (1, 1, 1, 1, 0, 0, 0, 0); INSERT INTO DistribucionPruebaCurr VALUES (1, 1, 1);")
@@ -88,7 +88,7 @@ Public Class ConexionProfTests
                     "INSERT INTO PruebasCurrBase(IdPruebaBase, Nombre, IdRel, IdProfesor, Fecha, PregC) VALUES (1, 'Prueba profe', 3, 1, '2024-04-01', 2);" &
                     "INSERT INTO FormasPruebaCurr VALUES (1, 1, 1, 0, 0, 1, 0, 0), (1, 1, 2, 0, 0, 0, 1, 0); INSERT INTO DistribucionPruebaCurr VALUES (1, 1, 1), (1, 2, 2);")
                 ConexionProf.importaPregBase(base, prof, rtf, datos)
-                ' relpreg now holds the links importaPregBase found: question 2 is this teacher's.
+                ' relpreg now holds the links importaPregBase found: question 2 is this teacher's, question 9 is in no group.
                 ConexionProf.exportaPregEnGrupo(base, colec)
                 ConexionProf.importaGrupos(base, prof, rtf, datos)
                 ConexionProf.importaPregEnGrupo(base, prof)
@@ -163,6 +163,29 @@ Public Class ConexionProfTests
         Assert.Equal("Uno,Dos|S2:1,S2:2|G1,G2|S2:1,S2:2",
             V(base, "SELECT CONCAT_WS('|', (SELECT GROUP_CONCAT(Nombre ORDER BY IdPregunta) FROM PreguntasBase), (SELECT GROUP_CONCAT(Serie, ':', IdPregProf ORDER BY IdPregProf) FROM PreguntasProfesor)," &
                 "(SELECT GROUP_CONCAT(Nombre ORDER BY IdGrupo) FROM Grupos), (SELECT GROUP_CONCAT(Serie, ':', IdGrupProf ORDER BY IdGrupProf) FROM GruposProfesor))"))
+        ' A question that base cannot hold stops the import: no files and no link under another id.
+        Pregunta(datos, 3)
+        BaseDatos.Ejecutar(prof, "INSERT INTO PreguntasBase(Nombre, DificultadM) VALUES ('Tres', 100000000)")
+        Assert.Single(Dialogos.Cerrar(Sub() ConexionProf.importaPregBase(base, prof, rtf, datos)))
+        Assert.Equal("S2:1:1,S2:2:2|2_Pregunta", V(base, "SELECT GROUP_CONCAT(Serie, ':', IdPregProf, ':', IdPregunta ORDER BY IdPregProf) FROM PreguntasProfesor") & "|" & File.ReadAllText(rtf & "2_Pregunta.rtf"))
+    End Sub
+
+    ''' <summary>Two tests to write: the second row keeps all its columns after the first one's sections.</summary>
+    <Fact>
+    Public Sub ExportaDosPruebasConTodasSusColumnas()
+        Dim base = BaseDatos.Nueva("t_i29_base")
+        BaseDatos.Ejecutar(base, "INSERT INTO PruebasCurrBase(IdPruebaBase, Nombre, IdRel, IdProfesor, Fecha, PregC) VALUES (1, 'Uno', 3, 1, '2024-03-01', 1), (2, 'Dos', 3, 1, '2024-03-02', 1);" &
+            "INSERT INTO FormasPruebaCurr VALUES (1, 1, 1, 1, 0, 0, 0, 0); INSERT INTO DistribucionPruebaCurr VALUES (1, 1, 1);")
+        Dim rtf = Carpeta("t_i29_rtf")
+        File.WriteAllText(rtf & "1_EnunciadoPrueba.rtf", "1")
+        File.WriteAllText(rtf & "2_EnunciadoPrueba.rtf", "2")
+        Dim destino = Carpeta("t_i29_destino")
+        Directory.CreateDirectory(destino & "Data")
+        Dim colec = "", ds As New DataSet
+        ds.Tables.Add("PruebasCurrColegio")
+        Assert.Empty(Dialogos.Cerrar(Sub() ConexionProf.exportaPruebasBase(base, ds, rtf, destino, colec, "Curr", "S1")))
+        Dim pruebas = colec.Split("#"c)(0).Split("$"c)
+        Assert.Equal(pruebas(0).Split("&"c).Length, pruebas(1).Split("%"c)(1).Split("&"c).Length)
     End Sub
     ''' <summary>Two teachers whose items share local ids: each one's question, group and test come in under its own serie.</summary>
     <Fact>

@@ -167,6 +167,10 @@ INSERT INTO HabilidadCognitiva VALUES (1,'Recordar',2);"
                 Assert.Equal({"True", "Liderazgo|1,Transversal|0", "39,40", "Convivencia"}, {Col(BaseDatos.Tabla(r, "SELECT PME FROM Ejes WHERE IdEje=6")),
                              Col(BaseDatos.Tabla(r, "SELECT CONCAT(A.Nombre,'|',A.PME) FROM RelEjesAreas R JOIN Areas A USING (IdArea) WHERE R.IdEje=6 ORDER BY A.Nombre")),
                              Col(BaseDatos.Tabla(r, "SELECT IdRel FROM EjesEnRel WHERE IdEje=6 ORDER BY IdRel")), ConexionDB.nombre_habilidad(3, r)})
+                ' A PME skill gets its grades but no areas: those hang only from axes.
+                Dim areas = BaseDatos.Valor(r, "SELECT COUNT(*) FROM RelEjesAreas")
+                ConexionDB.addEjePME(r, "Diálogo", lista, 2, 2, 4)
+                Assert.Equal({areas, 2L}, {BaseDatos.Valor(r, "SELECT COUNT(*) FROM RelEjesAreas"), BaseDatos.Valor(r, "SELECT COUNT(*) FROM HabsEnRel NATURAL JOIN Habilidades WHERE Nombre='Diálogo'")})
             End Sub))
     End Sub
 

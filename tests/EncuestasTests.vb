@@ -47,6 +47,10 @@ Public Class EncuestasTests
         BaseDatos.Ejecutar(rutacn, "INSERT INTO TipoTest(Nombre) VALUES ('Socioemocional'); INSERT INTO RelTest VALUES (7, 1);")
         Assert.Equal(1, ConexionDB.GetIdTipoTest(rutacn, 7))
         Assert.Equal("Socioemocional", ConexionDB.GetNombreTest(rutacn, 1))
+        ' A topic with questions of two types gives one row per type.
+        BaseDatos.Ejecutar(rutacn, "UPDATE DistribucionEncuesta SET IdTipo = 1 WHERE IdEncuesta = 1 AND Pregunta = 5")
+        Assert.Equal({"Convivencia: Frecuencia|1|2", "Estudio: Acuerdo|3|4", "Estudio: Frecuencia|5|5"},
+                     ConexionDB.grupo_tema(1, rutacn).AsEnumerable().Select(Function(f) $"{f(0)}|{f(1)}|{f(2)}").OrderBy(Function(s) s))
     End Sub
 
     <Fact>

@@ -63,10 +63,24 @@ Public Class Hoja
         g.FillEllipse(Brushes.Black, CSng(x - 8), CSng(y - 8 + dy), 16, 16)
     End Sub
 
-    ''' <summary>The sheet reloaded from PNG (Mono aborts on RotateFlip of a bitmap drawn with Graphics).</summary>
-    Public Function Imagen() As Bitmap
+    ''' <summary>
+    ''' The sheet reloaded from PNG (Mono aborts on RotateFlip of a bitmap drawn with Graphics),
+    ''' turned by grados about its centre as a sheet fed askew.
+    ''' </summary>
+    Public Function Imagen(Optional grados As Single = 0) As Bitmap
+        Dim hoja = bmp
+        If grados <> 0 Then
+            hoja = New Bitmap(1700, 2600, PixelFormat.Format24bppRgb)
+            Using gi = Graphics.FromImage(hoja)
+                gi.Clear(Color.White)
+                gi.TranslateTransform(850, 1300)
+                gi.RotateTransform(grados)
+                gi.TranslateTransform(-850, -1300)
+                gi.DrawImage(bmp, 0, 0, 1700, 2600)
+            End Using
+        End If
         Dim ms As New MemoryStream
-        bmp.Save(ms, ImageFormat.Png)
+        hoja.Save(ms, ImageFormat.Png)
         Return New Bitmap(ms)
     End Function
 End Class

@@ -70,6 +70,9 @@ Public Class LecturaEncuestaTests
         Assert.Equal(("471", "cbeao"), (l.RutEnHoj, l.RespLeida))
         ConexionDB2.addResp(rutacn, l.RespLeida, enc, Today, CInt(l.RutEnHoj))
         Assert.Equal({"cbeao", "471"}, enc.getRespuestasMasGrupo(rutacn).Rows(0).ItemArray.Where(Function(v) Not TypeOf v Is Date).Select(Function(v) v.ToString()))
+        ' A personalised sheet of one question: its first and last marks are the same.
+        Assert.Empty(Dialogos.Cerrar(Sub() l = LecturaEncuesta.EscanearHojaEnc(Hoja("471", "c", 1, 3), 0, 20, 0, 0, 1, 1, Opciones(3), True)))
+        Assert.Equal(("471", "c", False), (l.RutEnHoj, l.RespLeida, l.IndicaError))
     End Sub
 
     <Fact>

@@ -39,13 +39,15 @@ Public Class LecturaTests
         ' Moved 60 px down: the first answer mark is searched from below the last RUT mark.
         Dim izq = String.Concat(Enumerable.Range(0, 41).Select(Function(q) "abcdeom"(q Mod 7)))
         Dim der = String.Concat(Enumerable.Range(0, 41).Select(Function(q) "edcbamo"(q Mod 7)))
-        Dim hoja = New Hoja("10203040" & "5", dy:=60).Filas(41, 39, x:=1530).Filas(41, 39) _
+        Dim hoja = Function(grados As Single) New Hoja("10203040" & "5", dy:=60).Filas(41, 39, x:=1530).Filas(41, 39) _
             .Contestar(izq, 41, 0, {1.25, 1.75, 2.25, 2.75, 3.25}) _
-            .Contestar(der, 41, 0, {-3.25, -2.75, -2.25, -1.75, -1.25}, 1559).Imagen()
-        Dim r = Lectura.EscanearHojaTP(hoja, 0, 20, 0)
+            .Contestar(der, 41, 0, {-3.25, -2.75, -2.25, -1.75, -1.25}, 1559).Imagen(grados)
+        Dim r = Lectura.EscanearHojaTP(hoja(0), 0, 20, 0)
         Assert.False(r.IndicaError, r.RutEnHoj)
         Assert.Equal("102030405", r.RutEnHoj)
         Assert.Equal(izq & der, r.RespLeida)
+        ' Fed 2 degrees askew, either way: the bubbles are found along the tilt of their rows.
+        Assert.Equal({izq & der, izq & der}, {Lectura.EscanearHojaTP(hoja(2), 0, 20, 0).RespLeida, Lectura.EscanearHojaTP(hoja(-2), 0, 20, 0).RespLeida})
     End Sub
 
     <Fact>

@@ -308,6 +308,10 @@ Public Class ReportesTests
         Dim ini As DataTable = Nothing
         Assert.Empty(Dialogos.Cerrar(Sub() ini = ConexionDB.repGenESHInitAlcalde("Habilidad", inst)))
         Assert.Equal({"Hab i9|2"}, ini.AsEnumerable().Select(Function(r) $"{r("Habilidad")}|{r("N° Preguntas")}"))
+        BaseDatos.Ejecutar(Lectorop, "INSERT INTO OAH (IdOAH, Nombre) VALUES (9903, 'OAH i9'); INSERT INTO RelHabsOAH VALUES (9901, 9903);
+            INSERT INTO HabsEnRel VALUES (9901, 5); INSERT INTO RelAsigGrad VALUES (5, 7, 4); UPDATE EjesHabsCurr SET IdOAH = 9903;")
+        Assert.Empty(Dialogos.Cerrar(Sub() ini = ConexionDB.repGenESHInitAlcalde("OAH", inst)))
+        Assert.Equal({"OAH i9|2|(Matemática) Hab i9"}, ini.AsEnumerable().Select(Function(r) $"{r("Objetivos de Aprendizaje")}|{r("N° Preguntas")}|{r("Habilidad")}"))
     End Sub
 
     <Fact>
